@@ -232,18 +232,18 @@ Class Encryptor2
         Dim encrypted() As Byte
         ' Create an Aes object
         ' with the specified key And IV.
-        Using aesAlg As Object = Security.Cryptography.Aes.Create()
+        Using aesAlg As Object = System.Security.Cryptography.Aes.Create()
             ' Key must be 16, 24 or 32 bytes and IV must be 16 bytes, or the assignment throws a
             ' CryptographicException.
             aesAlg.Key = Key
             aesAlg.IV = IV
 
             ' Create an encryptor to perform the stream transform.
-            Dim encryptor As Security.Cryptography.ICryptoTransform = aesAlg.CreateEncryptor(aesAlg.Key, aesAlg.IV)
+            Dim encryptor As System.Security.Cryptography.ICryptoTransform = aesAlg.CreateEncryptor(aesAlg.Key, aesAlg.IV)
 
             ' Create the streams used for encryption.
             Using msEncrypt As New IO.MemoryStream()
-                Using csEncrypt As New Security.Cryptography.CryptoStream(msEncrypt, encryptor, Security.Cryptography.CryptoStreamMode.Write)
+                Using csEncrypt As New System.Security.Cryptography.CryptoStream(msEncrypt, encryptor, System.Security.Cryptography.CryptoStreamMode.Write)
                     Using swEncrypt As New IO.StreamWriter(csEncrypt)
 
                         'Write all data to the stream.
@@ -280,18 +280,18 @@ Class Encryptor2
 
         ' Create an Aes object
         ' with the specified key And IV.
-        Using aesAlg As Object = Security.Cryptography.Aes.Create()
+        Using aesAlg As Object = System.Security.Cryptography.Aes.Create()
             ' Key and IV must match those used to encrypt. A mismatch usually fails the padding
             ' check with a CryptographicException.
             aesAlg.Key = Key
             aesAlg.IV = IV
 
             ' Create a decryptor to perform the stream transform.
-            Dim decryptor As Security.Cryptography.ICryptoTransform = aesAlg.CreateDecryptor(aesAlg.Key, aesAlg.IV)
+            Dim decryptor As System.Security.Cryptography.ICryptoTransform = aesAlg.CreateDecryptor(aesAlg.Key, aesAlg.IV)
 
             ' Create the streams used for decryption.
             Using msDecrypt As New IO.MemoryStream(cipherText)
-                Using csDecrypt As New Security.Cryptography.CryptoStream(msDecrypt, decryptor, Security.Cryptography.CryptoStreamMode.Read)
+                Using csDecrypt As New System.Security.Cryptography.CryptoStream(msDecrypt, decryptor, System.Security.Cryptography.CryptoStreamMode.Read)
                     Using srDecrypt As New IO.StreamReader(csDecrypt)
 
                         ' Read the decrypted bytes from the decrypting stream

@@ -194,13 +194,13 @@ Public Class BlockoutCache
 
         d.RemoveParameters()
         ' If the company is not found, nothing is rebuilt, notified or logged for this pass.
-        drCompany = d.ExecuteDataRow(Data.CommandType.Text, "SELECT TimeZoneIndex FROM tCompany (nolock) WHERE CompanyKey=" & companyKey.ToString)
+        drCompany = d.ExecuteDataRow(CommandType.Text, "SELECT TimeZoneIndex FROM tCompany (nolock) WHERE CompanyKey=" & companyKey.ToString)
         If drCompany Is Nothing Then
             Exit Sub
         End If
         If Not companyOnly Then 'only check for vsa calendar if we are wanting to get calendar by user
             d.RemoveParameters()
-            prefData = d.ExecuteDataRow(Data.CommandType.Text, "SELECT Customizations FROM tPreference (nolock) WHERE CompanyKey = " & companyKey.ToString)
+            prefData = d.ExecuteDataRow(CommandType.Text, "SELECT Customizations FROM tPreference (nolock) WHERE CompanyKey = " & companyKey.ToString)
             If Not prefData Is Nothing Then
                 ' The match is a case-insensitive substring test on Customizations. It is checked
                 ' only for the all-calendars pass, so the company-only pass never uses
@@ -216,7 +216,7 @@ Public Class BlockoutCache
         'Two years isn't going to provide us that much better benefit of having a larger cache than the usual user wants
         'but does have a big performance hit to the live server
         d.RemoveParameters()
-        tmsYear = d.ExecuteDataRow(Data.CommandType.Text, "SELECT COUNT(*) AS UserCount FROM tUser (nolock)  WHERE CompanyKey = " & companyKey.ToString & " AND Active = 1 AND UserID IS NOT NULL")
+        tmsYear = d.ExecuteDataRow(CommandType.Text, "SELECT COUNT(*) AS UserCount FROM tUser (nolock)  WHERE CompanyKey = " & companyKey.ToString & " AND Active = 1 AND UserID IS NOT NULL")
         If Not tmsYear Is Nothing Then
             If u.OverrideNull(tmsYear("UserCount"), 0) > 100 Then
                 startAdj = -1
@@ -231,7 +231,7 @@ Public Class BlockoutCache
         companyTZI = u.OverrideNull(drCompany("TimeZoneIndex"), 0)
         'if a company TimeZoneindex isn't set, use the Administrator's value
         d.RemoveParameters()
-        dtDefaultUser = d.ExecuteDataTable(Data.CommandType.Text, "SELECT TimeZoneIndex, UserKey FROM tUser (nolock) WHERE CompanyKey=" & companyKey.ToString & " AND Active = 1 AND Administrator = 1")
+        dtDefaultUser = d.ExecuteDataTable(CommandType.Text, "SELECT TimeZoneIndex, UserKey FROM tUser (nolock) WHERE CompanyKey=" & companyKey.ToString & " AND Active = 1 AND Administrator = 1")
         If dtDefaultUser.Rows.Count > 0 Then
             ' The first row returned supplies both fallbacks. calendarTZI receives that row's
             ' UserKey and is passed to the manager as given.
@@ -559,7 +559,7 @@ Public Class BlockoutCache
                 d.RemoveParameters()
                 ' WHERE 1 = 2 copies no rows. It creates an empty temp table with the rollup's
                 ' column types, plus an AllDayEvent column.
-                d.ExecNonQuery(Data.CommandType.Text, "SELECT CMFolderKey, ScheduleDate, ClientKey, ProjectKey, GLCompanyKey, Hours, 0 AS AllDayEvent INTO #tCalendarRollup FROM tCalendarRollup (nolock) WHERE 1 = 2")
+                d.ExecNonQuery(CommandType.Text, "SELECT CMFolderKey, ScheduleDate, ClientKey, ProjectKey, GLCompanyKey, Hours, 0 AS AllDayEvent INTO #tCalendarRollup FROM tCalendarRollup (nolock) WHERE 1 = 2")
                 Dim listCalendarRollup As ArrayList = New ArrayList
                 Dim folderKey As Long
                 For Each folderObj As ASObject In eventList

@@ -1381,7 +1381,7 @@ Public Class Calendar
 
             ' Only companies with no owner company are cleaned, and this runs even when no report
             ' had expired.
-            Dim dtCompanies As DataTable = d.ExecuteDataTable(Data.CommandType.Text, "Select CompanyKey from tCompany Where OwnerCompanyKey is null")
+            Dim dtCompanies As DataTable = d.ExecuteDataTable(CommandType.Text, "Select CompanyKey from tCompany Where OwnerCompanyKey is null")
             Dim lCompanyKey2 As Long
 
             For Each Row As DataRow In dtCompanies.Rows
@@ -1399,6 +1399,34 @@ Public Class Calendar
         Catch ex As Exception
             LogError(ex.Message & ex.StackTrace, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Deletes one report's folder with its files. True when the folder is gone afterwards, so a
+    ''' folder already missing counts as removed.
+    ''' </summary>
+    Private Function removeOldScheduleReportFiles(ByVal sPath As String) As Boolean
+        Try
+            If IO.Directory.Exists(sPath) Then IO.Directory.Delete(sPath, True)
+            Return True
+        Catch ex As Exception
+            LogError("Scheduled Report Cleanup error: " & sPath & " " & ex.Message, True)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Removes the report folders left empty under a company's scheduled_reports folder.
+    ''' </summary>
+    Private Sub removeOldCompanyScheduleReportFolders(ByVal sPath As String)
+        If Not IO.Directory.Exists(sPath) Then Exit Sub
+        For Each sDir As String In IO.Directory.GetDirectories(sPath)
+            Try
+                If IO.Directory.GetFileSystemEntries(sDir).Length = 0 Then IO.Directory.Delete(sDir)
+            Catch ex As Exception
+                LogError("Scheduled Report Cleanup error: " & sDir & " " & ex.Message, True)
+            End Try
+        Next
     End Sub
 
     ''' <summary>

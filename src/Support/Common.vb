@@ -45,6 +45,49 @@ Public Module Common
 			End Try
 		End If
 	End Sub
+	''' <summary>
+	''' Deletes the files in directory last written before the time frame (DefaultTimeframe is one
+	''' day); with recursive, the files of every subfolder too. Folders are kept.
+	''' </summary>
+	Public Sub CleanupFiles(ByVal directory As String, ByVal timeFrame As enCleanUpTimeFrame, ByVal recursive As Boolean)
+		If Not IO.Directory.Exists(directory) Then Exit Sub
+		Dim dtThreshold As DateTime = Now.AddDays(-1)
+		Select Case timeFrame
+			Case enCleanUpTimeFrame.OneMonth : dtThreshold = Now.AddMonths(-1)
+			Case enCleanUpTimeFrame.OneWeek : dtThreshold = Now.AddDays(-7)
+			Case enCleanUpTimeFrame.OneHour : dtThreshold = Now.AddHours(-1)
+		End Select
+		Try
+			For Each filename As String In IO.Directory.GetFiles(directory)
+				Try
+					If IO.File.GetLastWriteTime(filename) < dtThreshold Then IO.File.Delete(filename)
+				Catch excError As Exception
+					LogMessage("     EXCEPTION CleanupFiles ERROR:  " & excError.Message, "MessagesDeleteWebFiles.txt")
+				End Try
+			Next
+			If recursive Then
+				For Each newDir As String In IO.Directory.GetDirectories(directory)
+					CleanupFiles(newDir, timeFrame, True)
+				Next
+			End If
+		Catch excError As Exception
+			LogMessage("     EXCEPTION CleanupFiles ERROR:  " & excError.Message, "MessagesDeleteWebFiles.txt")
+		End Try
+	End Sub
+	''' <summary>
+	''' CleanupFiles through the whole tree of a temporary folder; subfolders left empty are removed.
+	''' </summary>
+	Public Sub CleanupTempFiles(ByVal directory As String, ByVal timeFrame As enCleanUpTimeFrame)
+		CleanupFiles(directory, timeFrame, False)
+		Try
+			For Each newDir As String In IO.Directory.GetDirectories(directory)
+				CleanupTempFiles(newDir, timeFrame)
+				If IO.Directory.GetFileSystemEntries(newDir).Length = 0 Then IO.Directory.Delete(newDir)
+			Next
+		Catch excError As Exception
+			LogMessage("     EXCEPTION CleanupTempFiles ERROR:  " & excError.Message, "MessagesDeleteWebFiles.txt")
+		End Try
+	End Sub
 	Public Sub ConvertABCUpload(ByVal RootDir As String)
 		Dim source As String
 		Dim destination As String

@@ -184,6 +184,12 @@ Public Class DAL
         If Scale > 0 Then oParameter.Scale = CType(Scale, Byte)
         moCommand.Parameters.Add(oParameter)
     End Function
+    ''' <summary>
+    ''' The form the callers write, AddParameter(name, value, 0, 0), passed on to the one above.
+    ''' </summary>
+    Public Function AddParameter(Name As String, Value As Object, Precision As Integer, Scale As Integer) As Object
+        Return AddParameter(Name, Value, CShort(Precision), CShort(Scale))
+    End Function
 
     Public Function AddParameter(Name As String, Type As SqlDbType, Value As Object) As Object
         AddReturnValue()
@@ -205,6 +211,12 @@ Public Class DAL
             If Scale > 0 Then oParameter.Scale = CType(Scale, Byte)
             moCommand.Parameters.Add(oParameter)
         End If
+    End Function
+    ''' <summary>
+    ''' Integer values with a type and size take the overload above, not (Name, Value, Precision, Scale).
+    ''' </summary>
+    Public Function AddParameter(ByVal Name As String, Type As SqlDbType, Size As Integer, Value As Integer) As Object
+        Return AddParameter(Name, Type, Size, CObj(Value))
     End Function
 
 

@@ -1046,7 +1046,7 @@ Public Class DiaryEmails
         Try
 
             Dim f As New Functions
-            Dim url As String = u.EndsWith(PublicSiteAddress, "/") & "services/webdav.aspx?m=" & method & "&a=" & u.getEncryptedAuthToken("0", companyKey, 5)
+            Dim url As String = u.EndsWith(PublicSiteAddress, "/") & "services/webdav.aspx?m=" & method & "&a=" & u.getEncryptedAuthToken(0, companyKey, 5)
             For Each pair As DictionaryEntry In parms
                 url = url & "&" & pair.Key & "=" & pair.Value
             Next

@@ -106,4 +106,19 @@ Namespace Support
         SummaryOnly = 3
     End Enum
 
+    ''' <summary>
+    ''' Passed as OverrideBlank's RoundTo: Number keeps the 2 decimals that are its default.
+    ''' </summary>
+    Public Enum DataType As Short
+        Number = 2
+    End Enum
+
+    ''' <summary>
+    ''' Passed as getEncryptedAuthToken's daysToExpire: the days a token sent with such a link
+    ''' stays valid, the 5 of the other notification links.
+    ''' </summary>
+    Public Enum ExternalAuthTokenTypes As Integer
+        ActionNotificationReview = 5
+    End Enum
+
 End Namespace

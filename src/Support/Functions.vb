@@ -995,6 +995,15 @@ Partial Public Class Functions
         dvr = Nothing
     End Sub
     ''' <summary>
+    ''' Deletes one attachment record of the company through sptAttachmentDelete, on the shared d.
+    ''' </summary>
+    Public Sub DeleteAttachment(ByVal AttachmentKey As Long, ByVal CompanyKey As Long)
+        d.RemoveParameters()
+        d.AddParameter("@AttachmentKey", AttachmentKey)
+        d.AddParameter("@CompanyKey", CompanyKey)
+        d.ExecNonQuery("sptAttachmentDelete")
+    End Sub
+    ''' <summary>
     ''' sProjectKeys is a pipe-separated list; "12|15" rolls up projects 12 and 15 one after the
     ''' other. With no keys, lCompanyKey &gt; 0 rolls up that company's projects and -1 rolls up all
     ''' companies; 0 or any other negative value does nothing. TranType and the BaseRollup,
@@ -1390,7 +1399,7 @@ Partial Public Class Functions
     ''' new key, or "" when the insert returns no key. When the company has an SSO prefix and
     ''' NonSSOPrefix is configured, the prefix in the URL is swapped first.
     ''' </summary>
-    Public Function insertUrl(ByVal TMSettings As Support.Config, ByVal companyKey As Long, ByVal userKey As Long, ByVal destinationUrl As String, Optional ByVal dateExpires As DateTime = Nothing) As String
+    Public Function insertUrl(ByVal TMSettings As Config, ByVal companyKey As Long, ByVal userKey As Long, ByVal destinationUrl As String, Optional ByVal dateExpires As DateTime = Nothing) As String
         Dim drPref As DataRow = GetPreferenceRow(companyKey)
         'check if sso is on and if so, change the prefix of the link to the one used by sso clients
         If drPref IsNot Nothing Then

@@ -1049,6 +1049,14 @@ SkipCompany:
         extreme = 3
     End Enum
 
+    ''' <summary>
+    ''' The folder type stored for a sync folder: 1 a user's folder, 2 a calendar.
+    ''' </summary>
+    Public Enum folderTypeEnum
+        tabUser = 1
+        tabCalendar = 2
+    End Enum
+
     Public Sub logMessage(message As String, level As Integer, Optional fileName As String = "")
         ' Messages above miLoggingLevel are dropped. Level 3 passes this check, but no Case writes
         ' it.

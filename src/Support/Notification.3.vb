@@ -137,7 +137,7 @@ Partial Public Class Notification
                                     If companyTimeOption = 1 Then
                                         sCheckJust = u.DBDateValue(sCheckJust).ToString
                                         'Check daily time hours defined for the week day
-                                        sJustification = "Hours" & WeekdayName(Weekday(sCheckJust), False, FirstDayOfWeek.System)
+                                        sJustification = "Hours" & WeekdayName(Weekday(sCheckJust), False, vbUseSystemDayOfWeek)
 
                                         If u.OverrideNull(dvr(sJustification), 0.0, 2) = 0 Then
                                             LogMessage("Daily Submission: 0 hours are defined in the Employee setup for '" & sCheckJust & "' .  Timesheet submission for approval not required.", False)
@@ -219,7 +219,7 @@ Partial Public Class Notification
                                 ' the weekday of the checked period start.
                                 If bDaily Then
                                     'Check daily time hours defined for the week day
-                                    sJustification = "Hours" & WeekdayName(Weekday(sToDate), False, FirstDayOfWeek.System)
+                                    sJustification = "Hours" & WeekdayName(Weekday(sToDate), False, vbUseSystemDayOfWeek)
 
                                     If u.OverrideNull(dvr(sJustification), 0.0, 2) = 0 Then
                                         LogMessage("Daily Submission: 0 hours are defined in the Employee setup for the previous day.  Timesheet submission for approval not required.", False)

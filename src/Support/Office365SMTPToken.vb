@@ -9,6 +9,7 @@ Partial Public Class Office365SMTPToken
     ''' client ID, the SMTP.Send scope, the "SMTP" entity and the Office365SMTP columns.
     ''' </summary>
     Private s As New DBSession()
+    Private d As DAL
     Private baseAuthURL As String 'https://login.microsoftonline.com/common
     Private subAuthURL As String '/oauth2/v2.0/authorize?
     Private subTokenURL As String '/oauth2/v2.0/token?

@@ -115,7 +115,7 @@ Public Class Process
     ''' without seconds. For example, 14:37:52 becomes 02:37 PM and parses back as 14:37:00.
     ''' Reminders due before the service started fall in no window.
     ''' </summary>
-    Protected dteLastSend As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), culture:=1033)
+    Protected dteLastSend As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), CultureIndex:=1033)
     Private tRestartIIS As Threading.Thread
     Private mbCheckWebSite As Boolean
     Private mbCleanupWebFiles As Boolean
@@ -1005,7 +1005,7 @@ Public Class Process
 
             ' UTC now cut to the date. The MM/dd/yyyy text round trip relies on the en-US culture,
             ' and ToShortDateString drops the time before the value is converted back to Date.
-            Dim currDate As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), culture:=1033).ToShortDateString
+            Dim currDate As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), CultureIndex:=1033).ToShortDateString
             oCal.RemoveOldScheduledReports(currDate)
 
         Catch ex As Exception
@@ -1022,7 +1022,7 @@ Public Class Process
 
         Try
 
-            Dim currDate As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), culture:=1033).ToShortDateString
+            Dim currDate As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), CultureIndex:=1033).ToShortDateString
             oCal.SendNotSentScheduledReports(currDate)
 
         Catch ex As Exception
@@ -1088,7 +1088,7 @@ Public Class Process
     Private Function callDORLEMEXWebDavService(method As String, companyKey As Long, parms As Hashtable) As String
         Dim oFunctions As New Functions
         Dim url As String = u.EndsWith(objSettings.WebPublicSiteAddress, "/") & "services/webdav.aspx?m=" & method _
-            & "&a=" & u.getEncryptedAuthToken("0", companyKey, 5, "")
+            & "&a=" & u.getEncryptedAuthToken(0, companyKey, 5, "")
 
         ' Each Hashtable entry is appended as key=value. Hashtable order is not defined, so the
         ' parameter order in the URL can vary.
@@ -1419,7 +1419,7 @@ Public Class Process
                             ' Anything else is logged with status 2 and the error text.
                             If .LineErrorCount = 0 And .ErrorCount = 0 And .Validated = True Then
                                 EmailBody &= "Your file was successfully imported"
-                                .UpdateLog(oDV("ImportKey"), 3)
+                                .UpdateLog(oDV("ImportKey"), 3, "")
                             Else
                                 .UpdateLog(oDV("ImportKey"), 2, u.OverrideBlank(.ErrorString))
                                 If .ErrorCount > 0 Then
@@ -1438,7 +1438,7 @@ Public Class Process
                                 End If
                                 If Not IsNothing(oImport.DataSource) Then
                                     Dim DT As DataTable = .DataSource
-                                    UpdateStatusWindow("Data Table " & DT.Rows.Count & " File " & u.OverrideBlank(s, Value:="Null Name"))
+                                    UpdateStatusWindow("Data Table " & DT.Rows.Count & " File " & u.OverrideBlank(s, "Null Name"))
                                     oEmail.addDataAttachment(s & ".csv", WriteErrors(DT))
                                 End If
                             End If
@@ -1456,7 +1456,7 @@ Public Class Process
                                     .subject = .localizeSubject("|0|File Import|", EmailV2.EmailType.Import)
                                     If .processEmailPage(EmailV2.EmailType.Import, 0, Nothing, False, oPackage) > 0 Then
 
-                                        If .sendMail(u.OverrideNull(oDV("CompanyKey"), 0)) Then
+                                        If .sendMail() Then
                                             UpdateStatusWindow("Import Mail Sent" & u.OverrideNull(objSettings.SMTPServer))
                                         Else
                                             UpdateStatusWindow("Import Mail Failed:  Server:" & u.OverrideNull(objSettings.SMTPServer) & " Error: " & .lastError)
@@ -1465,7 +1465,7 @@ Public Class Process
                                         UpdateStatusWindow("Import Mail Failed:  Server:" & u.OverrideNull(objSettings.SMTPServer) & " Error: " & .lastError)
                                     End If
                                 Else
-                                    UpdateStatusWindow("Not Sending Reply " & s & u.OverrideNull(oDV("Email"), Value:="NULL EMAIL") & " " & EmailBody)
+                                    UpdateStatusWindow("Not Sending Reply " & s & u.OverrideNull(oDV("Email"), "NULL EMAIL") & " " & EmailBody)
                                 End If
                             End With
                         End If
@@ -1596,7 +1596,7 @@ Public Class Process
             oCal.PublicSiteAddress = u.OverrideNull(objSettings.WebPublicSiteAddress)
             Try
                 mbSendReminders = True
-                Dim dteReminderTime As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), culture:=1033)
+                Dim dteReminderTime As Date = u.ParseStringToDate(Format(Now.ToUniversalTime, "MM/dd/yyyy hh:mm tt"), CultureIndex:=1033)
                 ' A positive entityKey limits the run to that one entity and skips art review
                 ' reminders.
                 If entityKey > 0 Then
@@ -1831,7 +1831,7 @@ Public Class Process
                     ' The restart happens before the alert mail, so a mail failure does not hold
                     ' it back.
                     If objSettings.NotifyEmail.Length > 0 Then
-                        oSMTP = New SMTP(moCompanySettings.SystemEmail, False, objSettings.NonSSOPrefix, objSettings)
+                        oSMTP = New SMTP(moCompanySettings.SystemEmail(0), False, objSettings.NonSSOPrefix, objSettings)
                         With oSMTP
                             .SMTPServer = u.OverrideNull(objSettings.SMTPServer)
                             .SMTPUserID = u.OverrideNull(objSettings.SMTPUserID)
@@ -1853,7 +1853,7 @@ Public Class Process
                             End If
                             .FromAddress = "no-reply@vendor.example"
                             .FromName = "Check Website"
-                            .SendMail()
+                            .SendMail(0)
                         End With
                         oSMTP = Nothing
 
@@ -1910,7 +1910,7 @@ Public Class Process
                             ' with no time zone uses index 35.
                             toDate =
                                 u.ToLocalTime(Now.ToUniversalTime, u.OverrideNull(ocDr("TimeZoneIndex"), 35), tzs,
-                                              culture:=-1).ToShortDateString
+                                              organizerTimeZoneIndex:=-1).ToShortDateString
 
                             Try
                                 ' The lowest UserKey among active administrators acts as the user
@@ -1935,8 +1935,8 @@ Public Class Process
                         End If
                     End If
                     If Not tuh Is Nothing Then
-                        TaskUserHour.loadForAssignment(oRow, usehours:=True, oDate:=toDate,
-                                                       connstr:=msConn & ";Max Pool Size=1000;")
+                        TaskUserHour.loadForAssignment(oRow, includeActualHours:=True, defaultToday:=toDate,
+                                                       connectionString:=msConn & ";Max Pool Size=1000;")
                         tuh.recalcBucketRow(oRow, oRow("PlanStart"), oRow("PlanComplete"),
                                             u.OverrideBlank(oRow("PlanDuration"), 0, ""))
                     End If

@@ -6,9 +6,10 @@ Namespace Support
 ''' <summary>
 ''' Base for remote methods. initRequest builds the response and checks the ticket. The append
 ''' methods collect errors and warnings. setResponse stamps the duration and closes the database log
-''' entry.
+''' entry. Handlers call the Utilities helpers they inherit without a qualifier.
 ''' </summary>
 Public Class RemoteObjectHandler
+    Inherits Utilities
 
 #Region "Core"
     Private Function exec(request As ASObject) As ASObject

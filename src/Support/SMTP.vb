@@ -698,6 +698,13 @@ Namespace Support
         End Function
 
         ''' <summary>
+        ''' Attaches the file at FilePath under its own name.
+        ''' </summary>
+        Public Function AddAttachment(ByVal FilePath As String) As Boolean
+            Return AddDataAttachment(IO.Path.GetFileName(FilePath), IO.File.ReadAllBytes(FilePath))
+        End Function
+
+        ''' <summary>
         ''' Appends the error, company key and message headers to MessagesEmailErrors.txt in the
         ''' application base folder. A failure to write the file is swallowed.
         ''' </summary>

@@ -96,6 +96,28 @@ Partial Public Class ScheduleMgr
     End Sub
 
     ''' <summary>
+    ''' Appends the project key and every loaded task (key, ID, parent, plan dates, duration,
+    ''' constraint and predecessor keys) to sFileName, to look into a failed reschedule. Any exception
+    ''' is swallowed, as in LogMessage.
+    ''' </summary>
+    Public Sub DebugLogTasks(ByVal sFileName As String)
+      Try
+        Dim f As StreamWriter = New StreamWriter(sFileName, True)
+        f.WriteLine(Now.ToString & " ProjectKey=" & mlProjectKey & " Tasks=" & mhTasks.Count)
+        For Each oTask As TaskMgr In mhTasks.Values
+          Dim sPreds As String = ""
+          For Each oPred As TaskMgr.Predecessor In oTask.alPreds
+            sPreds &= oPred.sPredKey & " "
+          Next
+          f.WriteLine("  " & oTask.sKey & " ID=" & oTask.sTaskID & " Parent=" & oTask.sParentKey & " Start=" & oTask.sPlanStart & " Complete=" & oTask.sPlanComplete & " Duration=" & oTask.lDuration & " Constraint=" & oTask.iTaskConstraint & " " & oTask.sConstraintDate & " Preds=" & sPreds.Trim)
+        Next
+        f.Close()
+      Catch ex As Exception
+
+      End Try
+    End Sub
+
+    ''' <summary>
     ''' Returns True when making lPredecessorKey a predecessor of lTaskKey would close a loop,
     ''' including loops that only appear once parents' links are passed to their children. A task
     ''' linked to itself counts as circular. When mbDBInterfaceRequired is False, the views and

@@ -306,10 +306,24 @@ Partial Public Class Utilities
         Dim g As New Guid
         Return sPrefix & g.NewGuid.ToString
     End Function
-    Public Function FileExists(ByVal sFilePath As String) As Boolean
+    Public Function FileExists(ByVal sFilePath As String, Optional ByVal bCreate As Boolean = False) As Boolean
         Dim f As IO.FileInfo
         f = New IO.FileInfo(sFilePath)
+        If Not f.Exists And bCreate Then f.Create().Close() : Return True
         Return f.Exists
+    End Function
+    ''' <summary>
+    ''' True when the folder exists. With bCreate a missing folder is made, parents included; False
+    ''' when that fails.
+    ''' </summary>
+    Public Function FolderExists(ByVal sPath As String, Optional ByVal bCreate As Boolean = False) As Boolean
+        Try
+            If Directory.Exists(sPath) Then Return True
+            If bCreate Then Directory.CreateDirectory(sPath) : Return True
+        Catch ex As Exception
+            LogMessage("FolderExists: " & sPath & " " & ex.Message)
+        End Try
+        Return False
     End Function
     Public Function FolderSize(ByVal path As String) As Long
         If FolderExists(path, False) Then
@@ -748,9 +762,35 @@ Partial Public Class Utilities
     Public Function OverrideBlank(ByVal sValue As Object) As String
         Return OverrideBlank(sValue, "")
     End Function
+    ''' <summary>
+    ''' OverrideBlank typed by the caller: sOverride when sValue is Nothing, DBNull or blank, else
+    ''' sValue converted to T. A value that does not convert adds sErrMsg and gives T's default.
+    ''' </summary>
+    Public Function OverrideBlank(Of T)(ByVal sValue As Object, ByVal sOverride As Object, Optional ByVal sErrMsg As String = "") As T
+        If IsNothing(sValue) OrElse sValue.ToString.Length = 0 Then Return CompilerServices.Conversions.ChangeType(sOverride, GetType(T))
+        Try
+            Return CompilerServices.Conversions.ChangeType(sValue, GetType(T))
+        Catch ex As Exception
+            If sErrMsg.Length > 0 Then ErrorAdd(sErrMsg)
+            Return Nothing
+        End Try
+    End Function
+    ''' <summary>
+    ''' OverrideNull typed by the caller: oOverride when oValue is Nothing or DBNull, each converted to T.
+    ''' </summary>
+    Public Function OverrideNull(Of T)(ByVal oValue As Object, ByVal oOverride As Object) As T
+        If IsDBNull(oValue) OrElse IsNothing(oValue) Then oValue = oOverride
+        Return CompilerServices.Conversions.ChangeType(oValue, GetType(T))
+    End Function
     Public Enum DateDirection As Integer
         Newest = 1
         Oldest = 2
+    End Enum
+    ''' <summary>
+    ''' FormatDate's iDateFormat: 1 is the culture's long date.
+    ''' </summary>
+    Public Enum dateStyles As Integer
+        LongDate = 1
     End Enum
     Public Sub RollupDates(ByRef oDataView As DataView, ByVal sKeyField As String, ByVal sParentKeyField As String, ByVal sRollupFieldName As String, ByVal Direction As DateDirection)
         If oDataView Is Nothing Then Exit Sub
@@ -859,7 +899,7 @@ Partial Public Class Utilities
                 If lRow > -1 Then moDataView.Item(lRow).Item(sParentRollupFieldName) = vChildRtn
                 vRtn += vChildRtn
             Else
-                vRtn += OverrideNull(o(sRollupFieldName), 0, , 2)
+                vRtn += OverrideNull(o(sRollupFieldName), 0.0, 2)
             End If
         Next
         Return vRtn

@@ -149,4 +149,18 @@ Public Class TaskMgr
 
     End Sub
 End Class
+
+''' <summary>
+''' Orders TaskMgr items by dDisplayOrder, ties by lTaskKey, for UISetProjectOrder's renumbering
+''' of a sibling group.
+''' </summary>
+Public Class TaskCompareClass
+    Implements IComparer
+
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
+        Dim oX As TaskMgr = CType(x, TaskMgr), oY As TaskMgr = CType(y, TaskMgr)
+        If oX.dDisplayOrder <> oY.dDisplayOrder Then Return oX.dDisplayOrder.CompareTo(oY.dDisplayOrder)
+        Return oX.lTaskKey.CompareTo(oY.lTaskKey)
+    End Function
+End Class
 End Namespace

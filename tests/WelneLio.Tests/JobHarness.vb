@@ -1,0 +1,49 @@
+''' <summary>
+''' Runs one pass of a job as the start joins it: the site of TaskManagerConfig-Template.xml, pointed at the SQL Server
+''' stand-in (and the HTTP stand-in), handed to a Process of the job, which Process.Testing() runs once.
+''' </summary>
+Public Class JobHarness
+    Implements IDisposable
+
+    Public ReadOnly Sql As SqlServerStandIn.Server
+    Public Http As HttpStandIn.Server
+    Public ReadOnly ConfigMgr As ConfigMgr
+    Public ReadOnly Settings As Config
+    ''' <summary>A fresh folder for the site's files (FilePath).</summary>
+    Public ReadOnly Folder As String
+
+    Public Sub New(sSqlScript As String, Optional sHttpScript As String = Nothing)
+        Sql = New SqlServerStandIn.Server(0, sSqlScript)
+        Sql.Start()
+        If sHttpScript IsNot Nothing Then
+            Http = New HttpStandIn.Server(sHttpScript, Nothing, {8088})
+            Http.Start()
+        End If
+        ConfigMgr = New ConfigMgr(AppDomain.CurrentDomain.BaseDirectory)
+        ConfigMgr.LoadConfig()
+        Settings = ConfigMgr.GetSiteConfig(0)
+        Settings.DBServer = "127.0.0.1," & Sql.Port
+        Folder = Path.Combine(Path.GetTempPath(), "WelneLio.Tests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Settings.FilePath = Folder
+    End Sub
+
+    ''' <summary>One pass of the job through Process.Testing(); returns the requests the stand-in received.</summary>
+    Public Function Run(eService As Support.Process.enService) As List(Of SqlServerStandIn.Request)
+        Dim oJob As New Support.Process(eService, 1)
+        oJob.objSettings = Settings
+        oJob.moConfigMgr = ConfigMgr
+        oJob.Testing()
+        Return Sql.Log
+    End Function
+
+    ''' <summary>The calls of one procedure (or batches holding the text), in order.</summary>
+    Public Function Calls(sText As String) As List(Of SqlServerStandIn.Request)
+        Return Sql.Log.Where(Function(r) r.Text.IndexOf(sText, StringComparison.OrdinalIgnoreCase) >= 0).ToList()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Sql.Stop()
+        If Http IsNot Nothing Then Http.Stop()
+    End Sub
+End Class
