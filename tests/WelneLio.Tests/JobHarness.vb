@@ -12,11 +12,12 @@ Public Class JobHarness
     ''' <summary>A fresh folder for the site's files (FilePath).</summary>
     Public ReadOnly Folder As String
 
-    Public Sub New(sSqlScript As String, Optional sHttpScript As String = Nothing)
+    ''' <summary>sHttpScript: also start the HTTP stand-in on port 8088, and with bHttps on 443 for the fixed host names.</summary>
+    Public Sub New(sSqlScript As String, Optional sHttpScript As String = Nothing, Optional bHttps As Boolean = False)
         Sql = New SqlServerStandIn.Server(0, sSqlScript)
         Sql.Start()
         If sHttpScript IsNot Nothing Then
-            Http = New HttpStandIn.Server(sHttpScript, Nothing, {8088})
+            Http = New HttpStandIn.Server(sHttpScript, Nothing, {8088}, If(bHttps, 443, 0), "/etc/httpstandin/server.pfx")
             Http.Start()
         End If
         ConfigMgr = New ConfigMgr(AppDomain.CurrentDomain.BaseDirectory)
