@@ -10,7 +10,7 @@ set -euo pipefail
 HOSTS="api.e2ma.net production.plaid.com rest.avatax.com sandbox-rest.avatax.com
 login.microsoftonline.com oauth2.googleapis.com accounts.google.com apidata.googleusercontent.com
 www.googleapis.com www.google.com upload.box.com
-admin.vendor.example admin.evrebex.example admin.helpdesk.example support.vendor.example
+admin.vendor.example admin.evrebex.example admin.helpdesk.example support.vendor.example sftp.partner.example
 vpayment.example translations.example attachment-links.example"
 HOSTS=$(echo $HOSTS)
 DIR=/etc/httpstandin

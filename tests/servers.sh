@@ -2,14 +2,14 @@
 # Installs and starts, on loopback, the real servers the jobs' tests talk to (run as root; running it again is harmless):
 #   SMTP      127.0.0.1:2525  python3-aiosmtpd, every message kept as a file in /var/tmp/welnelio/smtp (Maildir new/)
 #   IMAP/POP3 127.0.0.1:10143 / 10110  dovecot, user "mailuser" password "mailpass", Maildir /var/tmp/welnelio/mail
-#   SFTP      127.0.0.1:2222  openssh-server, user "sftpuser" password "sftppass"
+#   SFTP      127.0.0.1:2222 and :22  openssh-server, user "sftpuser" password "YOUR_SFTP_PASSWORD", kept in /srv/welnelio-sftp
 #   WebDAV    http://127.0.0.1:8090/dav/  apache2 mod_dav, files in /var/tmp/welnelio/dav
 #   CalDAV    http://127.0.0.1:5232/  radicale, no authentication
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 apt-get install -y -qq python3-aiosmtpd dovecot-imapd dovecot-pop3d openssh-server apache2 radicale > /dev/null
 W=/var/tmp/welnelio
-mkdir -p $W/smtp $W/mail $W/dav $W/radicale
+mkdir -p $W/smtp $W/mail/cur $W/mail/new $W/mail/tmp $W/dav $W/radicale
 running() { pgrep -f "$1" > /dev/null; }
 
 # SMTP
@@ -51,11 +51,17 @@ running "dovecot -c $W/dovecot.conf" || dovecot -c $W/dovecot.conf
 
 # SFTP
 id sftpuser > /dev/null 2>&1 || useradd -m sftpuser
-echo "sftpuser:sftppass" | chpasswd
 mkdir -p /run/sshd
 ssh-keygen -A > /dev/null
-printf 'Port 2222\nListenAddress 127.0.0.1\nPasswordAuthentication yes\nUsePAM yes\nSubsystem sftp internal-sftp\nPidFile %s/sshd.pid\n' $W > $W/sshd_config
-running "sshd -f $W/sshd_config" || /usr/sbin/sshd -f $W/sshd_config
+# ArcManager logs on as sftpuser with the password it carries, on port 22 of its partner host (mapped to
+# 127.0.0.1 by stubs/setup-hosts.sh), and reads the absolute path /sftpuser/AccountingPostback: sftpuser is kept
+# in /srv/welnelio-sftp (its / there), which holds that folder and its home.
+echo "sftpuser:YOUR_SFTP_PASSWORD" | chpasswd
+S=/srv/welnelio-sftp
+mkdir -p $S/sftpuser/AccountingPostback $S/home/sftpuser
+chown sftpuser $S/sftpuser $S/sftpuser/AccountingPostback $S/home/sftpuser
+printf 'Port 2222\nPort 22\nListenAddress 127.0.0.1\nPasswordAuthentication yes\nUsePAM yes\nSubsystem sftp internal-sftp\nPidFile %s/sshd.pid\nMatch User sftpuser\n  ChrootDirectory %s\n' $W $S > $W/sshd_config
+if running "sshd -f $W/sshd_config"; then kill -HUP "$(cat $W/sshd.pid)"; else /usr/sbin/sshd -f $W/sshd_config; fi
 
 # WebDAV
 a2enmod -q dav dav_fs > /dev/null

@@ -85,7 +85,7 @@ Public Class GoogleSyncEngine
 #Region " Constructor "
 
     ''' <summary>
-    ''' Settings come from TaskManagerConfig.xml, matched to the site given in obSettings.
+    ''' Settings come from TaskManagerConfig.xml (or its template), matched to the site given in obSettings.
     ''' </summary>
     Public Sub New(Optional obSettings As Object = Nothing)
         settingsLoaded = loadSettings(obSettings)
@@ -113,6 +113,8 @@ Public Class GoogleSyncEngine
             inProcess = True
             Dim msContents As String
             Dim configFile As String = System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "TaskManagerConfig.xml"
+            ' As in ConfigMgr.LoadConfig, the template stands in when TaskManagerConfig.xml is missing.
+            If Not System.IO.File.Exists(configFile) Then configFile = System.AppDomain.CurrentDomain.BaseDirectory.ToString() + "TaskManagerConfig-Template.xml"
             Dim appConfig As New System.IO.FileInfo(configFile)
             Dim sr As System.IO.StreamReader
 

@@ -37,7 +37,7 @@ Namespace Support
                             d.AddParameter("@ReversingDate", revDate.ToShortDateString)
                             d.ExecNonQuery("sptJournalEntryReverse")
                             Dim enNumber As String = re("JournalNumber") + "-REV"
-                            f.LogEvent(u.OverrideBlank(re("PostedByKey"), re("EnteredBy")), "Journal Entry", re("JournalEntryKey"), "Posted", 0, "Journal Number " & enNumber & " was automatically posted", re("JournalEntryKey"))
+                            f.LogEvent(u.OverrideBlank(re("PostedByKey"), re("EnteredBy")), "Journal Entry", re("JournalEntryKey"), "Posted", 0, "Journal Number " & enNumber & " was automatically posted", CStr(re("JournalEntryKey")))
                         End If
                     Next
                 End If

@@ -2107,8 +2107,7 @@ Public Class Process
     Public Sub UpdateStatusWindow(ByVal ms As String, Optional ByVal ForceWrite As Boolean = False,
                                   Optional ByVal sendEmail As Boolean = False)
 
-        ' One log file per service, in the application folder. ProcessReviewDeliverableAttachments
-        ' has no case here, so it writes to a file named ServiceMessages with no extension.
+        ' One log file per service, in the application folder.
         Dim sFileName As String = "ServiceMessages"
         Select Case mServiceName
             Case enService.ApiWebHooks
@@ -2143,6 +2142,8 @@ Public Class Process
                 sFileName &= "_ProjectRollup.txt"
             Case enService.ProcessBase64Attachments
                 sFileName &= "_Base64.txt"
+            Case enService.ProcessReviewDeliverableAttachments
+                sFileName &= "_Base64ReviewDeliverable.txt"
         End Select
         ' Every failure, the alert e-mail included, is swallowed, so logging never throws into the
         ' task that called it.

@@ -24,6 +24,9 @@
 '   bodyContains  text the request body must hold.
 '   times         answers this many times, then gives way to the next entry that matches.
 '   status        the reply status (200 if left out).
+'   forward       a base URL (e.g. http://127.0.0.1:5232): the request is passed on to it with its method, path,
+'                 query, headers and body, and its reply (status, Content-Type, body) is the answer; this puts a
+'                 real server behind a fixed host name (the CalDAV host the calendar sync calls -> radicale).
 ' <header name="...">value</header> adds a reply header (any number); <body> is the reply body (UTF-8).
 ' The first entry that matches and is not used up answers. A request no entry matches gets 404 and is marked
 ' UNMATCHED in the log. The licence server (a POST to admin.vendor.example/services.aspx whose body holds
@@ -56,7 +59,7 @@ End Class
 
 ''' <summary>One reply of the script.</summary>
 Friend Class Entry
-    Public Method, Host, Path, Query, BodyContains, Body As String
+    Public Method, Host, Path, Query, BodyContains, Body, Forward As String
     Public Times As Integer = -1
     Public Used As Integer
     Public Status As Integer = 200
@@ -108,7 +111,7 @@ Public Class Server
         Dim doc = If(script.TrimStart().StartsWith("<"), XDocument.Parse(script), XDocument.Load(script))
         Dim entries As New List(Of Entry)
         For Each x In doc.Root.Elements("reply")
-            Dim e As New Entry With {.Method = x.@method, .Host = x.@host, .Path = x.@path, .Query = x.@query, .BodyContains = x.@bodyContains}
+            Dim e As New Entry With {.Method = x.@method, .Host = x.@host, .Path = x.@path, .Query = x.@query, .BodyContains = x.@bodyContains, .Forward = x.@forward}
             If x.@times IsNot Nothing Then e.Times = CInt(x.@times)
             If x.@status IsNot Nothing Then e.Status = CInt(x.@status)
             For Each h In x.Elements("header")
@@ -202,6 +205,7 @@ Public Class Server
                 r.Body = Encoding.UTF8.GetString(ReadBody(s, r.Headers))
 
                 Dim e = Answer(r)
+                If e.Forward IsNot Nothing Then e = Pass(e.Forward & sTarget, r) : r.Status = e.Status
                 Dim sb As New StringBuilder
                 sb.Append("HTTP/1.1 " & e.Status & " " & CType(e.Status, HttpStatusCode).ToString() & vbCrLf)
                 For Each h In e.Headers
@@ -260,6 +264,39 @@ Public Class Server
         sb.Append("=> " & e.Status & " (" & sNote & ")")
         WriteLog(sb.ToString())
         Return e
+    End Function
+
+    ''' <summary>Sends the request on to sUrl and gives back that server's reply as an entry.</summary>
+    Private Shared Function Pass(sUrl As String, r As LoggedRequest) As Entry
+        Dim request = CType(WebRequest.Create(sUrl), HttpWebRequest)
+        request.Method = r.Method
+        For Each k As String In r.Headers.Keys
+            Select Case k.ToLower()
+                Case "host", "connection", "content-length", "expect", "transfer-encoding"
+                Case "content-type" : request.ContentType = r.Headers(k)
+                Case Else : request.Headers(k) = r.Headers(k)
+            End Select
+        Next
+        If r.Body <> "" Then
+            Dim data = Encoding.UTF8.GetBytes(r.Body)
+            Using rs = request.GetRequestStream()
+                rs.Write(data, 0, data.Length)
+            End Using
+        End If
+        Dim response As HttpWebResponse
+        Try
+            response = CType(request.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            response = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using response
+            Dim e As New Entry With {.Status = CInt(response.StatusCode)}
+            If response.ContentType <> "" Then e.Headers.Add(New KeyValuePair(Of String, String)("Content-Type", response.ContentType))
+            Using sr As New StreamReader(response.GetResponseStream(), Encoding.UTF8)
+                e.Body = sr.ReadToEnd()
+            End Using
+            Return e
+        End Using
     End Function
 
     Private Sub WriteLog(sText As String)

@@ -477,6 +477,24 @@ Namespace Chilkat
             Return oPart
         End Function
 
+        ''' <summary>Loads the e-mail from an .eml file (as SaveEml or MailMan.SendQ2 write it), replacing what it held.</summary>
+        Public Function LoadEml(ByVal emlFilePath As String) As Boolean
+            Try
+                Dim oLoaded As New Email(MimeMessage.Load(emlFilePath), "")
+                moMsg = oLoaded.moMsg
+                msText = oLoaded.msText
+                msHtml = oLoaded.msHtml
+                moAttachments = oLoaded.moAttachments
+                moRelated = oLoaded.moRelated
+                moPatterns.Clear()
+                mbChanged = False
+                Return True
+            Catch ex As Exception
+                LastErrorText = ex.Message
+                Return False
+            End Try
+        End Function
+
         Public Function SaveEml(ByVal emlFilePath As String) As Boolean
             Try
                 ToMime(False).WriteTo(emlFilePath)
