@@ -9,7 +9,7 @@ set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 apt-get install -y -qq python3-aiosmtpd dovecot-imapd dovecot-pop3d openssh-server apache2 radicale > /dev/null
 W=/var/tmp/welnelio
-mkdir -p $W/smtp $W/mail/cur $W/mail/new $W/mail/tmp $W/dav $W/radicale
+mkdir -p $W/smtp/cur $W/smtp/new $W/smtp/tmp $W/mail/cur $W/mail/new $W/mail/tmp $W/dav $W/radicale
 running() { pgrep -f "$1" > /dev/null; }
 
 # SMTP

@@ -13,6 +13,15 @@ Public Class JobHarness
     Public ReadOnly Folder As String
 
     ''' <summary>sHttpScript: also start the HTTP stand-in on port 8088, and with bHttps on 443 for the fixed host names.</summary>
+    ''' <summary>
+    ''' The code joins file names straight onto the application base, which xunit under Mono gives without its closing
+    ''' slash, as Windows gives it; the slash is put back once.
+    ''' </summary>
+    Shared Sub New()
+        Dim oSetup = CType(GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain), AppDomainSetup)
+        If Not oSetup.ApplicationBase.EndsWith("/") Then oSetup.ApplicationBase &= "/"
+    End Sub
+
     Public Sub New(sSqlScript As String, Optional sHttpScript As String = Nothing, Optional bHttps As Boolean = False)
         Sql = New SqlServerStandIn.Server(0, sSqlScript)
         Sql.Start()

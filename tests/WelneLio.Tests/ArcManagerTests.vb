@@ -1,0 +1,64 @@
+''' <summary>
+''' ArcManager (site APP4, ArcManagerConfig.xml): during office hours a post-back file in /sftpuser/AccountingPostback
+''' on the partner's SFTP server (openssh, sftpuser kept in /srv/welnelio-sftp) is downloaded, taken off the server,
+''' booked as a receipt (sptCheckUpdate) applied to its invoice (sptCheckApplUpdate) and archived.
+''' </summary>
+Public Class ArcManagerTests
+    Private Const POSTBACK As String = "/srv/welnelio-sftp/sftpuser/AccountingPostback"
+
+    <Fact>
+    Public Sub PostBackFileOnSftpIsDownloadedBookedAndArchived()
+        Dim sName As String = "postback_" & Guid.NewGuid.ToString("N") & ".txt"
+        Dim sRemote As String = Path.Combine(POSTBACK, sName)
+        Dim sArchive As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ArcManager", "PostBack", "archive", sName)
+        File.WriteAllText(sRemote, "header;20261201" & vbCrLf &
+                                   "01;Lockbox deposit;1010;12012026;150.00;WIRE;USD;REF-77" & vbCrLf &
+                                   "02;ACME-1;x;INV-1001;150.00" & vbCrLf &
+                                   "03;1" & vbCrLf)
+        Dim oScript = <script>
+                          <reply sql="SELECT CompanyKey FROM tCompany"><result><col name="CompanyKey" type="int"/><row CompanyKey="900"/></result></reply>
+                          <reply sql="SELECT DefaultClassKey FROM tPreference"><result><col name="DefaultClassKey" type="int"/><row DefaultClassKey="3"/></result></reply>
+                          <reply sql="SELECT CheckMethodKey FROM tCheckMethod"><result><col name="CheckMethodKey" type="int"/><row CheckMethodKey="12"/></result></reply>
+                          <reply sql="SELECT GLAccountKey FROM tGLAccount"><result><col name="GLAccountKey" type="int"/><row GLAccountKey="45"/></result></reply>
+                          <reply proc="sptCheckUpdate" return="55"/>
+                          <reply sql="SELECT * FROM tInvoice">
+                              <result>
+                                  <col name="InvoiceKey" type="int"/><col name="ARAccountKey" type="int"/><col name="OfficeKey" type="int"/><col name="ClassKey" type="int"/>
+                                  <row InvoiceKey="700" ARAccountKey="46" OfficeKey="2" ClassKey="3"/>
+                              </result>
+                          </reply>
+                      </script>
+        ' Post-backs are read only between 7:00 and 19:59 local time: the run takes a zone where it is noon now.
+        Dim sTZ As String = Environment.GetEnvironmentVariable("TZ")
+        Dim iOffset As Integer = ((12 - DateTime.UtcNow.Hour + 36) Mod 24) - 12
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(iOffset > 0, "-" & iOffset, If(iOffset < 0, "+" & -iOffset, "")))
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Using h As New JobHarness(oScript.ToString)
+                h.Settings.SiteID = "APP4"
+                h.Run(Support.Process.enService.ArcManager)
+
+                Assert.False(File.Exists(sRemote))
+                Assert.True(File.Exists(sArchive))
+                Assert.Contains("UPPER('ACME')", h.Calls("SELECT CompanyKey FROM tCompany").Single().Text)
+                Dim oCheck = h.Calls("sptCheckUpdate").Single()
+                Assert.Equal(900, oCheck.Param("@ClientKey"))
+                Assert.Equal(150D, oCheck.Param("@CheckAmount"))
+                Assert.Equal(New Date(2026, 12, 1), oCheck.Param("@CheckDate"))
+                Assert.Equal("REF-77", oCheck.Param("@ReferenceNumber"))
+                Assert.Equal(45, oCheck.Param("@CashAccountKey"))
+                Assert.Equal(12, oCheck.Param("@CheckMethodKey"))
+                Dim oApply = h.Calls("sptCheckApplUpdate").Single()
+                Assert.Equal(55, oApply.Param("@CheckKey"))
+                Assert.Equal(700, oApply.Param("@InvoiceKey"))
+                Assert.Equal(46, oApply.Param("@SalesAccountKey"))
+                Assert.Equal(150D, oApply.Param("@Amount"))
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sTZ)
+            TimeZoneInfo.ClearCachedData()
+            File.Delete(sRemote)
+            File.Delete(sArchive)
+        End Try
+    End Sub
+End Class

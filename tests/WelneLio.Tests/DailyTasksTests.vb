@@ -1,0 +1,70 @@
+''' <summary>DailyTasks: once the daily time has passed, one pass runs the nightly steps and moves the time on a day.</summary>
+Public Class DailyTasksTests
+    <Fact>
+    Public Sub ValidatesProjectTaskCodesRunsNightlyStepsAndMovesTimeOn()
+        ' The other steps' lists come back empty, as from a database holding nothing for them.
+        Dim sEmpty As String() = {"sptRecurTranGetList", "sptCalendarScheduledReportGetReportsToDelete", "sptCalendarScheduledReportGetReportsNotSent", "sptUserGetTransfer"}
+        Dim sScript As String =
+            <script>
+                <%= From sProc In sEmpty Select <reply proc=<%= sProc %>><result><col name="Key" type="int"/></result></reply> %>
+                <reply sql="Select CompanyKey from tCompany Where OwnerCompanyKey is null">
+                    <result><col name="CompanyKey" type="int"/></result>
+                </reply>
+                <reply proc="sptCBParamsGet">
+                    <result>
+                        <col name="URL" type="nvarchar(200)"/><col name="PersonNumber" type="nvarchar(50)"/><col name="ExpenditureItemDate" type="nvarchar(50)"/>
+                        <row URL="http://localhost:8088/validate" PersonNumber="P7" ExpenditureItemDate="3/4/2030"/>
+                    </result>
+                </reply>
+                <reply proc="sptCBCodePercentGetTMList">
+                    <result>
+                        <col name="CBCodePercentKey" type="int"/><col name="ProjectNumber" type="nvarchar(50)"/><col name="TaskNumber" type="nvarchar(50)"/>
+                        <col name="NonLaborResource" type="nvarchar(50)"/><col name="ExpenditureType" type="nvarchar(50)"/>
+                        <row CBCodePercentKey="31" ProjectNumber="1001" TaskNumber="T1" NonLaborResource="" ExpenditureType="Labor"/>
+                        <row CBCodePercentKey="32" ProjectNumber="1002" TaskNumber="T2" NonLaborResource="" ExpenditureType="Labor"/>
+                    </result>
+                </reply>
+                <reply sql="p.PlanningProject = 1">
+                    <result><col name="ProjectKey" type="int"/><row ProjectKey="100"/></result>
+                </reply>
+            </script>.ToString()
+        Dim sHttp As String =
+            <script>
+                <reply method="GET" path="/validate" query="projectNumber=1001"><body>{"valid": true}</body></reply>
+                <reply method="GET" path="/validate" query="projectNumber=1002"><body>{"valid": false, "errorMessage": "Task closed", "errorMessageCode": "E12"}</body></reply>
+            </script>.ToString()
+        ' The job saves the next run time into the site's times file; it is put back afterwards.
+        Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
+        Dim sTimes As String = File.ReadAllText(sTimesFile)
+
+        Using h As New JobHarness(sScript, sHttp)
+            Try
+                Dim dteDue As Date = Now.Date.AddHours(-19)
+                h.Settings.AutoDailyTasksTime = dteDue
+                h.Run(Support.Process.enService.DailyTasks)
+
+                ' Each task code is checked with the service (twice: the LL check and the PRIVEBEX check) and its result stored.
+                Assert.Contains("projectNumber=1001&taskNumber=T1&taskId=&workOrderNumber=&expenditureType=Labor&expenditureItemDate=04-Mar-2030&personNumber=P7", h.Http.Log(0).Query)
+                Dim colResults = h.Calls("sptCBCodePercentSetValidation")
+                Assert.Equal(4, colResults.Count)
+                Assert.Equal(31, CInt(colResults(0).Param("@CBCodePercentKey")))
+                Assert.Equal("OK", colResults(0).Param("@ValidationError"))
+                Assert.Equal(32, CInt(colResults(1).Param("@CBCodePercentKey")))
+                Assert.StartsWith("<br>Error Code: E12<br>Error: Task closed<br><b>Input Parameters used are:</b>", CStr(colResults(1).Param("@ValidationError")))
+
+                ' Planning project hours, the purge, metrics and the nightly rollups all ran.
+                Assert.Equal(100, CInt(Assert.Single(h.Calls("sptTaskUserHourGetForPlanningProject")).Param("@PlanningProjectKey")))
+                For Each sProc In {"spCMPurge", "sptCompanyMetricsUpdate", "sptProjectRollupDailyMetrics", "spBurnChartRollup", "sptTimeRollupQueueUpdate", "sptCampaignRollupQueueUpdate"}
+                    Assert.Single(h.Calls(sProc))
+                Next
+                Assert.Equal(DBNull.Value, Assert.Single(h.Calls("sptProjectRollupUpdateCompany")).Param("@CompanyKey"))
+
+                ' The next run is a day on, in the settings and in the saved file.
+                Assert.Equal(dteDue.AddDays(1), h.Settings.AutoDailyTasksTime)
+                Assert.Contains(dteDue.AddDays(1).ToString(), File.ReadAllText(sTimesFile))
+            Finally
+                File.WriteAllText(sTimesFile, sTimes)
+            End Try
+        End Using
+    End Sub
+End Class
