@@ -1833,6 +1833,7 @@ Public Class Process
                     If objSettings.NotifyEmail.Length > 0 Then
                         oSMTP = New SMTP(moCompanySettings.SystemEmail(0), False, objSettings.NonSSOPrefix, objSettings)
                         With oSMTP
+                            .d = New DAL(msConn)
                             .SMTPServer = u.OverrideNull(objSettings.SMTPServer)
                             .SMTPUserID = u.OverrideNull(objSettings.SMTPUserID)
                             .SMTPPassword = u.OverrideNull(objSettings.SMTPPassword)
@@ -2029,7 +2030,6 @@ Public Class Process
             Catch ex As Exception
                 UpdateStatusWindow("RestartIIS error: " & ex.Message & ex.StackTrace, ForceWrite:=True)
             Finally
-                Threading.Thread.CurrentThread.Join()
             End Try
         End If
     End Sub

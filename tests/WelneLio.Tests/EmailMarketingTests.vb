@@ -1,0 +1,82 @@
+''' <summary>
+''' The EmailMarketing job: for each company with auto sync on it reads the company's mailings from the email
+''' marketing service (api.e2ma.net, JSON, basic authentication), records the opens of each mailing as an activity
+''' linked to the contacts who opened it, and stamps the company's last sync.
+''' </summary>
+Public Class EmailMarketingTests
+    <Fact>
+    Public Sub RecordsOpensOfEachMailingAsActivity()
+        Dim sSql As String = <script>
+            <reply sql="SELECT * FROM tMailingSetup (NOLOCK) WHERE AutoSync = 1">
+                <result>
+                    <col name="CompanyKey" type="int"/><col name="EmailSystem" type="nvarchar(20)"/><col name="SyncUsers" type="tinyint"/>
+                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
+                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
+                    <col name="initialized" type="tinyint"/><col name="LastSync" type="datetime"/>
+                    <row CompanyKey="7" EmailSystem="EmmaJSON" SyncUsers="0" AddActivityForBB="0" AddActivityForClick="0" AddActivityForOpens="1"
+                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" initialized="1"/>
+                </result>
+            </reply>
+            <reply proc="sptMailingSetupGet">
+                <when name="@CompanyKey" value="7"/>
+                <result>
+                    <col name="SystemID" type="nvarchar(20)"/><col name="UserID" type="nvarchar(50)"/><col name="Password" type="nvarchar(50)"/>
+                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
+                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
+                    <row SystemID="1234" UserID="pubkey" Password="privkey" AddActivityForBB="0" AddActivityForClick="0" AddActivityForOpens="1"
+                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0"/>
+                </result>
+            </reply>
+            <reply proc="sptMarketingListGetList">
+                <result><col name="MarketingListKey" type="int"/><col name="ExternalMarketingKey" type="bigint"/></result>
+            </reply>
+            <reply proc="sptActivityUpdateEmailMarketing" return="321"/>
+            <reply proc="sptMailingListFindUser">
+                <result><col name="Entity" type="nvarchar(20)"/><col name="EntityKey" type="int"/><row Entity="tUser" EntityKey="42"/></result>
+            </reply>
+            <reply proc="sptActivityLinkUpdate" return="1"/>
+            <reply proc="sptActivityGetAllForEntity">
+                <result>
+                    <col name="ActivityKey" type="int"/><col name="ActivityDate" type="datetime"/><col name="Completed" type="tinyint"/>
+                    <col name="DateCompleted" type="datetime"/><col name="DateUpdated" type="datetime"/>
+                </result>
+            </reply>
+        </script>.ToString()
+        ' The service asks for credentials first (401), as HttpWebRequest sends them only when challenged.
+        Dim sHttp As String = <script>
+            <reply host="api.e2ma.net" path="/1234/mailings" times="1" status="401"><header name="WWW-Authenticate">Basic realm="emma"</header></reply>
+            <reply method="GET" host="api.e2ma.net" path="/1234/mailings">
+                <body>[{"mailing_id": 55, "name": "Spring News", "mailing_status": "c", "started_or_finished": "@D:2026-03-01T10:00:00"},
+                       {"mailing_id": 56, "name": "Cancelled", "mailing_status": "x", "started_or_finished": null}]</body>
+            </reply>
+            <reply host="api.e2ma.net" path="/1234/response/55/opens" times="1" status="401"><header name="WWW-Authenticate">Basic realm="emma"</header></reply>
+            <reply method="GET" host="api.e2ma.net" path="/1234/response/55/opens">
+                <body>[{"member_id": 900, "email": "pat@example.com"}]</body>
+            </reply>
+        </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp, bHttps:=True)
+            h.Settings.EmailMarketingScheduleTime = Now.AddMinutes(-5)
+
+            h.Run(Support.Process.enService.EmailMarketing)
+
+            Dim colAuthorized = h.Http.Log.Where(Function(r) r.Status = 200).ToList()
+            Assert.Equal({"https://api.e2ma.net/1234/mailings", "https://api.e2ma.net/1234/response/55/opens"}, colAuthorized.Select(Function(r) r.Url))
+            Assert.All(colAuthorized, Sub(r) Assert.Equal("Basic " & Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes("pubkey:privkey")), r.Headers("Authorization")))
+            Dim oActivity As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActivityUpdateEmailMarketing"))
+            Assert.Equal("Opened Email For Spring News", oActivity.Param("@Subject"))
+            Assert.Equal(7, CInt(oActivity.Param("@CompanyKey")))
+            Assert.Equal(New Date(2026, 3, 1, 10, 0, 0).ToUniversalTime(), CDate(oActivity.Param("@ActivityDate")))
+            Dim oFind As SqlServerStandIn.Request = Assert.Single(h.Calls("sptMailingListFindUser"))
+            Assert.Equal(900, CInt(oFind.Param("@ExternalMarketingKey")))
+            Dim oLink As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActivityLinkUpdate"))
+            Assert.Equal(321, CInt(oLink.Param("@ActivityKey")))
+            Assert.Equal(42, CInt(oLink.Param("@EntityKey")))
+            Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = 7"))
+            ' the pass moved the schedule on by a day and saved it, so a restart does not send again
+            Assert.True(h.Settings.EmailMarketingScheduleTime > Now)
+            Dim oSaved As New Xml.XmlDocument
+            oSaved.Load(AppDomain.CurrentDomain.SetupInformation.ApplicationBase & "DORLEMEXEmailMarketingSchedule.xml")
+            Assert.Equal(h.Settings.EmailMarketingScheduleTime.ToString(), oSaved.SelectSingleNode("emailMarketing/scheduledTime").InnerText)
+        End Using
+    End Sub
+End Class
