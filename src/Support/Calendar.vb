@@ -703,7 +703,7 @@ Public Class Calendar
                                     ' A success logs the address and subject. A failure logs null
                                     ' address and subject with CompanyKey and the error text.
                                     ' SendTime ties each log row to its cache row.
-                                    If .sendMail(companyKey) Then
+                                    If .sendMail() Then
                                         d.RemoveParameters()
                                         d.AddParameter("@CalendarKey", u.OverrideNull(rowTime("CalendarKey"), 0))
                                         d.AddParameter("@ActivityKey", u.OverrideNull(rowTime("ActivityKey"), 0))

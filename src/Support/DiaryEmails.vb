@@ -707,7 +707,7 @@ Public Class DiaryEmails
                                                             If localTemplateID > 0 Then
                                                                 LogMessage("     Sent to Recipient.", bForceWrite)
                                                                 .addTo(row("Email"), "")
-                                                                If Not oEmailV2.sendMail(companyKey, "", 0, localTemplateID) Then
+                                                                If Not oEmailV2.sendMail("", "", 0, localTemplateID) Then
                                                                     LogMessage("     Diary Email Send Error", bForceWrite)
                                                                 End If
                                                             End If
@@ -951,7 +951,7 @@ Public Class DiaryEmails
                                                             If localTemplateID > 0 Then
                                                                 LogMessage("     Sent to Recipient.", bForceWrite)
                                                                 .addTo(row("Email"), "")
-                                                                If Not oEmailV2.sendMail(companyKey, "", 0, localTemplateID) Then
+                                                                If Not oEmailV2.sendMail("", "", 0, localTemplateID) Then
                                                                     LogMessage("     Diary Email Send Error", bForceWrite)
                                                                 End If
 

@@ -3,12 +3,9 @@
 ''' else happens, any other reply restarts the worker (ProcID) and mails NotifyEmail the reply.
 ''' </summary>
 Public Class CheckWebsiteTests
-    Private Const SMTP_FOLDER As String = "/var/tmp/welnelio/smtp/new"
-
     ''' <summary>The mails that arrived at the SMTP server for sTo, each as its subject and its decoded body.</summary>
     Private Shared Function MailsTo(sTo As String) As List(Of String)
-        If Not Directory.Exists(SMTP_FOLDER) Then Return New List(Of String)
-        Return Directory.GetFiles(SMTP_FOLDER).Select(Function(f) MimeKit.MimeMessage.Load(f)).
+        Return JobHarness.MailFiles(sTo).Select(Function(f) MimeKit.MimeMessage.Load(f)).
             Where(Function(m) m.To.Mailboxes.Any(Function(a) a.Address = sTo)).
             Select(Function(m) m.Subject & vbLf & m.HtmlBody).ToList()
     End Function

@@ -4,8 +4,6 @@
 ''' rows that were not imported are mailed back as a CSV with their errors.
 ''' </summary>
 Public Class ImportTests
-    Private Const SMTP_FOLDER As String = "/var/tmp/welnelio/smtp/new"
-
     ''' <summary>The SQL script: one open import of the type for sEmail, then none; plus sExtra replies.</summary>
     Private Shared Function Script(iType As Integer, sEmail As String, sExtra As String) As String
         Return "<script>" &
@@ -115,7 +113,7 @@ Public Class ImportTests
 
     ''' <summary>The CSV attached to the one mail that arrived for sTo, after checking its subject and name.</summary>
     Private Shared Function MailedCsv(sTo As String) As String
-        Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(Assert.Single(MailFiles(sTo)))
+        Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(Assert.Single(JobHarness.MailFiles(sTo)))
         Assert.Equal("File Import", oMail.Subject)
         Dim oCsv As MimeKit.MimePart = Assert.Single(oMail.Attachments.OfType(Of MimeKit.MimePart))
         Assert.Equal("mydata.csv", oCsv.FileName)
@@ -124,12 +122,8 @@ Public Class ImportTests
         End Using
     End Function
 
-    Private Shared Function MailFiles(sTo As String) As List(Of String)
-        Return Directory.GetFiles(SMTP_FOLDER).Where(Function(f) File.ReadAllText(f).Contains(sTo)).ToList()
-    End Function
-
     Private Shared Sub DeleteMails(sTo As String)
-        For Each sFile In MailFiles(sTo)
+        For Each sFile In JobHarness.MailFiles(sTo)
             File.Delete(sFile)
         Next
     End Sub

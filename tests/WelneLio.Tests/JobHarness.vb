@@ -52,6 +52,13 @@ Public Class JobHarness
         Return Sql.Log.Where(Function(r) r.Text.IndexOf(sText, StringComparison.OrdinalIgnoreCase) >= 0).ToList()
     End Function
 
+    ''' <summary>The files of the mails that the SMTP server on loopback (tests/servers.sh) received for sTo.</summary>
+    Public Shared Function MailFiles(sTo As String) As List(Of String)
+        Const SMTP_FOLDER As String = "/var/tmp/welnelio/smtp/new"
+        If Not Directory.Exists(SMTP_FOLDER) Then Return New List(Of String)
+        Return Directory.GetFiles(SMTP_FOLDER).Where(Function(f) File.ReadAllText(f).Contains(sTo)).ToList()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Sql.Stop()
         If Http IsNot Nothing Then Http.Stop()

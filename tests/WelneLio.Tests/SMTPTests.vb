@@ -4,8 +4,6 @@
 ''' that fails stays for the next pass.
 ''' </summary>
 Public Class SMTPTests
-    Private Const SMTP_FOLDER As String = "/var/tmp/welnelio/smtp/new"
-
     <Fact>
     Public Sub QueuedMailGoesOutThroughTheCompanysServerAndIsLogged()
         Dim sTo As String = "smtp-" & Guid.NewGuid.ToString("N") & "@example.com"
@@ -51,7 +49,7 @@ Public Class SMTPTests
 
                 h.Run(Support.Process.enService.SMTP)
 
-                Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(Assert.Single(MailFiles(sTo)))
+                Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(Assert.Single(JobHarness.MailFiles(sTo)))
                 Assert.Equal("Invoice for company 7", oMail.Subject)
                 Assert.Equal("office@example.com", oMail.From.Mailboxes.Single().Address)
                 Assert.False(File.Exists(colEml(0)))
@@ -66,13 +64,10 @@ Public Class SMTPTests
                 Assert.NotEqual("Email successfully sent", colLog(1).Param("@Message"))
             End Using
         Finally
-            For Each sFile In MailFiles(sTo)
+            For Each sFile In JobHarness.MailFiles(sTo)
                 File.Delete(sFile)
             Next
         End Try
     End Sub
 
-    Private Shared Function MailFiles(sTo As String) As List(Of String)
-        Return Directory.GetFiles(SMTP_FOLDER).Where(Function(f) File.ReadAllText(f).Contains(sTo)).ToList()
-    End Function
 End Class

@@ -1,0 +1,68 @@
+''' <summary>
+''' The SendNotifications job: for each company whose missing-time send time has passed, the time moves on to the
+''' next day at the same hour of the company's zone, and the users who logged fewer than their required hours
+''' yesterday are mailed.
+''' </summary>
+Public Class SendNotificationsTests
+    ''' <summary>
+    ''' A company at index 35 (Eastern) whose send time, 08:00 local, was stored on the other side of a daylight-saving
+    ''' change from tomorrow (issue 8): the next time is tomorrow 08:00 Eastern in UTC, not the stored UTC hour. The
+    ''' user short of hours gets the notification, which is logged as sent.
+    ''' </summary>
+    <Fact>
+    Public Sub DueMissingTimeIsMailedAndNextTimeKeepsLocalHourAcrossDaylightChange()
+        Dim oEastern As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById("America/New_York")
+        Dim dteTomorrow As Date = Date.SpecifyKind(Date.UtcNow.Date.AddDays(1), DateTimeKind.Unspecified)
+        ' stored in the season tomorrow is not in: January when tomorrow is in daylight time, else July
+        Dim dteStored As Date = TimeZoneInfo.ConvertTimeToUtc(New Date(2026, If(oEastern.IsDaylightSavingTime(dteTomorrow.AddHours(8)), 1, 7), 6, 8, 0, 0), oEastern)
+        Dim sTo As String = "kim-" & Guid.NewGuid.ToString("N") & "@example.com"
+        Dim sSql As String = <script>
+                <reply sql="and MissingTime &lt;=" times="1">
+                    <result>
+                        <col name="CompanyKey" type="int"/><col name="TimeZoneIndex" type="int"/><col name="MissingTime" type="datetime"/>
+                        <row CompanyKey="7" TimeZoneIndex="35" MissingTime=<%= dteStored.ToString("yyyy-MM-dd HH:mm:ss") %>/>
+                    </result>
+                </reply>
+                <reply proc="sptUserPreferenceRequiredTime">
+                    <result>
+                        <col name="UserKey" type="int"/><col name="UserName" type="nvarchar(50)"/><col name="Email" type="nvarchar(100)"/>
+                        <col name="DateAdded" type="datetime"/><col name="ActualHours" type="decimal(9,2)"/><col name="RequireMinimumHours" type="int"/>
+                        <col name="HoursSunday" type="decimal(9,2)"/><col name="HoursMonday" type="decimal(9,2)"/><col name="HoursTuesday" type="decimal(9,2)"/>
+                        <col name="HoursWednesday" type="decimal(9,2)"/><col name="HoursThursday" type="decimal(9,2)"/><col name="HoursFriday" type="decimal(9,2)"/>
+                        <col name="HoursSaturday" type="decimal(9,2)"/>
+                        <row UserKey="5" UserName="kim" Email=<%= sTo %> DateAdded="2020-01-01 00:00:00" ActualHours="5.5" RequireMinimumHours="1"
+                            HoursSunday="8" HoursMonday="8" HoursTuesday="8" HoursWednesday="8" HoursThursday="8" HoursFriday="8" HoursSaturday="8"/>
+                    </result>
+                </reply>
+                <reply proc="sptUserGet">
+                    <result><col name="LanguageID" type="nvarchar(5)"/><row LanguageID="EN"/></result>
+                </reply>
+                <reply proc="sptPreferenceGet">
+                    <result>
+                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/><col name="EmailFooter" type="nvarchar(50)"/>
+                        <row SMTPServer="" SSOURLPrefix="" EmailFooter=""/>
+                    </result>
+                </reply>
+                <reply proc="sptEmailDataInsert" return="56"/>
+                <reply proc="sptUrlInsert" return="902"/>
+            </script>.ToString()
+        Dim sHttp As String = <script>
+                                  <reply method="GET" path="/platinum/launch.aspx"><body>&lt;p&gt;Please update your timesheet&lt;/p&gt;</body></reply>
+                              </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp)
+            h.Run(Support.Process.enService.SendNotifications)
+
+            Dim dteNext As Date = TimeZoneInfo.ConvertTimeToUtc(dteTomorrow.AddHours(8), oEastern)
+            Dim oUpdate As SqlServerStandIn.Request = Assert.Single(h.Calls("UPDATE tPreference SET MissingTime"))
+            Assert.Equal("UPDATE tPreference SET MissingTime ='" & dteNext.ToString("M/d/yyyy h:mm:ss tt", New Globalization.CultureInfo("en-US")) & "' WHERE CompanyKey = 7", oUpdate.Text)
+
+            Assert.Contains("You must enter at least 8", CStr(Assert.Single(h.Calls("sptEmailDataInsert")).Param("@EmailData")))
+            Dim sFile As String = Assert.Single(JobHarness.MailFiles(sTo))
+            Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(sFile)
+            Assert.Equal("There are missing hours on your timesheet", oMail.Subject)
+            Assert.Contains("Please update your timesheet", oMail.HtmlBody)
+            Dim oSent As SqlServerStandIn.Request = Assert.Single(h.Calls("sptEmailSendLogInsert").Where(Function(r) CStr(r.Param("@Message")) = "Email successfully sent"))
+            Assert.Equal(sTo, oSent.Param("@EmailToAddress"))
+        End Using
+    End Sub
+End Class
