@@ -1,6 +1,7 @@
 ''' <summary>
 ''' ProcessBase64Attachments (ConvertBase64Attachments): an image embedded as a base64 data URI in an activity's
-''' note is recorded as an attachment, written under FilePath\CompanyKey\Attachments, and the note is pointed at it.
+''' note is recorded as an attachment, written under FilePath\CompanyKey\Attachments, and the note is pointed at it;
+''' ProcessReviewDeliverableAttachments does the same for a review deliverable's image field.
 ''' </summary>
 Public Class Base64AttachmentsTests
     ''' <summary>A 1x1 PNG.</summary>
@@ -34,6 +35,32 @@ Public Class Base64AttachmentsTests
             Assert.Equal("http://localhost:8088/attachments/7/88.png", oUpdate.Param("@URL"))
             ' The user signatures are looked at in the same pass.
             Assert.Single(h.Calls("sptUserGetBase64SignatureList"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SameImageTwiceInDeliverableIsStoredOnce()
+        Dim sImage As String = "<img src=""data:image/png;base64," & PNG & """ />"
+        Dim sSql As String =
+            <script>
+                <reply proc="sptReviewDeliverableGetBase64List">
+                    <result>
+                        <col name="ReviewDeliverableKey" type="int"/><col name="CompanyKey" type="int"/><col name="Image" type="nvarchar(max)"/>
+                        <row ReviewDeliverableKey="5" CompanyKey="7" Image=<%= sImage & sImage %>/>
+                    </result>
+                </reply>
+                <reply proc="sptAttachmentInsert"><out name="@oIdentity" value="90"/></reply>
+            </script>.ToString()
+        Using h As New JobHarness(sSql)
+            h.Run(Support.Process.enService.ProcessReviewDeliverableAttachments)
+
+            Dim oAttach = Assert.Single(h.Calls("sptAttachmentInsert"))
+            Assert.Equal("tReviewDeliverable", oAttach.Param("@AssociatedEntity"))
+            Assert.Equal(5, CInt(oAttach.Param("@EntityKey")))
+            Assert.True(File.Exists(Path.Combine(h.Folder, "7", "Attachments", "90.png")))
+            Dim oUpdate = Assert.Single(h.Calls("sptReviewDeliverableUpdateInlineImage"))
+            Assert.Equal("http://localhost:8088/attachments/7/90.png", oUpdate.Param("@URL"))
+            Assert.Empty(h.Calls("sptActivityGetBase64List"))
         End Using
     End Sub
 End Class
