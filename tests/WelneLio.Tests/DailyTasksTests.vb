@@ -67,4 +67,67 @@ Public Class DailyTasksTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ImportsPlaidCardTransactionsIntoLinkedGLAccount()
+        ' One Plaid item of company 7 whose card account acc-1 is linked to GL account 300 (one card user, 42).
+        Dim sToken As String = New Utilities().Encrypt("access-prod-77", True, False)
+        Dim sScript As String =
+            <script>
+                <reply sql="JOIN tPlaidItem pi (NOLOCK) ON pi.CompanyKey = c.CompanyKey">
+                    <result>
+                        <col name="Institution" type="nvarchar(100)"/><col name="PlaidItemKey" type="int"/><col name="AccessToken" type="nvarchar(max)"/><col name="CompanyKey" type="int"/>
+                        <row Institution="Chase (Plaid Item 5)" PlaidItemKey="5" AccessToken=<%= sToken %> CompanyKey="7"/>
+                    </result>
+                </reply>
+                <reply sql="WHERE pa.AccountOwner Is Not NULL And pi.CompanyKey = 7">
+                    <result><col name="AccountOwner" type="nvarchar(100)"/><col name="PlaidAccountID" type="nvarchar(100)"/><col name="GLAccountKey" type="int"/></result>
+                </reply>
+                <reply sql="WHERE pi.PlaidItemKey = 5">
+                    <result>
+                        <col name="AccountOwner" type="nvarchar(100)"/><col name="PlaidAccountID" type="nvarchar(100)"/><col name="GLAccountKey" type="int"/>
+                        <row PlaidAccountID="acc-1" GLAccountKey="300"/>
+                    </result>
+                </reply>
+                <reply sql="FROM tGLAccountUser glau (nolock) INNER JOIN tUser u (nolock) ON glau.UserKey = u.UserKey WHERE glau.GLAccountKey = 300">
+                    <result><col name="UserKey" type="int"/><col name="GLCompanyKey" type="int"/><row UserKey="42"/></result>
+                </reply>
+            </script>.ToString()
+        ' Plaid answers one page: a booked charge on acc-1 and a pending one, which is left for a later night.
+        Dim sHttp As String =
+            <script>
+                <reply method="POST" host="production.plaid.com" path="/transactions/get">
+                    <body>{"total_transactions": 2, "transactions": [
+                        {"account_id": "acc-1", "transaction_id": "tx-1", "amount": 42.5, "name": "Coffee Shop", "original_description": "COFFEE SHOP 0123",
+                         "date": "2026-03-02", "pending": false, "transaction_type": "place", "account_owner": null},
+                        {"account_id": "acc-1", "transaction_id": "tx-2", "amount": 9, "name": "Taxi", "date": "2026-03-03", "pending": true, "account_owner": null}]}</body>
+                </reply>
+            </script>.ToString()
+        Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
+        Dim sTimes As String = File.ReadAllText(sTimesFile)
+
+        Using h As New JobHarness(sScript, sHttp, bHttps:=True)
+            Try
+                h.Settings.AutoDailyTasksTime = Now.Date.AddHours(-19)
+                h.Run(Support.Process.enService.DailyTasks)
+
+                Dim oRequest As HttpStandIn.LoggedRequest = Assert.Single(h.Http.Log, Function(r) r.Host = "production.plaid.com")
+                Assert.Contains("""access_token"":""access-prod-77""", oRequest.Body)
+                Assert.Contains("""start_date"":""" & Today.AddDays(-90).ToString("yyyy-MM-dd") & """", oRequest.Body)
+                Dim oEntry As SqlServerStandIn.Request = Assert.Single(h.Calls("sptCCEntryUpdate"))
+                Assert.Equal(7, CInt(oEntry.Param("@CompanyKey")))
+                Assert.Equal(300, CInt(oEntry.Param("@GLAccountKey")))
+                Assert.Equal(42, CInt(oEntry.Param("@ChargedByKey")))
+                Assert.Equal(42.5, CDbl(oEntry.Param("@Amount")))
+                Assert.Equal("tx-1", oEntry.Param("@FITID"))
+                Assert.Equal("Coffee Shop", oEntry.Param("@PayeeName"))
+                Assert.Equal("COFFEE SHOP 0123", oEntry.Param("@Memo"))
+                Assert.Equal(New Date(2026, 3, 2), CDate(oEntry.Param("@TransactionPostedDate")))
+                Assert.Equal("acc-1", oEntry.Param("@TransactionAccountID"))
+                Assert.Single(h.Calls("sptPlaidAccountLastTransactionDateUpdate"))
+            Finally
+                File.WriteAllText(sTimesFile, sTimes)
+            End Try
+        End Using
+    End Sub
 End Class
