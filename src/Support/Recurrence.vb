@@ -20,8 +20,9 @@ Public Class Recurrence
     ''' <summary>The zone for rows without a TimeZoneIndex of their own.</summary>
     Public mlTimeZoneIndex As Integer = 35
     ''' <summary>
-    ''' Set by MobileCalendarManager before a long expansion. Nothing here stores occurrences in
-    ''' tCalendarCache: the code holds no writer for that table to follow.
+    ''' Set by MobileCalendarManager before a long expansion: GetEvents then replaces the event's
+    ''' rows in tCalendarCache with the occurrences (UTC) and sets its CacheStart and CacheEnd in
+    ''' tCalendar to dteStartDate and dteEndDate, which MobileCalendarManager reads back.
     ''' </summary>
     Public cacheEvents As Boolean
     Public mobileCM As MobileCalendarManager
@@ -32,11 +33,13 @@ Public Class Recurrence
     Public dtResult As DataTable
 
     Private tzs As Hashtable
+    Private d As DAL
 
     ''' <summary>
-    ''' d is taken for the callers' sake: the expansion runs no query.
+    ''' d writes the cache when cacheEvents is set; the expansion itself runs no query.
     ''' </summary>
     Public Sub New(ByVal d As DAL, ByVal tzs As Hashtable)
+        Me.d = d
         Me.tzs = tzs
     End Sub
 
@@ -153,6 +156,24 @@ Public Class Recurrence
                     End If
                 Next
             Loop
+            If cacheEvents Then
+                ' The bounds are set last, so a failed insert leaves the old window in tCalendar.
+                d.RemoveParameters()
+                d.AddParameter("@CalendarKey", row("CalendarKey"))
+                d.ExecNonQuery(CommandType.Text, "DELETE tCalendarCache WHERE CalendarKey = @CalendarKey")
+                For Each rowOccurrence As DataRow In dtResult.Rows
+                    d.RemoveParameters()
+                    d.AddParameter("@CalendarKey", row("CalendarKey"))
+                    d.AddParameter("@EventStart", rowOccurrence("EventStart"))
+                    d.AddParameter("@EventEnd", rowOccurrence("EventEnd"))
+                    d.ExecNonQuery(CommandType.Text, "INSERT tCalendarCache (CalendarKey, EventStart, EventEnd) VALUES (@CalendarKey, @EventStart, @EventEnd)")
+                Next
+                d.RemoveParameters()
+                d.AddParameter("@CalendarKey", row("CalendarKey"))
+                d.AddParameter("@CacheStart", dteStartDate)
+                d.AddParameter("@CacheEnd", dteEndDate)
+                d.ExecNonQuery(CommandType.Text, "UPDATE tCalendar SET CacheStart = @CacheStart, CacheEnd = @CacheEnd WHERE CalendarKey = @CalendarKey")
+            End If
         Catch ex As Exception
             LogMessage("Recurrence.GetEvents error for CalendarKey " & u.OverrideNull(ColumnValue(row, "CalendarKey"), "") & ": " & ex.Message & "; " & ex.StackTrace, "MessagesCalendar.txt", True)
         End Try
