@@ -248,9 +248,6 @@ Namespace Support
 
         Protected Sub LoadPredecessors(ByVal iScheduleDirection As Integer)
             If mhTasks.Count = 0 Then Exit Sub
-            ' An empty mdvPreds also returns before the cross-project loop below, so no
-            ' cross-project predecessors are added in that case.
-            If mdvPreds.Count = 0 Then Exit Sub
 
             Dim t As TaskMgr
             Dim drv As DataRowView

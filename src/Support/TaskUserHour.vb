@@ -21,6 +21,7 @@ Public Class TaskUserHour
     Private _fusionPastBucketCustomization As Boolean = False
     Private _companyToday As Date = Today
     Private projectWorkDays As New ASObject
+    Private projectWeekEndBuckets As New ASObject
 
     ''' <summary>
     ''' The company's date is fixed here and is not refreshed for the life of the instance.
@@ -494,17 +495,18 @@ Public Class TaskUserHour
         Dim projWeekEndBucket As Boolean = False
         Dim projKey As Long = u.OverrideBlank(row.taskUserRow("ProjectKey"), 0, "")
         If projKey > 0 Then
-            ' Each project's days are fetched once per instance and reused for later rows.
+            ' Each project's days and WeekendBucket are fetched once per instance and reused for later rows.
             If projectWorkDays.Item(projKey.ToString) Is Nothing Then
                 d.RemoveParameters()
                 d.AddParameter("@ProjectKey", projKey)
                 Dim projRow As DataRow = d.ExecuteDataRow("sptProjectGetWorkDays")
                 If projRow IsNot Nothing Then
-                    projWeekEndBucket = u.DBBool(u.OverrideNull(projRow("WeekendBucket"), 0))
+                    projectWeekEndBuckets.Item(projKey.ToString) = u.DBBool(u.OverrideNull(projRow("WeekendBucket"), 0))
                     addProjectWorkDay(projRow)
                     row.bucketPerWeek = u.OverrideNull(projRow("BucketPerWeek"), 0) = 1
                 End If
             End If
+            projWeekEndBucket = projectWeekEndBuckets.Item(projKey.ToString)
 
         Else
             ' Without a project, the company-level WeekendBucket preference decides.
@@ -987,7 +989,7 @@ Public Class TaskUserHour
             ' blocked-out days are then turned off.
             If localPlanStart <= bucketStart And localPlanComplete >= bucketEnd Then
                 bd = New BucketDays(workDays)
-                For ix As Integer = 0 To DateDiff(DateInterval.Day, bucketStart, bucketEnd) - 1
+                For ix As Integer = 0 To DateDiff(DateInterval.Day, bucketStart, bucketEnd)
                     bDt = bucketStart.AddDays(ix)
                     If isBlockoutDay(bDt) Then
                         bd.setBlockoutDay(bDt.DayOfWeek)
