@@ -305,7 +305,7 @@ Namespace Support
                 'Chilkat does not handle line breaks well, 
                 'This will cause the email body (especially HTML enabled) to be wrapped and not display
                 'line breaks properly.  Replace them with HTML tags
-                If moEmail.GetPlainTextBody IsNot Nothing Then
+                If moEmail.GetPlainTextBody IsNot Nothing AndAlso Not moEmail.HasHtmlBody Then
                     ' The plain-text body becomes the HTML body with CRLF turned into <br>. For
                     ' example, "Hi\r\nBob" becomes "Hi<br>Bob".
                     moEmail.SetHtmlBody(moEmail.GetPlainTextBody.Replace(vbCrLf, "<br>"))

@@ -84,13 +84,22 @@ Namespace Support
                     .SMTPAuthMethod = u.OverrideNull(settings.SMTPAuthMethod)
                     .SMTPPort = u.OverrideBlank(settings.SMTPPort, 25)
                     .SMTPSSL = settings.SMTPSSL
-                    ' With no Recipients and SendIndividual off, SendMail sends the message to the
-                    ' addresses it already holds, and never hands it back to a queue.
+                    ' The mail's To and Cc addresses go into Recipients, as other callers give theirs:
+                    ' with SendIndividual off SendMail lists them all in To, logs each and sends one
+                    ' message, and never hands it back to a queue.
                     .SendIndividual = False
                     If Not .Email.LoadEml(sFile) Then
                         LogMessage("Unable to read " & sFile & ": " & .Email.LastErrorText)
                         Return
                     End If
+                    For i As Integer = 0 To .Email.NumTo - 1
+                        .AddTo(.Email.GetToAddr(i))
+                    Next
+                    For i As Integer = 0 To .Email.NumCC - 1
+                        .AddTo(.Email.GetCcAddr(i))
+                    Next
+                    .Email.ClearTo()
+                    .Email.ClearCC()
                     If .SendMail(lCompanyKey) Then
                         File.Delete(sFile)
                         LogMessage("Sent " & sFile)

@@ -4,9 +4,14 @@
 ''' that fails stays for the next pass.
 ''' </summary>
 Public Class SMTPTests
+    ''' <summary>
+    ''' Company 7's queue holds m1 (plain text, two To and one Cc) and m2 (text and HTML): every recipient of m1 is
+    ''' logged and gets it, and m2 keeps its HTML part.
+    ''' </summary>
     <Fact>
     Public Sub QueuedMailGoesOutThroughTheCompanysServerAndIsLogged()
-        Dim sTo As String = "smtp-" & Guid.NewGuid.ToString("N") & "@example.com"
+        Dim sId As String = Guid.NewGuid.ToString("N")
+        Dim sTo As String = "smtp-" & sId & "@example.com", sTo2 As String = "smtp2-" & sId & "@example.com", sCc As String = "smtpcc-" & sId & "@example.com"
         ' Company 7's server is the SMTP server on 2525; company 8's refuses (nothing listens on port 1).
         Dim sSql As String =
             <script>
@@ -42,29 +47,38 @@ Public Class SMTPTests
                     Dim sDir As String = Path.Combine(h.Folder, "SMTPQueue", lCompany.ToString)
                     Directory.CreateDirectory(sDir)
                     colEml.Add(Path.Combine(sDir, "m1.eml"))
-                    File.WriteAllText(colEml.Last, String.Join(vbCrLf, {"From: office@example.com", "To: " & sTo,
+                    File.WriteAllText(colEml.Last, String.Join(vbCrLf, {"From: office@example.com", "To: " & sTo & ", " & sTo2, "Cc: " & sCc,
                         "Subject: Invoice for company " & lCompany, "MIME-Version: 1.0", "Content-Type: text/plain; charset=utf-8", "",
                         "Invoice attached.", ""}))
                 Next
+                File.WriteAllText(Path.Combine(h.Folder, "SMTPQueue", "7", "m2.eml"), String.Join(vbCrLf, {"From: office@example.com", "To: " & sTo,
+                    "Subject: News", "MIME-Version: 1.0", "Content-Type: multipart/alternative; boundary=b1", "",
+                    "--b1", "Content-Type: text/plain; charset=utf-8", "", "News in plain text.",
+                    "--b1", "Content-Type: text/html; charset=utf-8", "", "<h1>News</h1><p>in <b>HTML</b></p>", "--b1--", ""}))
 
                 h.Run(Support.Process.enService.SMTP)
 
-                Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(Assert.Single(JobHarness.MailFiles(sTo)))
-                Assert.Equal("Invoice for company 7", oMail.Subject)
+                Dim colMail = JobHarness.MailFiles(sTo).Select(Function(f) MimeKit.MimeMessage.Load(f)).ToList()
+                Dim oMail As MimeKit.MimeMessage = Assert.Single(colMail, Function(m) m.Subject = "Invoice for company 7")
                 Assert.Equal("office@example.com", oMail.From.Mailboxes.Single().Address)
+                Assert.Equal({sTo, sTo2, sCc}.OrderBy(Function(x) x), oMail.Headers("X-RcptTo").Split(","c).Select(Function(x) x.Trim).OrderBy(Function(x) x))
+                Dim oNews As MimeKit.MimeMessage = Assert.Single(colMail, Function(m) m.Subject = "News")
+                Assert.Contains("<h1>News</h1><p>in <b>HTML</b></p>", oNews.HtmlBody)
+                Assert.Contains("News in plain text.", oNews.TextBody)
                 Assert.False(File.Exists(colEml(0)))
                 Assert.True(File.Exists(colEml(1)))
 
+                ' each recipient of m1 is logged, then the send
                 Dim colLog = h.Calls("sptEmailSendLogInsert")
-                Assert.Equal({7, 8}, colLog.Select(Function(r) CInt(r.Param("@CompanyKey"))))
-                Assert.Equal("Email successfully sent", colLog(0).Param("@Message"))
-                Assert.Equal(sTo, colLog(0).Param("@EmailToAddress"))
-                Assert.Equal("Invoice for company 7", colLog(0).Param("@Subject"))
-                Assert.Equal("127.0.0.1", colLog(0).Param("@SMTPServer"))
-                Assert.NotEqual("Email successfully sent", colLog(1).Param("@Message"))
+                Assert.Equal({7, 8}, colLog.Select(Function(r) CInt(r.Param("@CompanyKey"))).Distinct())
+                Dim colInvoice = colLog.Where(Function(r) CStr(r.Param("@Subject")) = "Invoice for company 7").ToList()
+                Assert.Equal({sTo, sTo2, sCc}.OrderBy(Function(x) x), colInvoice.Take(3).Select(Function(r) CStr(r.Param("@EmailToAddress"))).OrderBy(Function(x) x))
+                Assert.Equal("Email successfully sent", colInvoice.Last.Param("@Message"))
+                Assert.Equal("127.0.0.1", colInvoice.Last.Param("@SMTPServer"))
+                Assert.NotEqual("Email successfully sent", colLog.Last.Param("@Message"))
             End Using
         Finally
-            For Each sFile In JobHarness.MailFiles(sTo)
+            For Each sFile In JobHarness.MailFiles(sId)
                 File.Delete(sFile)
             Next
         End Try

@@ -144,6 +144,10 @@ Namespace Chilkat
             moMsg.To.Clear()
         End Sub
 
+        Public Sub ClearCC()
+            moMsg.Cc.Clear()
+        End Sub
+
         Public ReadOnly Property NumTo As Integer
             Get
                 Return moMsg.To.Mailboxes.Count()
@@ -165,6 +169,11 @@ Namespace Chilkat
         ''' <summary>Address only, e.g. "bob@example.com". Nothing when index is out of range.</summary>
         Public Function GetToAddr(ByVal index As Integer) As String
             Dim oBox = Mailbox(moMsg.To, index)
+            Return If(oBox Is Nothing, Nothing, oBox.Address)
+        End Function
+
+        Public Function GetCcAddr(ByVal index As Integer) As String
+            Dim oBox = Mailbox(moMsg.Cc, index)
             Return If(oBox Is Nothing, Nothing, oBox.Address)
         End Function
 
