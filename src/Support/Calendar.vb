@@ -686,14 +686,14 @@ Public Class Calendar
                                                 Dim dteEndLocal As Date = win32Tz.ToLocalTime(dteEventEnd).ToShortDateString()
 
                                                 If dteStartLocal < dteEndLocal Then
-                                                    .subject = sCalendarMessage & u.OverrideNull(rowMeeting("Subject")) & sAllDayMessage & u.FormatDate(ToLocalTime(dteEventStart, timeZoneIndex, organizerTimeZoneIndex), s.Culture(companyKey), u.dateStyles.LongDate) & " to " & u.FormatDate(ToLocalTime(dteEventEnd, timeZoneIndex, organizerTimeZoneIndex), s.Culture(companyKey), u.dateStyles.LongDate)
+                                                    .subject = sCalendarMessage & u.OverrideNull(rowMeeting("Subject")) & " " & sAllDayMessage & u.FormatDate(ToLocalTime(dteEventStart, timeZoneIndex, organizerTimeZoneIndex), s.Culture(companyKey), u.dateStyles.LongDate) & " to " & u.FormatDate(ToLocalTime(dteEventEnd, timeZoneIndex, organizerTimeZoneIndex), s.Culture(companyKey), u.dateStyles.LongDate)
                                                     blnPartialAllDay = True
                                                 End If
                                             End If
                                         End If
 
                                         If blnPartialAllDay = False Then
-                                            .subject = sCalendarMessage & u.OverrideNull(rowMeeting("Subject")) & sAllDayMessage & u.FormatDate(ToLocalTime(dteEventStart, timeZoneIndex, organizerTimeZoneIndex), s.Culture(companyKey), u.dateStyles.LongDate)
+                                            .subject = sCalendarMessage & u.OverrideNull(rowMeeting("Subject")) & " " & sAllDayMessage & u.FormatDate(ToLocalTime(dteEventStart, timeZoneIndex, organizerTimeZoneIndex), s.Culture(companyKey), u.dateStyles.LongDate)
                                         End If
 
                                     Else

@@ -117,6 +117,7 @@ Namespace Support
 
                         ' Reset the assignee list for each new task.
                         sUserAssigned = ""
+                        sUserAssignedNames = HttpUtility.HtmlEncode(currentUserName) & " is not assigned to this task."
                         lUserAssigned = -1
                     End If
 

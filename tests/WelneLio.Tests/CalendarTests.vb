@@ -5,7 +5,8 @@
 Public Class CalendarTests
     ''' <summary>
     ''' The first pass's window runs from the job's start to now, cut to the minute in UTC; the cached reminder the
-    ''' database gives for it goes to the user from the organizer, with the times in Eastern time (index 35).
+    ''' database gives for it goes to the user from the organizer, with the times in Eastern time (index 35). Two
+    ''' all-day activity reminders, one day and three days, take the all-day text after the subject and a space.
     ''' </summary>
     <Fact>
     Public Sub DueReminderIsMailedInUsersZoneAndLogged()
@@ -20,6 +21,10 @@ Public Class CalendarTests
                         <col name="EventStart" type="datetime"/><col name="EventEnd" type="datetime"/>
                         <row CompanyKey="7" CalendarKey="41" IsReport="0" UserKey="5" SendTime=<%= Sql(dteSend) %>
                             EventStart=<%= Sql(dteStart) %> EventEnd=<%= Sql(dteStart.AddMinutes(90)) %>/>
+                        <row CompanyKey="7" ActivityKey="61" IsReport="0" UserKey="5" SendTime=<%= Sql(dteSend) %>
+                            EventStart="2026-03-10 05:00:00" EventEnd="2026-03-10 20:00:00"/>
+                        <row CompanyKey="7" ActivityKey="62" IsReport="0" UserKey="5" SendTime=<%= Sql(dteSend) %>
+                            EventStart="2026-03-11 12:00:00" EventEnd="2026-03-13 12:00:00"/>
                     </result>
                 </reply>
                 <reply proc="sptCalendarGetReminders">
@@ -27,6 +32,13 @@ Public Class CalendarTests
                         <col name="CalendarKey" type="int"/><col name="OrganizerKey" type="int"/><col name="Email" type="nvarchar(100)"/>
                         <col name="AuthorName" type="nvarchar(100)"/><col name="Subject" type="nvarchar(100)"/><col name="AllDayEvent" type="int"/>
                         <row CalendarKey="41" OrganizerKey="3" Email="bob@example.com" AuthorName="Bob Organizer" Subject="Design review" AllDayEvent="0"/>
+                    </result>
+                </reply>
+                <reply proc="sptActivityGetReminders">
+                    <result>
+                        <col name="OrganizerKey" type="int"/><col name="Email" type="nvarchar(100)"/><col name="AuthorName" type="nvarchar(100)"/>
+                        <col name="Subject" type="nvarchar(100)"/><col name="AllDayEvent" type="int"/>
+                        <row OrganizerKey="3" Email="bob@example.com" AuthorName="Bob Organizer" Subject="Call supplier" AllDayEvent="1"/>
                     </result>
                 </reply>
                 <reply proc="sptCalendarGetAttendees">
@@ -72,12 +84,16 @@ Public Class CalendarTests
             Dim sSubject As String = "Meeting Reminder: Design review " &
                 TimeZoneInfo.ConvertTimeFromUtc(dteStart, oEastern).ToString("h:mm tt", New Globalization.CultureInfo("en-US")) & " - " &
                 TimeZoneInfo.ConvertTimeFromUtc(dteStart.AddMinutes(90), oEastern).ToString("h:mm tt", New Globalization.CultureInfo("en-US"))
-            Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(Assert.Single(JobHarness.MailFiles(sTo)))
-            Assert.Equal(sSubject, oMail.Subject)
+            Dim colMail = JobHarness.MailFiles(sTo).Select(Function(f) MimeKit.MimeMessage.Load(f)).ToList()
+            Dim oMail As MimeKit.MimeMessage = Assert.Single(colMail, Function(m) m.Subject = sSubject)
             Assert.Equal("bob@example.com", oMail.From.Mailboxes.Single().Address)
             Assert.Contains("Design review starts soon", oMail.HtmlBody)
 
-            Dim oLog As SqlServerStandIn.Request = Assert.Single(h.Calls("sptReminderCacheLogInsert"))
+            Dim fDay = Function(dte As Date) TimeZoneInfo.ConvertTimeFromUtc(dte, oEastern).ToString("D", New Globalization.CultureInfo("en-US"))
+            Dim colSubjects = {sSubject, "Activity Reminder: Call supplier All Day Activity: " & fDay(#3/10/2026 5:00 AM#),
+                "Activity Reminder: Call supplier All Day Activity: " & fDay(#3/11/2026 12:00 PM#) & " to " & fDay(#3/13/2026 12:00 PM#)}
+            Assert.Equal(colSubjects, h.Calls("sptReminderCacheLogInsert").Select(Function(r) CStr(r.Param("@EmailSubject"))))
+            Dim oLog As SqlServerStandIn.Request = h.Calls("sptReminderCacheLogInsert")(0)
             Assert.Equal(41, CInt(oLog.Param("@CalendarKey")))
             Assert.Equal(5, CInt(oLog.Param("@UserKey")))
             Assert.Equal(dteSend, CDate(oLog.Param("@SendTime")))

@@ -65,4 +65,83 @@ Public Class SendNotificationsTests
             Assert.Equal(sTo, oSent.Param("@EmailToAddress"))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Task reminders of company 7 for kim (a task with two assignees, then "Write copy" with none) and lee (one task
+    ''' with none): each task shows its own assignees or the not-assigned text, and lee's reminder still goes out.
+    ''' </summary>
+    <Fact>
+    Public Sub TaskReminderShowsEachTasksOwnAssignees()
+        Dim sKim As String = "kim-" & Guid.NewGuid.ToString("N") & "@example.com"
+        Dim sLee As String = "lee-" & Guid.NewGuid.ToString("N") & "@example.com"
+        Dim sSql As String = <script>
+                <reply sql="and tPreference.TaskReminder &lt;=" times="1">
+                    <result>
+                        <col name="CompanyKey" type="int"/><col name="CompanyName" type="nvarchar(50)"/><col name="TimeZoneIndex" type="int"/>
+                        <col name="TaskReminder" type="datetime"/>
+                        <row CompanyKey="7" CompanyName="Acme" TimeZoneIndex="35" TaskReminder="2026-01-06 13:00:00"/>
+                    </result>
+                </reply>
+                <reply proc="sptUserPreferenceDailyEmailList">
+                    <result>
+                        <col name="UserKey" type="int"/><col name="CompanyKey" type="int"/><col name="UserName" type="nvarchar(50)"/>
+                        <col name="ClientVendorLogin" type="int"/><col name="Email" type="nvarchar(100)"/><col name="NotificationID" type="nvarchar(50)"/>
+                        <col name="Value" type="int"/><col name="Value2" type="int"/><col name="Value3" type="nvarchar(10)"/>
+                        <row UserKey="5" CompanyKey="7" UserName="kim" ClientVendorLogin="0" Email=<%= sKim %> NotificationID="TASKREMINDER"/>
+                        <row UserKey="6" CompanyKey="7" UserName="lee" ClientVendorLogin="0" Email=<%= sLee %> NotificationID="TASKREMINDER"/>
+                    </result>
+                </reply>
+                <reply proc="sptUserPreferenceTASKREMINDER">
+                    <when name="@UserKey" value="5"/>
+                    <result>
+                        <col name="DueDate" type="datetime"/><col name="ProjectKey" type="int"/><col name="FullProjectName" type="nvarchar(50)"/><col name="TaskKey" type="int"/>
+                        <col name="FullTaskName" type="nvarchar(50)"/><col name="Description" type="nvarchar(50)"/><col name="PercComp" type="int"/>
+                        <row DueDate="2026-01-07 00:00:00" ProjectKey="2" FullProjectName="Launch" TaskKey="21" FullTaskName="Plan" PercComp="10"/>
+                        <row DueDate="2026-01-08 00:00:00" ProjectKey="2" FullProjectName="Launch" TaskKey="22" FullTaskName="Write copy" PercComp="0"/>
+                    </result>
+                    <result>
+                        <col name="TaskKey" type="int"/><col name="UserKey" type="int"/><col name="FirstName" type="nvarchar(50)"/><col name="LastName" type="nvarchar(50)"/>
+                        <row TaskKey="21" UserKey="11" FirstName="Tara" LastName="Smith"/><row TaskKey="21" UserKey="12" FirstName="Ben" LastName="Ode"/>
+                    </result>
+                    <result><col name="TaskKey" type="int"/><col name="Subject" type="nvarchar(50)"/></result>
+                </reply>
+                <reply proc="sptUserPreferenceTASKREMINDER">
+                    <result>
+                        <col name="DueDate" type="datetime"/><col name="ProjectKey" type="int"/><col name="FullProjectName" type="nvarchar(50)"/><col name="TaskKey" type="int"/>
+                        <col name="FullTaskName" type="nvarchar(50)"/><col name="Description" type="nvarchar(50)"/><col name="PercComp" type="int"/>
+                        <row DueDate="2026-01-07 00:00:00" ProjectKey="3" FullProjectName="Print" TaskKey="31" FullTaskName="Order paper" PercComp="0"/>
+                    </result>
+                    <result><col name="TaskKey" type="int"/><col name="UserKey" type="int"/></result>
+                    <result><col name="TaskKey" type="int"/><col name="Subject" type="nvarchar(50)"/></result>
+                </reply>
+                <reply proc="sptUserGet">
+                    <result><col name="LanguageID" type="nvarchar(5)"/><row LanguageID="EN"/></result>
+                </reply>
+                <reply proc="sptPreferenceGet">
+                    <result>
+                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/><col name="EmailFooter" type="nvarchar(50)"/>
+                        <col name="TaskReminderSendOnWeekEnd" type="int"/>
+                        <row SMTPServer="" SSOURLPrefix="" EmailFooter=""/>
+                    </result>
+                </reply>
+                <reply proc="sptEmailDataInsert" return="57"/>
+                <reply proc="sptUrlInsert" return="903"/>
+            </script>.ToString()
+        Dim sHttp As String = <script>
+                                  <reply method="GET" path="/platinum/launch.aspx"><body>&lt;p&gt;Your tasks&lt;/p&gt;</body></reply>
+                              </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp)
+            h.Run(Support.Process.enService.SendNotifications)
+
+            Dim colData = h.Calls("sptEmailDataInsert").Select(Function(r) CStr(r.Param("@EmailData"))).ToList()
+            Assert.Equal(2, colData.Count)
+            Dim iWrite As Integer = colData(0).IndexOf("Write copy")
+            Assert.Contains("Tara Smith, Ben Ode", colData(0).Substring(0, iWrite))
+            Assert.Contains("kim is not assigned to this task.", colData(0).Substring(iWrite))
+            Assert.DoesNotContain("Tara", colData(0).Substring(iWrite))
+            Assert.Contains("lee is not assigned to this task.", colData(1))
+            Assert.Single(JobHarness.MailFiles(sKim))
+            Assert.Single(JobHarness.MailFiles(sLee))
+        End Using
+    End Sub
 End Class
