@@ -1807,7 +1807,7 @@ Public Class Process
         ' restarts.
         If objSettings.ProcID.Length > 0 Then
             Dim sPostURL As String = u.EndsWith(objSettings.WebPublicSiteAddress, "/") & "sitetest.aspx?test=1&Site=" & objSettings.SiteName
-            If Left(sPostURL, 7).ToLower <> "http://" Then sPostURL = "http://" & sPostURL
+            If Left(sPostURL, 7).ToLower <> "http://" And Left(sPostURL, 8).ToLower <> "https://" Then sPostURL = "http://" & sPostURL
             Dim s As String
             Dim oSMTP As SMTP
             Try
@@ -2174,7 +2174,7 @@ Public Class Process
                         .SetHtmlBody("<HTML><BODY>" & ms & "</BODY></HTML>")
                         If u.OverrideNull(objSettings.NotifyEmail, "").Contains("|") Then
                             For Each sMail As String In objSettings.NotifyEmail.Split(";")
-                                .AddTo(sMail.Split("|")(0), sMail.Split("|")(1))
+                                .AddTo(sMail.Split("|")(1), sMail.Split("|")(0))
                             Next
                         Else
                             ' A plain NotifyEmail is used as both the address and the display

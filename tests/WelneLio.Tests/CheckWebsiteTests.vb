@@ -40,4 +40,23 @@ Public Class CheckWebsiteTests
             Assert.Contains("CheckWebSite is attempting to restart the server: http://localhost:8088/", File.ReadAllText(sLog).Substring(CInt(lLogStart)))
         End Using
     End Sub
+
+    ''' <summary>An https address is asked as it is; "address|name" recipients each get the alert.</summary>
+    <Fact>
+    Public Sub HttpsSiteIsAskedAndAlertReachesNamedRecipients()
+        Dim sHttp As String = <script><reply method="GET" path="/sitetest.aspx"><body>Down</body></reply></script>.ToString()
+        Using h As New JobHarness("<script/>", sHttp, bHttps:=True)
+            Dim sTo1 As String = "ops1-" & Guid.NewGuid.ToString("N") & "@example.com"
+            Dim sTo2 As String = "ops2-" & Guid.NewGuid.ToString("N") & "@example.com"
+            h.Settings.WebPublicSiteAddress = "https://localhost/"
+            h.Settings.NotifyEmail = sTo1 & "|Ops One;" & sTo2 & "|Ops Two"
+            h.Settings.ProcID = "welnelio-no-such-worker"
+
+            h.Run(Support.Process.enService.CheckWebsite)
+            Assert.StartsWith("https://localhost/sitetest.aspx", Assert.Single(h.Http.Log).Url)
+            For Each sTo As String In {sTo1, sTo2}
+                Assert.Contains(MailsTo(sTo), Function(m) m.Contains("Site 1 - Issue with task manager"))
+            Next
+        End Using
+    End Sub
 End Class
