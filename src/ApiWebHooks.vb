@@ -56,6 +56,7 @@ Public Class ApiWebHooks
         Dim action As String
 
         For Each row As DataRow In dt.Rows
+            u.ErrorClearAll()
             action = u.OverrideBlank(row("Action")).ToUpper()
 
             If action = "U" OrElse action = "I" Then
@@ -359,8 +360,8 @@ Public Class ApiWebHooks
             LogMessage("---------RESULT FOR URL --- " & dr("Url"))
             LogMessage(res)
 
-            ' A failed post shows up as errors recorded on the shared Utilities instance. They are
-            ' cleared here so that one row's failure does not mark later rows as failed.
+            ' A failed post shows up as errors recorded on the shared Utilities instance. process
+            ' clears them before each row so that one row's failure does not mark later rows as failed.
             If u.ErrorCount > 0 Then
                 LogMessage("Error Count greater than 0")
                 LogMessage(u.ErrorGetHTML(True))

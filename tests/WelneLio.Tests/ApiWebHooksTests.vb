@@ -70,4 +70,27 @@ Public Class ApiWebHooksTests
             Assert.Equal(6, CInt(oAttempt.Param("@EntityKey")))
         End Using
     End Sub
+
+    ''' <summary>Each row is judged by its own reply: errors of a refused delete or of a failed fetch do not fail the next row.</summary>
+    <Fact>
+    Public Sub DeliveredRowAfterAFailedCallIsArchived()
+        Dim sSql As String = "<script><reply proc='sptApiQueueGetList'><result>" & QUEUE_COLUMNS &
+            "<row Action='D' Attempts='0' Entity='tProject' EntityKey='77' Url='http://localhost:8088/hooks/refuse' CompanyKey='7' ApiHookKey='31'/>" &
+            "<row Action='U' Attempts='0' Entity='tTodo' EntityKey='602' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='32'/>" &
+            "<row Action='U' Attempts='0' Entity='tDiary' EntityKey='603' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='33'/>" &
+            "<row Action='U' Attempts='0' Entity='tTodo' EntityKey='604' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='34'/>" &
+            "</result></reply></script>"
+        ' the todos answer; the conversation fetch gets no script entry (404)
+        Dim sHttp As String = <script>
+                                  <reply method="GET" path="/api/beta1/todos"><body>{"data":{}}</body></reply>
+                                  <reply method="POST" path="/hooks/refuse" status="500"><body>no</body></reply>
+                                  <reply method="POST" path="/hooks/ok"><body>ok</body></reply>
+                              </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp)
+            h.Run(Support.Process.enService.ApiWebHooks)
+
+            Assert.Equal({77, 602, 603, 604}, h.Calls("sptApiQueueArchive").Select(Function(r) CInt(r.Param("@EntityKey"))))
+            Assert.Empty(h.Calls("sptApiQueueUpdateAttempts"))
+        End Using
+    End Sub
 End Class
