@@ -299,7 +299,7 @@ Public Class ArcManager
                                 d.AddParameter("@ClassKey", SqlDbType.Int, 16, u.DBValue(drPref("DefaultClassKey"), 0))   'SELECT DefaultClassKey FROM tPreference WHERE CompanyKey = @CompanyKey
                                 d.AddParameter("@PrepayAccountKey", SqlDbType.Int, 16, DBNull.Value)
                                 d.AddParameter("@DepositID", SqlDbType.VarChar, 50, u.DBDateValue(dtDateReceived.ToShortDateString))
-                                d.AddParameter("@CheckMethodKey", SqlDbType.Int, 16, u.OverrideBlank(drCheckMLookUp("CheckMethodKey"), DEFAULT_CHECKMETHODKEY, ""))     'SELECT CheckMethodKey FROM tCheckMethod WHERE CompanyKey = @CompanyKey AND UPPER(CheckMethod) = UPPER(PaymentType)
+                                d.AddParameter("@CheckMethodKey", SqlDbType.Int, 16, u.OverrideBlank(drCheckMLookUp?("CheckMethodKey"), DEFAULT_CHECKMETHODKEY, ""))     'SELECT CheckMethodKey FROM tCheckMethod WHERE CompanyKey = @CompanyKey AND UPPER(CheckMethod) = UPPER(PaymentType)
                                 d.AddParameter("@GLCompanyKey", SqlDbType.Int, 16, DBNull.Value)
                                 d.AddParameter("@ClientKey", SqlDbType.Int, 16, u.DBValue(drCustomer("CompanyKey")))
                                 d.ExecNonQuery("sptCheckUpdate")

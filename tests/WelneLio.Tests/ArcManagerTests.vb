@@ -14,10 +14,13 @@ Public Class ArcManagerTests
         File.WriteAllText(sRemote, "header;20261201" & vbCrLf &
                                    "01;Lockbox deposit;1010;12012026;150.00;WIRE;USD;REF-77" & vbCrLf &
                                    "02;ACME-1;x;INV-1001;150.00" & vbCrLf &
-                                   "03;1" & vbCrLf)
+                                   "03;1" & vbCrLf &
+                                   "01;Transfer;1010;12022026;80.00;ZELLE;USD;REF-78" & vbCrLf &
+                                   "02;ACME-2;x;INV-1001;80.00" & vbCrLf)
         Dim oScript = <script>
                           <reply sql="SELECT CompanyKey FROM tCompany"><result><col name="CompanyKey" type="int"/><row CompanyKey="900"/></result></reply>
                           <reply sql="SELECT DefaultClassKey FROM tPreference"><result><col name="DefaultClassKey" type="int"/><row DefaultClassKey="3"/></result></reply>
+                          <reply sql="UPPER(CheckMethod) = 'ZELLE'"><result><col name="CheckMethodKey" type="int"/></result></reply>
                           <reply sql="SELECT CheckMethodKey FROM tCheckMethod"><result><col name="CheckMethodKey" type="int"/><row CheckMethodKey="12"/></result></reply>
                           <reply sql="SELECT GLAccountKey FROM tGLAccount"><result><col name="GLAccountKey" type="int"/><row GLAccountKey="45"/></result></reply>
                           <reply proc="sptCheckUpdate" return="55"/>
@@ -40,15 +43,17 @@ Public Class ArcManagerTests
 
                 Assert.False(File.Exists(sRemote))
                 Assert.True(File.Exists(sArchive))
-                Assert.Contains("UPPER('ACME')", h.Calls("SELECT CompanyKey FROM tCompany").Single().Text)
-                Dim oCheck = h.Calls("sptCheckUpdate").Single()
+                Assert.Contains("UPPER('ACME')", h.Calls("SELECT CompanyKey FROM tCompany")(0).Text)
+                Dim oCheck = h.Calls("sptCheckUpdate")(0)
                 Assert.Equal(900, oCheck.Param("@ClientKey"))
                 Assert.Equal(150D, oCheck.Param("@CheckAmount"))
                 Assert.Equal(New Date(2026, 12, 1), oCheck.Param("@CheckDate"))
                 Assert.Equal("REF-77", oCheck.Param("@ReferenceNumber"))
                 Assert.Equal(45, oCheck.Param("@CashAccountKey"))
                 Assert.Equal(12, oCheck.Param("@CheckMethodKey"))
-                Dim oApply = h.Calls("sptCheckApplUpdate").Single()
+                ' a payment type with no check method is booked with the default one
+                Assert.Equal(217, h.Calls("sptCheckUpdate")(1).Param("@CheckMethodKey"))
+                Dim oApply = h.Calls("sptCheckApplUpdate")(0)
                 Assert.Equal(55, oApply.Param("@CheckKey"))
                 Assert.Equal(700, oApply.Param("@InvoiceKey"))
                 Assert.Equal(46, oApply.Param("@SalesAccountKey"))
