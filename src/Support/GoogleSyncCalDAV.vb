@@ -335,7 +335,7 @@ Public Class GoogleSyncCalDAV
           result &= generateChildNode("attendeeStatus", "2", True)
         Case "TENTATIVE"
           result &= generateChildNode("attendeeStatus", "1", True)
-        Case "CANCELED"
+        Case "CANCELLED"
           result &= generateChildNode("attendeeStatus", "3", True)
         Case Else
           result &= generateChildNode("attendeeStatus", "1", True)
@@ -358,7 +358,6 @@ Public Class GoogleSyncCalDAV
                 retval += CDate(DateTime.ParseExact(splitVariableExceptions(iexpDateCount).ToString(), "yyyyMMddTHHmmss", provider)) & "|"
               End If
             end if
-            iexpDateCount += 1
           End If
         Next
         If Right(retval, 1) = "|" Then retval = retval.Substring(0, retval.Length - 1)
@@ -519,8 +518,8 @@ Public Class GoogleSyncCalDAV
                     .Alarms.Add(alarm)
                   Else
                     For i As Integer = 0 To .Alarms.Count - 1
-                      If .Alarms(0).Action = Actions.aEmail Then
-                        .Alarms(0).Trigger = "-P0DT0H" & eventElement.SelectSingleNode("reminder").InnerText & "M0S"
+                      If .Alarms(i).Action = Actions.aEmail Then
+                        .Alarms(i).Trigger = "-P0DT0H" & eventElement.SelectSingleNode("reminder").InnerText & "M0S"
                         Exit For
                       End If
                     Next
@@ -537,7 +536,7 @@ Public Class GoogleSyncCalDAV
                 If CDbl(eventElement.SelectSingleNode("allDayEvent").InnerText) = 1 Then
                   .Recurrence.RecurrenceId = DORLEMEXStartDate.ToString("yyyyMMdd")
                 Else
-                  .Recurrence.RecurrenceId = DORLEMEXStartDate.ToString("yyyyMMdd") & "T" & DORLEMEXStartDateTime.ToString("Hmmss") & "Z"
+                  .Recurrence.RecurrenceId = DORLEMEXStartDate.ToString("yyyyMMdd") & "T" & DORLEMEXStartDateTime.ToString("HHmmss") & "Z"
                 End If
 
                 .Config("BuildEvent")
@@ -639,7 +638,7 @@ Public Class GoogleSyncCalDAV
                       ' A timed series ends on the day after recurrenceRangeEnd, at the series
                       ' start time. With a 14:30 start that is "T143000Z", so the last occurrence
                       ' on the range-end day stays inside UNTIL.
-                      sUntil = "UNTIL=" & CDate(eventElement.SelectSingleNode("recurrenceRangeEnd").InnerText).AddDays(1).ToString("yyyyMMdd") & "T" & CDate(eventElement.SelectSingleNode("startDateTime").InnerText).ToString("Hmmss") & "Z;"
+                      sUntil = "UNTIL=" & CDate(eventElement.SelectSingleNode("recurrenceRangeEnd").InnerText).AddDays(1).ToString("yyyyMMdd") & "T" & CDate(eventElement.SelectSingleNode("startDateTime").InnerText).ToString("HHmmss") & "Z;"
                     End If
                 End Select
 
@@ -827,9 +826,9 @@ Public Class GoogleSyncCalDAV
     End With
   End Sub
 	''' <summary>
-	''' Only triggers starting with "-" are parsed; all others return "0". Minutes are read only
-	''' when an H is present. "-P0DT0H15M0S", the form addEvents writes, gives 0*1440 + 0*60 + 15 =
-	''' 15.
+	''' Only triggers starting with "-" are parsed; all others return "0". Minutes are read after
+	''' the H, or after the T when there is no H. "-P0DT0H15M0S", the form addEvents writes, gives
+	''' 0*1440 + 0*60 + 15 = 15, and "-PT15M" gives 15 as well.
 	''' </summary>
 	Private Function calculateTriggerTime(aTriggerTime As String) As String
     Dim TheReturn As String = "0"
@@ -840,7 +839,7 @@ Public Class GoogleSyncCalDAV
       Dim TotalTriggerMinutes As Int32 = 0
       If InStr(aTriggerTime, "P", CompareMethod.Text) > 0 And InStr(aTriggerTime, "D", CompareMethod.Text) > 0 Then TriggerDays = aTriggerTime.Substring(InStr(aTriggerTime, "P"), InStr(aTriggerTime, "D") - InStr(aTriggerTime, "P") - 1)
       If InStr(aTriggerTime, "T", CompareMethod.Text) > 0 And InStr(aTriggerTime, "H", CompareMethod.Text) > 0 Then TriggerHours = aTriggerTime.Substring(InStr(aTriggerTime, "T"), InStr(aTriggerTime, "H") - InStr(aTriggerTime, "T") - 1)
-      If InStr(aTriggerTime, "H", CompareMethod.Text) > 0 And InStr(aTriggerTime, "M", CompareMethod.Text) > 0 Then TriggerMinutes = aTriggerTime.Substring(InStr(aTriggerTime, "H"), InStr(aTriggerTime, "M") - InStr(aTriggerTime, "H") - 1)
+      If InStr(aTriggerTime, "T", CompareMethod.Text) > 0 And InStr(aTriggerTime, "M", CompareMethod.Text) > 0 Then TriggerMinutes = aTriggerTime.Substring(Math.Max(InStr(aTriggerTime, "T"), InStr(aTriggerTime, "H")), InStr(aTriggerTime, "M") - Math.Max(InStr(aTriggerTime, "T"), InStr(aTriggerTime, "H")) - 1)
       TotalTriggerMinutes = (CInt(TriggerDays) * 1440) + (CInt(TriggerHours) * 60)	+ CInt(TriggerMinutes)
       TheReturn = TotalTriggerMinutes
     End If

@@ -430,7 +430,7 @@ Public Class GoogleSyncEngine
 
                                                 ElseIf mlLoginAttempts = 30 Then
                                                     'send email to user via smtp server
-                                                    If DateDiff(DateInterval.Day, CDate(u.XMLGetAttrValue(folder.SelectSingleNode("."), "lastEmailSent")), Now) > 0 Then
+                                                    If DateDiff(DateInterval.Day, u.OverrideBlank(u.XMLGetAttrValue(folder.SelectSingleNode("."), "lastEmailSent"), Date.MinValue), Now) > 0 Then
 
                                                         If u.XMLGetAttrValue(user, "email").Length > 0 Then
                                                             'we only want to send one email out

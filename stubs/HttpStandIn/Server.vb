@@ -205,7 +205,6 @@ Public Class Server
                 r.Body = Encoding.UTF8.GetString(ReadBody(s, r.Headers))
 
                 Dim e = Answer(r)
-                If e.Forward IsNot Nothing Then e = Pass(e.Forward & sTarget, r) : r.Status = e.Status
                 Dim sb As New StringBuilder
                 sb.Append("HTTP/1.1 " & e.Status & " " & CType(e.Status, HttpStatusCode).ToString() & vbCrLf)
                 For Each h In e.Headers
@@ -223,7 +222,7 @@ Public Class Server
         End Try
     End Sub
 
-    ''' <summary>Finds the reply and logs the request with it.</summary>
+    ''' <summary>Finds the reply (a forward entry's is the target's answer) and logs the request with it.</summary>
     Private Function Answer(r As LoggedRequest) As Entry
         Dim e As Entry = Nothing
         Dim sNote As String = ""
@@ -246,6 +245,7 @@ Public Class Server
                 e = New Entry With {.Status = 404, .Body = "No script entry matches this request."}
                 sNote = "UNMATCHED"
             End If
+            If e.Forward IsNot Nothing Then e = Pass(e.Forward & r.Path & If(r.Query <> "", "?" & r.Query, ""), r)
         End If
         r.Status = e.Status
         r.Matched = (sNote <> "UNMATCHED")

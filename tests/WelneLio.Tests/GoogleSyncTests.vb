@@ -115,4 +115,120 @@ Public Class GoogleSyncTests
             Send("DELETE", RADICALE & "/caldav/")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A folder at 30 login attempts with no reminder sent yet gets the reminder e-mail, and the next user syncs: a weekly
+    ''' series at 09:00 with two EXDATEs, a DISPLAY alarm of -PT15M before an EMAIL one and a cancelled moved occurrence
+    ''' reaches the site; the site deletes one occurrence, moves another with a 45-minute reminder and adds a
+    ''' Tuesday/Thursday series starting 09:30, ending by date.
+    ''' </summary>
+    <Fact>
+    Public Sub SeriesExceptionsAlarmsAndEarlyTimesGoBothWays()
+        Dim u As New Utilities
+        Dim sFolderID As String = "cal-" & Guid.NewGuid.ToString("N")
+        Dim sCalendar As String = RADICALE & "/caldav/v2/" & sFolderID & "/events/"
+        Dim sStamp As String = DateTime.UtcNow.AddHours(-1).ToString("yyyyMMdd\THHmmss\Z")
+        Dim sStamps As String = "DTSTAMP:" & sStamp & vbCrLf & "CREATED:" & sStamp & vbCrLf & "LAST-MODIFIED:" & sStamp
+        Send("MKCOL", RADICALE & "/caldav/")
+        Send("MKCOL", RADICALE & "/caldav/v2/")
+        Send("MKCOL", RADICALE & "/caldav/v2/" & sFolderID & "/")
+        Send("MKCALENDAR", sCalendar)
+        Send("PUT", sCalendar & "google-series.ics", String.Join(vbCrLf, {"BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN",
+            "BEGIN:VEVENT", "UID:google-series", sStamps, "DTSTART:20261216T090000Z", "DTEND:20261216T100000Z", "RRULE:FREQ=WEEKLY",
+            "EXDATE:20261223T090000Z,20261230T090000Z", "SUMMARY:Standup", "STATUS:CONFIRMED",
+            "BEGIN:VALARM", "ACTION:DISPLAY", "TRIGGER:-PT15M", "DESCRIPTION:Standup", "END:VALARM",
+            "BEGIN:VALARM", "ACTION:EMAIL", "TRIGGER:-PT30M", "DESCRIPTION:Standup", "SUMMARY:Standup", "END:VALARM", "END:VEVENT",
+            "BEGIN:VEVENT", "UID:google-series", sStamps, "RECURRENCE-ID:20270106T090000Z", "DTSTART:20270106T110000Z",
+            "DTEND:20270106T120000Z", "SUMMARY:Standup", "STATUS:CANCELLED", "END:VEVENT", "END:VCALENDAR", ""}))
+
+        Dim oUsers = <response>
+                         <folders applicationUserKey="6" userKey=<%= u.Encrypt("6", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
+                             systemEmail="system@example.com" dorlemexID="u6" timeZoneIndex="35" email="u6@example.com">
+                             <folder userID="u6@example.com" password="" loginAttempts="30">
+                                 <applicationCMFolderKey>9</applicationCMFolderKey><syncFolderKey>42</syncFolderKey><folderName>Home</folderName>
+                             </folder>
+                         </folders>
+                         <folders applicationUserKey="5" userKey=<%= u.Encrypt("5", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
+                             systemEmail="system@example.com" dorlemexID="u5" timeZoneIndex="35">
+                             <folder userID="u5@example.com" password="">
+                                 <applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey>
+                                 <googleAuthToken>linked</googleAuthToken><userKey>5</userKey><folderID><%= sFolderID %></folderID>
+                                 <folderName>Work</folderName><folderType>tCalendar</folderType><syncDirection>2</syncDirection><lastSync/>
+                             </folder>
+                         </folders>
+                     </response>
+        Dim oItems = <response><folder>
+                         <details><folderID><%= sFolderID %></folderID><applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey></details>
+                         <add>
+                             <event>
+                                 <parentApplicationItemKey>900</parentApplicationItemKey><applicationItemKey>91</applicationItemKey><deleted>1</deleted>
+                                 <allDayEvent>0</allDayEvent><originalStart>01/20/2027 09:00:00</originalStart><googleUID/><dataStoreItemID/>
+                             </event>
+                             <event>
+                                 <parentApplicationItemKey>900</parentApplicationItemKey><applicationItemKey>92</applicationItemKey><deleted>0</deleted>
+                                 <allDayEvent>0</allDayEvent><startDateTime>01/13/2027 13:00:00</startDateTime><endDateTime>01/13/2027 14:00:00</endDateTime>
+                                 <subject>Standup</subject><body/><location/><googleUID/><dataStoreItemID/>
+                                 <showTimeAs>3</showTimeAs><isPrivate>0</isPrivate><reminder>45</reminder>
+                             </event>
+                             <event>
+                                 <parentApplicationItemKey>0</parentApplicationItemKey><applicationItemKey>78</applicationItemKey><deleted>0</deleted>
+                                 <allDayEvent>0</allDayEvent><startDateTime>01/05/2027 09:30:00</startDateTime><endDateTime>01/05/2027 10:00:00</endDateTime>
+                                 <subject>Gym</subject><body/><location/><uid>dorlemex-series-78</uid><googleUID/><dataStoreItemID/><sequence>0</sequence>
+                                 <showTimeAs>3</showTimeAs><isPrivate>0</isPrivate><reminder>0</reminder><isRecurring>1</isRecurring>
+                                 <recurFrequency>WEEKLY</recurFrequency><recurEndType>date</recurEndType><recurrenceRangeEnd>02/25/2027</recurrenceRangeEnd>
+                                 <recurInterval>1</recurInterval><recurByMonthDay>0</recurByMonthDay><recurBySetPos>0</recurBySetPos>
+                                 <recur_SU>0</recur_SU><recur_MO>0</recur_MO><recur_TU>1</recur_TU><recur_WE>0</recur_WE><recur_TH>1</recur_TH><recur_FR>0</recur_FR><recur_SA>0</recur_SA>
+                             </event>
+                         </add>
+                     </folder></response>
+        Dim oHttp = <script>
+                        <reply method="POST" host="localhost" bodyContains="&lt;action&gt;getUsers&lt;/action&gt;"><body><%= oUsers.ToString(SaveOptions.DisableFormatting) %></body></reply>
+                        <reply method="POST" host="localhost" bodyContains="&lt;action&gt;Sync&lt;/action&gt;"><body><%= oItems.ToString(SaveOptions.DisableFormatting) %></body></reply>
+                        <reply method="POST" host="localhost"><body>&lt;response/&gt;</body></reply>
+                        <reply host="apidata.googleusercontent.com" path="/caldav/*" forward=<%= RADICALE %>/>
+                    </script>
+        Dim oSql = <script>
+                       <reply proc="sptUserPreferenceGetGoogleAuth">
+                           <result>
+                               <col name="GoogleCalendarAuthToken" type="varchar(100)"/><col name="GoogleCalendarAuthTokenExpires" type="datetime"/>
+                               <col name="GoogleCalendarRefreshToken" type="varchar(100)"/><col name="GoogleCalendarRefreshTokenExpires" type="datetime"/>
+                               <col name="ServerDate" type="datetime"/>
+                               <row GoogleCalendarAuthToken="at-1" GoogleCalendarAuthTokenExpires="2099-01-01 00:00:00" GoogleCalendarRefreshToken="rt-1"
+                                   GoogleCalendarRefreshTokenExpires="2099-01-01 00:00:00" ServerDate=<%= Now.ToString("yyyy-MM-dd HH:mm:ss") %>/>
+                           </result>
+                       </reply>
+                       <reply proc="sptCalendarGet">
+                           <result>
+                               <col name="GoogleUID" type="varchar(100)"/><col name="OriginalUID" type="varchar(100)"/><col name="EventStart" type="datetime"/>
+                               <row GoogleUID="google-series" OriginalUID="google-series" EventStart="2026-12-16 09:00:00"/>
+                           </result>
+                       </reply>
+                       <reply proc="sptSyncFolderIsProcessing" return="1"/>
+                   </script>
+        Try
+            Using h As New JobHarness(oSql.ToString, oHttp.ToString, bHttps:=True)
+                h.Run(Support.Process.enService.GoogleSync)
+
+                Dim oLog = h.Http.Log
+                ' The reminder e-mail went to the site, and both folders' processing flags were set and cleared.
+                Assert.Contains("<loginAttempts>30</loginAttempts>", oLog.Single(Function(r) r.Body.Contains("<action>email</action>")).Body)
+                Assert.Equal({"42:1", "42:0", "3:1", "3:0"}, h.Calls("sptSyncFolderIsProcessing").Select(Function(r) r.Param("@SyncFolderKey") & ":" & r.Param("@IsProcessing")).ToArray())
+                ' Both EXDATEs, the first alarm's 15 minutes and the cancelled occurrence reached the site.
+                Dim sSync As String = oLog.Single(Function(r) r.Body.Contains("<action>Sync</action>")).Body
+                Assert.Contains("<deletedExceptions><![CDATA[" & CStr(#12/23/2026 9:00:00 AM#) & "|" & CStr(#12/30/2026 9:00:00 AM#) & "]]>", sSync)
+                Assert.Contains("<reminderOffset><![CDATA[15]]></reminderOffset>", sSync)
+                Assert.Contains("<attendeeStatus><![CDATA[3]]></attendeeStatus>", sSync)
+                ' The series keeps its earlier moved occurrence, and the one moved now carries the site's reminder on its EMAIL alarm.
+                Dim sSeries As String = Send("GET", sCalendar & "google-series.ics")
+                Assert.Contains("20270120T090000Z", sSeries)
+                Assert.Contains("RECURRENCE-ID:20270106T090000Z", sSeries)
+                Dim sMoved As String = sSeries.Split({"BEGIN:VEVENT"}, StringSplitOptions.None).Single(Function(s) s.Contains("RECURRENCE-ID:20270113T090000Z"))
+                Assert.Contains("TRIGGER:-PT45M", sMoved)
+                ' The Tuesday/Thursday series is on the calendar, ending at its 09:30 start time.
+                Assert.Contains("UNTIL=20270226T093000Z", Send("GET", sCalendar & "dorlemex-series-78.ics"))
+            End Using
+        Finally
+            Send("DELETE", RADICALE & "/caldav/")
+        End Try
+    End Sub
 End Class

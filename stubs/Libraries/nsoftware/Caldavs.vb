@@ -96,6 +96,8 @@ Namespace nsoftware.IPWorksSSL
 
         ' Calendar being composed through Config("StartCalendar"|"BuildEvent"|"EndCalendar").
         Private msbCalendar As StringBuilder
+        ' The VEVENTs GetCalendarEvent read besides the master (the series' moved occurrences); a put gives them back.
+        Private moOtherEvents As New List(Of List(Of String()))
 
         ''' <summary>
         ''' "StartCalendar" begins a calendar, "BuildEvent" adds a VEVENT made from the current
@@ -108,7 +110,7 @@ Namespace nsoftware.IPWorksSSL
                 Case "buildevent"
                     msbCalendar.Append(BuildEvent())
                 Case "endcalendar"
-                    msbCalendar.Append("END:VCALENDAR" & vbCrLf)
+                    msbCalendar.Append(OtherEvents() & "END:VCALENDAR" & vbCrLf)
             End Select
             Return ""
         End Function
@@ -141,23 +143,27 @@ Namespace nsoftware.IPWorksSSL
             Next
         End Sub
 
-        ''' <summary>GETs one resource and loads its master VEVENT (the first without RECURRENCE-ID).</summary>
+        ''' <summary>GETs one resource and loads its master VEVENT (the first without RECURRENCE-ID); the others are kept.</summary>
         Public Sub GetCalendarEvent(resourceURI As String)
             Dim events As List(Of List(Of String())) = ReadEvents(Send("GET", resourceURI, Nothing, Nothing, Nothing))
             Dim master As List(Of String()) = events.FirstOrDefault(Function(ev) Not ev.Any(Function(p) p(0) = "RECURRENCE-ID"))
             If master Is Nothing Then master = events.FirstOrDefault()
             If master Is Nothing Then Throw New IPWorksSSLException("No VEVENT in " & resourceURI)
             LoadEvent(master)
+            moOtherEvents = events.Where(Function(ev) ev IsNot master).ToList()
         End Sub
 
-        ''' <summary>PUTs the composed calendar, or else a calendar of one VEVENT made from the properties.</summary>
+        ''' <summary>
+        ''' PUTs the composed calendar, or else a calendar of one VEVENT made from the properties; either way with the
+        ''' other VEVENTs GetCalendarEvent read.
+        ''' </summary>
         Public Sub PutCalendarEvent(resourceURI As String)
             Dim ics As String
             If msbCalendar IsNot Nothing Then
                 ics = msbCalendar.ToString()
                 msbCalendar = Nothing
             Else
-                ics = "BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//WelneLio//Caldavs stand-in//EN" & vbCrLf & BuildEvent() & "END:VCALENDAR" & vbCrLf
+                ics = "BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//WelneLio//Caldavs stand-in//EN" & vbCrLf & BuildEvent() & OtherEvents() & "END:VCALENDAR" & vbCrLf
             End If
             Send("PUT", resourceURI, ics, "text/calendar; charset=utf-8", Nothing)
         End Sub
@@ -259,6 +265,19 @@ Namespace nsoftware.IPWorksSSL
                 End Select
             Next
         End Sub
+
+        ''' <summary>The other VEVENTs GetCalendarEvent read, less one the occurrence built now replaces (same RECURRENCE-ID).</summary>
+        Private Function OtherEvents() As String
+            Dim sb As New StringBuilder
+            For Each ev In moOtherEvents.Where(Function(o) Not o.Any(Function(p) p(0) = "RECURRENCE-ID" AndAlso p(2) = Recurrence.RecurrenceId))
+                sb.Append("BEGIN:VEVENT" & vbCrLf)
+                For Each p In ev
+                    sb.Append(p(0) & If(p(1).Length > 0, ";" & p(1), "") & ":" & p(2) & vbCrLf)
+                Next
+                sb.Append("END:VEVENT" & vbCrLf)
+            Next
+            Return sb.ToString()
+        End Function
 
         ''' <summary>A VEVENT from the properties. Date-only values (8 characters) get VALUE=DATE.</summary>
         Private Function BuildEvent() As String
