@@ -378,6 +378,7 @@ Public Class DiaryEmails
                 LogMessage("     UsingWebDav: " & bUsingWebDav.ToString, bForceWrite)
                 LogMessage("     WebDavServerKey: " & lWebDavServerKey.ToString, bForceWrite)
 
+                lEmailCount = 0
                 Try
                     If mailClient.CanConnect = False Then
                         LogDiaryLastMailCheck(companyKey, lEmailCount, "Unable to connect to mail server.", True)
@@ -637,12 +638,12 @@ Public Class DiaryEmails
 
                                                     sSubject = sSubjectNumberText
 
+                                                    sActivityType = u.OverrideNull(dr("ActivityEntity"), "")
 
                                                     If (sActivityType = ACTIVITY_ENTITY_TO_DO And (u.OverrideNull(dr("ActivityID"), "") <> "")) Then
                                                         sSubject = u.OverrideNull(dr("ActivityID"), "") & " - " & sSubject
                                                     End If
 
-                                                    sActivityType = u.OverrideNull(dr("ActivityEntity"), "")
                                                 End If
 
                                                 Dim bDiary As Boolean = False
@@ -1386,6 +1387,7 @@ Public Class DiaryEmails
 
                                     webClient.Headers.Add("DORLEMEXAuthentication", u.Encrypt("-1|" & lCompanyKey.ToString & "|" & Now.ToUniversalTime.Ticks.ToString, True, False))
                                     webClient.UploadFile(u.EndsWith(webDavServerURL, "/") & "attachments/" & uploadFolder, tempDir & "/" & uploadFolder & "/" & sFileName)
+                                    fileSize = FileLen(tempDir & "/" & uploadFolder & "/" & sFileName)
                                     Try
                                         If u.FileExists(tempDir & "/" & uploadFolder & "/" & sFileName) Then
                                             System.IO.File.Delete(tempDir & "/" & uploadFolder & "/" & sFileName)
@@ -1456,6 +1458,7 @@ Public Class DiaryEmails
                                                             End If
                                                         End If
 
+                                                        fileSize = FileLen(u.EndsWith(attDir3, "\") & fName)
                                                         Dim boxAccessCode As String = getBoxAccessCode(lCompanyKey, webDavServerKey)
                                                         If Not wud Is Nothing Then
                                                             wud = Nothing

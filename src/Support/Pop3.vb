@@ -356,12 +356,12 @@ Public Class Pop3Imap
 
     Public Overrides Sub ReadMail()
 
-        ' A port of 0 or less falls back to 995.
+        ' A port of 0 or less falls back to 993, the IMAP over SSL port.
         If mlPopPort > 0 Then
 
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = 993
         End If
 
         oImap.Ssl = mbPopUseSSL
@@ -396,7 +396,7 @@ Public Class Pop3Imap
         If mlPopPort > 0 Then
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = 993
         End If
 
         oImap.Ssl = mbPopUseSSL
@@ -459,7 +459,7 @@ Public Class Pop3Imap
 
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = 993
         End If
 
         oImap.Ssl = mbPopUseSSL
@@ -482,7 +482,7 @@ Public Class Pop3Imap
 
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = 993
         End If
 
         oImap.Ssl = mbPopUseSSL
@@ -540,7 +540,7 @@ Public Class Pop3Imap
 
             oImap.Port = mlPopPort
         Else
-            oImap.Port = 995
+            oImap.Port = 993
         End If
 
         oImap.Ssl = mbPopUseSSL

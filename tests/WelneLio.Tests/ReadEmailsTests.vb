@@ -72,16 +72,84 @@ Public Class ReadEmailsTests
         End Try
     End Sub
 
-    ''' <summary>Puts a mail with a text body and the attachment plan.txt in mailuser's Maildir; returns its subject.</summary>
-    Private Shared Function PutMail() As String
+    ''' <summary>
+    ''' Issue 24, one pass of two companies. Company 1 reads over IMAP a reply to To-Do TD-77 with two attachments: the
+    ''' reply goes out with the To-Do's number before its subject, and each attachment is recorded with its size, the
+    ''' first stored on a Mac server (WebDAV Type 3), the second on Box (Type 1). Company 2 reads over IMAP with PopPort
+    ''' 0: the IMAP port 993 is tried (a listener here takes and drops the call), and the failed check is logged with
+    ''' company 2's own count 0, not company 1's.
+    ''' </summary>
+    <Fact>
+    Public Sub ToDoReplyAttachmentSizesAndDefaultImapPort()
+        Dim sTo As String = "crew-" & Guid.NewGuid.ToString("N") & "@example.com"
+        PutMail("Railing is fixed." & vbCrLf & "## All text above this line will be posted as a comment on this To-Do [77] ##", "Railing fixed on 3rd floor")
+        Dim oScript = Script(1, 10143, 5)
+        oScript.Element("reply").Element("result").Add(<row CompanyKey="2" PopServer="127.0.0.1" PopUserID="mailuser" PopPassword="mailpass" PopPort="0" PopUseSSL="0" EmailProtocol="1"/>)
+        ' sptWebDavServerGet: the company's own look-up and the first attachment get the Mac server, the second Box.
+        Dim oCols = <cols><col name="URL" type="varchar(100)"/><col name="Type" type="int"/><col name="AuthToken" type="varchar(50)"/><col name="RootPath" type="varchar(50)"/></cols>
+        oScript.AddFirst(<reply proc="sptWebDavServerGet" times="2"><result><%= oCols.Elements %><row URL="http://127.0.0.1:8088/mac" Type="3"/></result></reply>,
+                         <reply proc="sptWebDavServerGet"><result><%= oCols.Elements %><row Type="1" RootPath="Jobs"/></result></reply>,
+                         <reply proc="sptActivityGet">
+                             <result><col name="ActivityEntity" type="varchar(20)"/><col name="ProjectKey" type="int"/><row ActivityEntity="ToDo" ProjectKey="200"/></result>
+                         </reply>,
+                         <reply proc="sptActivityReply" return="90"/>,
+                         <reply proc="sptActivityGetDetail">
+                             <result>
+                                 <col name="ProjectNumber" type="varchar(20)"/><col name="ProjectName" type="varchar(50)"/><col name="Subject" type="varchar(50)"/>
+                                 <col name="ActivityID" type="varchar(20)"/><col name="ActivityEntity" type="varchar(20)"/>
+                                 <row ProjectNumber="P-200" ProjectName="Harbor Annex" Subject="Fix the railing" ActivityID="TD-77" ActivityEntity="ToDo"/>
+                             </result>
+                             <result>
+                                 <col name="Email" type="varchar(100)"/><col name="UserName" type="varchar(50)"/>
+                                 <col name="ClientVendorLogin" type="int"/><col name="TimeZoneIndex" type="int"/>
+                                 <row Email=<%= sTo %> UserName="Kim" ClientVendorLogin="0" TimeZoneIndex="35"/>
+                             </result>
+                         </reply>,
+                         <reply proc="sptEmailDataInsert" return="56"/>,
+                         <reply proc="sptUrlInsert" return="902"/>)
+        Dim sHttp As String = <script>
+                                  <reply method="POST" path="/mac/attachments/*"/>
+                                  <reply path="/services/webdav.aspx" query="m=newBoxAttachmentFolder"><body>FolderID:55</body></reply>
+                                  <reply path="/services/webdav.aspx" query="m=getBoxAccessCode"><body>AccessCode:tok</body></reply>
+                                  <reply path="/services/webdav.aspx" query="m=getBoxFileID"><body>FileID:9</body></reply>
+                                  <reply path="/services/webdav.aspx" query="m=getBoxDownloadLink"><body>DownloadLink:https://upload.box.com/9</body></reply>
+                                  <reply method="POST" host="upload.box.com" path="/api/2.0/files/content"/>
+                                  <reply method="GET" path="/platinum/launch.aspx"><body>&lt;p&gt;Railing is fixed.&lt;/p&gt;</body></reply>
+                              </script>.ToString()
+        Dim oImaps As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 993)
+        oImaps.Start()
+        Try
+            Dim oTried = oImaps.AcceptTcpClientAsync().ContinueWith(Sub(t) t.Result.Close())
+            Using h As New JobHarness(oScript.ToString, sHttp, True)
+                h.Settings.DiaryEmailsRun = True
+                h.Run(Support.Process.enService.ReadEmails)
+
+                Assert.Equal("TD-77 -  [P-200-Harbor Annex] Fix the railing", MimeKit.MimeMessage.Load(Assert.Single(JobHarness.MailFiles(sTo))).Subject)
+                Assert.Equal({13, 26}, h.Calls("sptAttachmentInsertWebDav").Select(Function(r) CInt(r.Param("@Size"))))
+                Assert.True(oTried.Wait(5000))
+                Dim oCheck = h.Calls("sptCompanyUpdateDiaryLastMailCheck").Single(Function(r) CInt(r.Param("@CompanyKey")) = 2)
+                Assert.Equal("Unable to connect to mail server.", oCheck.Param("@DiaryLastMailError"))
+                Assert.Equal(0, CInt(oCheck.Param("@DiaryLastMailCount")))
+            End Using
+        Finally
+            oImaps.Stop()
+            RemoveMail()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Puts a mail with a text body (sText) and the attachment plan.txt, and with sNote also note.txt holding it, in
+    ''' mailuser's Maildir; returns its subject.
+    ''' </summary>
+    Private Shared Function PutMail(Optional sText As String = "The crew arrives at nine.", Optional sNote As String = Nothing) As String
         Dim sSubject As String = "Site visit " & Guid.NewGuid.ToString("N")
         File.WriteAllText(Path.Combine(MAILDIR, "new", Now.Ticks & ".reademailstest"), String.Join(vbCrLf, {
             "From: Client One <client@example.com>", "To: team@example.com", "Subject: " & sSubject,
             "Date: " & DateTime.UtcNow.ToString("r"), "Message-ID: <" & Guid.NewGuid.ToString("N") & "@example.com>",
             "MIME-Version: 1.0", "Content-Type: multipart/mixed; boundary=""b1""", "",
-            "--b1", "Content-Type: text/plain; charset=utf-8", "", "The crew arrives at nine.", "",
+            "--b1", "Content-Type: text/plain; charset=utf-8", "", sText, "",
             "--b1", "Content-Type: text/plain; name=""plan.txt""", "Content-Disposition: attachment; filename=""plan.txt""", "",
-            "Floor plan v2", "--b1--", ""}))
+            "Floor plan v2", If(sNote Is Nothing, "", "--b1" & vbCrLf & "Content-Disposition: attachment; filename=""note.txt""" & vbCrLf & vbCrLf & sNote & vbCrLf) & "--b1--", ""}))
         Return sSubject
     End Function
 
@@ -122,7 +190,8 @@ Public Class ReadEmailsTests
                            <col name="PopEmail" type="varchar(50)"/><col name="ActivityEmailSender" type="int"/>
                            <col name="EmailSubjectFormat" type="int"/><col name="ForceSystemAsFrom" type="int"/>
                            <col name="SystemEmail" type="varchar(50)"/><col name="ShowToDoOriginalPostLast" type="int"/>
-                           <row PopEmail="team@example.com" ActivityEmailSender="0" EmailSubjectFormat="0" ForceSystemAsFrom="0"/>
+                           <col name="SMTPServer" type="varchar(50)"/><col name="SSOURLPrefix" type="varchar(50)"/><col name="EmailFooter" type="varchar(50)"/>
+                           <row PopEmail="team@example.com" ActivityEmailSender="0" EmailSubjectFormat="0" ForceSystemAsFrom="0" SMTPServer="" SSOURLPrefix="" EmailFooter=""/>
                        </result>
                    </reply>
                    <reply proc="sptActivityGetDetail"><result><col name="Subject" type="varchar(50)"/></result><result><col name="Email" type="varchar(50)"/></result></reply>
