@@ -57,7 +57,7 @@ Public Class EmailMarketing
                             If Not dr("initialized") = 1 Then
 
                                 Processor.addFields()
-                                Processor.updateInitialized(dr("companyKey"))
+                                Processor.updateInitialized(dr)
                             End If
                             'update deletedUsers
                             Processor.initDeleteList(u.OverrideNull(dr("LastSync"), "01/01/1901"))

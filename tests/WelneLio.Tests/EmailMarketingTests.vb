@@ -79,4 +79,92 @@ Public Class EmailMarketingTests
             Assert.Equal(h.Settings.EmailMarketingScheduleTime.ToString(), oSaved.SelectSingleNode("emailMarketing/scheduledTime").InnerText)
         End Using
     End Sub
+
+    ''' <summary>A call to the JSON service: refused once for credentials (401), then answered with sBody.</summary>
+    Private Shared Function Emma(sPath As String, sBody As String, Optional lStatus As Integer = 200) As XElement()
+        Return {<reply host="api.e2ma.net" path=<%= sPath %> times="1" status="401"><header name="WWW-Authenticate">Basic realm="emma"</header></reply>,
+                <reply host="api.e2ma.net" path=<%= sPath %> status=<%= lStatus %>><body><%= sBody %></body></reply>}
+    End Function
+
+    ''' <summary>
+    ''' Companies in one pass: 61 handles each mailing's own bounces, 62 (not initialized) is marked initialized,
+    ''' 65 takes the member ID of "Email already exists", 66 deletes a bounced contact through its own connection;
+    ''' each gets its last sync.
+    ''' </summary>
+    <Fact>
+    Public Sub EachCompanyAndMailingSyncedOnItsOwn()
+        Dim sSql As String = <script>
+            <reply sql="SELECT * FROM tMailingSetup (NOLOCK) WHERE AutoSync = 1">
+                <result>
+                    <col name="CompanyKey" type="int"/><col name="EmailSystem" type="nvarchar(20)"/><col name="SyncUsers" type="tinyint"/>
+                    <col name="AddActivityForBB" type="tinyint"/><col name="BBDelete" type="tinyint"/><col name="initialized" type="tinyint"/>
+                    <col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/><col name="BBDeactivate" type="tinyint"/>
+                    <col name="BBRemoveFromLists" type="tinyint"/><col name="LastSync" type="datetime"/>
+                    <row CompanyKey="61" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="1" BBDelete="0" initialized="1"/>
+                    <row CompanyKey="62" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="0"/>
+                    <row CompanyKey="65" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="1"/>
+                    <row CompanyKey="66" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="0" BBDelete="1" initialized="1"/>
+                </result>
+            </reply>
+            <%= From k In {61, 62, 65, 66} Select
+                <reply proc="sptMailingSetupGet">
+                    <when name="@CompanyKey" value=<%= k %>/>
+                    <result>
+                        <col name="SystemID" type="int"/><col name="UserID" type="nvarchar(50)"/><col name="Password" type="nvarchar(50)"/>
+                        <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
+                        <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
+                        <row SystemID=<%= k %> UserID="pubkey" Password="privkey" AddActivityForBB=<%= If(k = 61, 1, 0) %> AddActivityForClick="0"
+                            AddActivityForOpens="0" BBDeactivate="0" BBRemoveFromLists="0" BBDelete=<%= If(k = 66, 1, 0) %>/>
+                    </result>
+                </reply> %>
+            <reply sql="SELECT * FROM vMailingMembers_EMMA WHERE 1 = 2"><result><col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/></result></reply>
+            <reply sql="SELECT * FROM vMailingMembers_EMMA WHERE IGNORE_ALWAYS_CompanyKey = 65">
+                <result>
+                    <col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/><col name="IGNORE_ExternalMarketingKey" type="bigint"/><col name="DEFAULT_Email" type="nvarchar(50)"/>
+                    <row IGNORE_ALWAYS_MemberID="U650" IGNORE_ExternalMarketingKey="6500" DEFAULT_Email="kim@example.com"/>
+                </result>
+            </reply>
+            <reply sql="SELECT * FROM vMailingMembers_EMMA"><result><col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/></result></reply>
+            <reply proc="sptMarketingListListDeleteLogGet"><result><col name="ExternalMarketingKey" type="bigint"/></result></reply>
+            <reply proc="sptMarketingListGetList"><result><col name="MarketingListKey" type="int"/><col name="ExternalMarketingKey" type="bigint"/></result></reply>
+            <reply proc="sptActivityUpdateEmailMarketing" return="321"/>
+            <reply proc="sptMailingListFindUser">
+                <result><col name="Entity" type="nvarchar(20)"/><col name="EntityKey" type="int"/><row Entity="tUser" EntityKey="42"/></result>
+            </reply>
+            <reply proc="sptActivityGetAllForEntity">
+                <result>
+                    <col name="ActivityKey" type="int"/><col name="ActivityDate" type="datetime"/><col name="Completed" type="tinyint"/>
+                    <col name="DateCompleted" type="datetime"/><col name="DateUpdated" type="datetime"/>
+                </result>
+            </reply>
+            <reply proc="sptUserGet">
+                <result><col name="FirstName" type="nvarchar(20)"/><col name="LastName" type="nvarchar(20)"/><col name="OwnerKey" type="int"/><row FirstName="Lee" LastName="Ray"/></result>
+            </reply>
+        </script>.ToString()
+        Dim sBounce As String = "[{{""member_id"": {0}, ""email"": ""m{0}@example.com"", ""delivery_type"": ""hard""}}]"
+        Dim sHttp As String = <script>
+            <%= Emma("/61/mailings", "[{""mailing_id"": 71, ""name"": ""March"", ""mailing_status"": ""c"", ""started_or_finished"": ""@D:2026-03-01T10:00:00""}," &
+                                     "{""mailing_id"": 72, ""name"": ""April"", ""mailing_status"": ""c"", ""started_or_finished"": ""@D:2026-04-01T10:00:00""}]") %>
+            <%= Emma("/61/response/71/deliveries", String.Format(sBounce, 7101)) %>
+            <%= Emma("/61/response/72/deliveries", String.Format(sBounce, 7106)) %>
+            <%= Emma("/65/fields", "[]") %>
+            <%= Emma("/65/members/6500", "{""error"": ""Email already exists. Member ID 6501""}", 400) %>
+            <%= Emma("/66/mailings", "[{""mailing_id"": 76, ""name"": ""May"", ""mailing_status"": ""c"", ""started_or_finished"": ""@D:2026-05-01T10:00:00""}]") %>
+            <%= Emma("/66/response/76/deliveries", String.Format(sBounce, 7601)) %>
+            <%= {"/61/response/71", "/61/response/72", "/66/response/76"}.SelectMany(Function(m) Emma(m & "/optouts", "[]")) %>
+        </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp, bHttps:=True)
+            h.Settings.EmailMarketingScheduleTime = Now.AddMinutes(-5)
+
+            h.Run(Support.Process.enService.EmailMarketing)
+
+            Assert.Equal({7101, 7106, 7601}, h.Calls("sptMailingListFindUser").Select(Function(r) CInt(r.Param("@ExternalMarketingKey"))).OrderBy(Function(k) k))
+            Assert.Equal(62, CInt(Assert.Single(h.Calls("UPDATE tMailingSetup SET Initialized = 1")).Param("@CompanyKey")))
+            Assert.Single(h.Calls("UPDATE tUser SET ExternalMarketingKey = 6501 WHERE UserKey = 650 AND OwnerCompanyKey = 65"))
+            Assert.Equal(42, CInt(Assert.Single(h.Calls("sptUserDeleteContact")).Param("@UserKey")))
+            For Each k In {61, 62, 65, 66}
+                Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = " & k))
+            Next
+        End Using
+    End Sub
 End Class

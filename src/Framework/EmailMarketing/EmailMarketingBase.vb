@@ -344,9 +344,9 @@ Public MustInherit Class EmailMarketingBase
     End Sub
 
     Private Sub deleteDBMember(entity As String, entityKey As Long, activityKey As Long)
-        Dim fu As Support.Functions = New Support.Functions
+        Dim fu As Support.Functions = New Support.Functions(l)
         Dim session As New DBSession
-        session.Load("user", userKey, False)
+        ' Not loaded from the database: DBSession.Load opens a DAL of its own, without this class's connection.
         Dim userName As String = ""
         Dim ownerName As String = ""
 

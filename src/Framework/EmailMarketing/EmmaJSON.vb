@@ -50,6 +50,7 @@ Namespace Framework.EmailMarketing
                     mailingSetup = getMailingSetup()
                 End If
                 accountID = mailingSetup("SystemID")
+                responseBB = Nothing : responseOO = Nothing
                 ' The activity must be created before processBBOO, because processBBOO reads
                 ' activityKey. This pass sends an empty action; the later blocks send remove,
                 ' delete or deactivate.
@@ -156,8 +157,8 @@ Namespace Framework.EmailMarketing
         Private responseOO As com.TheSilentGroup.Fluorine.ASObject
 
         ''' <summary>
-        ''' Bounces and opt-outs are fetched once per instance and then reused, so the up to four
-        ''' calls from processCampaigns (activity, remove, delete, deactivate) share one download
+        ''' Bounces and opt-outs are fetched once per mailing (processCampaigns clears them) and then
+        ''' reused, so its up to four calls (activity, remove, delete, deactivate) share one download
         ''' each. A Nothing result leaves the cache empty, and the next call fetches again.
         ''' </summary>
         Private Sub processBBOO(ByVal accountID As Long, ByVal mailingID As String, ByVal action As String)
@@ -602,10 +603,9 @@ Namespace Framework.EmailMarketing
                                             updateDBMemberMessage(data(i)("IGNORE_ALWAYS_MemberID"), ex.Message)
                                         ElseIf ex.Message.Contains("Email already exists") Then
                                             ' The reply text carries the existing id: {"error":
-                                            ' "Email already exists. Member ID 123"} becomes
-                                            ' "123". That text must convert to Long for the
-                                            ' updates below.
-                                            Dim newMemberID As String = ex.Message.Replace("{""error"": ""Email already exists. Member ID ", "").Replace("""}", "")
+                                            ' "Email already exists. Member ID 123"} gives "123",
+                                            ' whatever Send appended after the reply.
+                                            Dim newMemberID As String = Split(ex.Message, "Member ID ")(1).Split("""")(0)
                                             ' update member id
 
                                             If data(i)("IGNORE_ALWAYS_MemberID").ToString.Substring(0, 1) = "U" Then
