@@ -7,7 +7,7 @@
 # is what `HttpStandIn.exe --https-port 443 --cert /etc/httpstandin/server.pfx` takes.
 set -euo pipefail
 
-HOSTS="api.e2ma.net production.plaid.com rest.avatax.com sandbox-rest.avatax.com
+HOSTS="api.e2ma.net rsvc1.e2ma.net production.plaid.com rest.avatax.com sandbox-rest.avatax.com
 login.microsoftonline.com oauth2.googleapis.com accounts.google.com apidata.googleusercontent.com
 www.googleapis.com www.google.com upload.box.com
 admin.vendor.example admin.evrebex.example admin.helpdesk.example support.vendor.example sftp.partner.example

@@ -1,5 +1,6 @@
 Imports WelneLio.Support
 Imports WelneLio.Framework
+Imports WelneLio.Framework.EmailMarketing
 
 Imports WelneLio.myEmma
 
@@ -16,6 +17,7 @@ Namespace Framework
 ''' the companyKey given at construction.
 ''' </summary>
 Public Class EmailMarketingCore
+    Implements IEmailMarketingBase
     Private myEmmaWS As New WelneLio.myEmma.emmaRemoteService_Service
     ''' <summary>
     ''' Holds either the DataRow from getMailingSetup or the object passed to the constructor. It is
@@ -67,7 +69,7 @@ Public Class EmailMarketingCore
     ''' Last_Modified. updateLastSync stores GETUTCDATE(). Rows with a blank DEFAULT_Email are left
     ''' out. The default date returns every member.
     ''' </summary>
-    Public Sub initUserList(Optional ByVal lastModified As String = "01/01/1901")
+    Public Sub initUserList(Optional ByVal lastModified As String = "01/01/1901") Implements IEmailMarketingBase.initUserList
         d.RemoveParameters()
         '' All Members besides other opt outs
         userList = d.ExecuteDataset(CommandType.Text, "SELECT * FROM vMailingMembers_EMMA " &
@@ -79,7 +81,7 @@ Public Class EmailMarketingCore
     ''' <summary>
     ''' Unlike initUserList, the date is passed as given, with no UTC-to-local shift.
     ''' </summary>
-    Public Sub initDeleteList(Optional ByVal lastModified As String = "01/01/1901")
+    Public Sub initDeleteList(Optional ByVal lastModified As String = "01/01/1901") Implements IEmailMarketingBase.initDeleteList
         d.RemoveParameters()
         d.AddParameter("@CompanyKey", companyKey)
         d.AddParameter("@LastSync", u.DBDateValue(CDate(lastModified)))
@@ -124,7 +126,7 @@ Public Class EmailMarketingCore
     ''' <summary>
     ''' initUserList must run first. userList is Nothing until then.
     ''' </summary>
-    Public ReadOnly Property getUserList() As DataTable
+    Public ReadOnly Property getUserList() As DataTable Implements IEmailMarketingBase.getUserList
         Get
             Return userList.Tables(0)
         End Get
@@ -133,19 +135,19 @@ Public Class EmailMarketingCore
     ''' <summary>
     ''' initDeleteList must run first. deleteList is Nothing until then.
     ''' </summary>
-    Public ReadOnly Property getDeleteList() As DataTable
+    Public ReadOnly Property getDeleteList() As DataTable Implements IEmailMarketingBase.getDeleteList
         Get
             Return deleteList.Tables(0)
         End Get
     End Property
 
-    Public ReadOnly Property getMailingInfo() As DataTable
+    Public ReadOnly Property getMailingInfo() As DataTable Implements IEmailMarketingBase.getMailingInfo
         Get
             Return mailingSetupDT
         End Get
     End Property
 
-    Public ReadOnly Property isInitialized() As Boolean
+    Public ReadOnly Property isInitialized() As Boolean Implements IEmailMarketingBase.isInitialized
         Get
             Return u.DBBool(mailingSetup("Initialized"))
         End Get
@@ -155,7 +157,7 @@ Public Class EmailMarketingCore
     ''' A null LastSync falls back to the same 01/01/1901 default that the init methods use, so a
     ''' first sync covers every record.
     ''' </summary>
-    Public ReadOnly Property lastSync() As DateTime
+    Public ReadOnly Property lastSync() As DateTime Implements IEmailMarketingBase.lastSync
         Get
             Return u.OverrideNull(mailingSetup("LastSync"), "01/01/1901")
         End Get
@@ -238,7 +240,7 @@ Public Class EmailMarketingCore
     ''' data only needs a CompanyKey item. The flag is set for that company, whatever this
     ''' instance's companyKey is.
     ''' </summary>
-    Public Sub updateInitialized(ByVal data)
+    Public Sub updateInitialized(ByVal data) Implements IEmailMarketingBase.updateInitialized
         d.RemoveParameters()
         d.ExecNonQuery(CommandType.Text, "UPDATE tMailingSetup SET Initialized = 1 WHERE CompanyKey = " & data("CompanyKey").ToString)
     End Sub
@@ -249,6 +251,61 @@ Public Class EmailMarketingCore
     Public Sub updateLastSync(ByVal data)
         d.RemoveParameters()
         d.ExecNonQuery(CommandType.Text, "UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = " & data("CompanyKey").ToString)
+    End Sub
+
+    '' IEmailMarketingBase, as the EmailMarketing job calls it: each member hands on to the myEmma methods above.
+    Public Property startTime As DateTime Implements IEmailMarketingBase.startTime
+
+    ''' <summary>
+    ''' The mailings of getList keyed by mailing id, each with MailingID, MailingName and MailingDate,
+    ''' read from the reply's mailings/mailing elements (mailing_id, name, started_or_finished).
+    ''' </summary>
+    Public Function getMailingList(ByVal data As Object) As com.TheSilentGroup.Fluorine.ASObject Implements IEmailMarketingBase.getCampaigns
+        Dim doc As New XmlDocument, mailings As New com.TheSilentGroup.Fluorine.ASObject
+        doc.LoadXml(getList(marketingVendor.myEmma))
+        For Each mailing As XmlElement In doc.SelectNodes("mailings/mailing")
+            Dim item As New com.TheSilentGroup.Fluorine.ASObject
+            item("MailingID") = mailing("mailing_id").InnerText
+            item("MailingName") = mailing("name").InnerText
+            item("MailingDate") = mailing("started_or_finished").InnerText
+            mailings(item("MailingID")) = item
+        Next
+        Return mailings
+    End Function
+
+    Public Sub createGroup(ByVal data As Object) Implements IEmailMarketingBase.createGroup
+        createGroups(marketingVendor.myEmma, data)
+    End Sub
+
+    Public Sub updateGroups(ByVal data As Object) Implements IEmailMarketingBase.updateGroups
+        updateGroups(marketingVendor.myEmma, data)
+    End Sub
+
+    ''' <summary>
+    ''' Adds and removes: emmaUpdateGroup makes both group-member calls, adding the list's members and
+    ''' then removing its pending deletes.
+    ''' </summary>
+    Public Sub addMembersToGroup(ByVal data As Object) Implements IEmailMarketingBase.addMembersToGroup, IEmailMarketingBase.removeMembersFromGroup
+        updateGroups(marketingVendor.myEmma, data)
+    End Sub
+
+    ''' <summary>
+    ''' editMember adds a member the service does not know yet, so adding is updating one member.
+    ''' </summary>
+    Public Sub addMember(ByVal data As Object) Implements IEmailMarketingBase.addMember
+        updateMembers(marketingVendor.myEmma, {data})
+    End Sub
+
+    Public Sub updateMember(ByVal data As Object) Implements IEmailMarketingBase.updateMember
+        updateMembers(marketingVendor.myEmma, CType(data, Array))
+    End Sub
+
+    Public Sub deleteMember(ByVal data As Object) Implements IEmailMarketingBase.deleteMember
+        deleteMembers(marketingVendor.myEmma, CType(data, Array))
+    End Sub
+
+    Public Sub addFields() Implements IEmailMarketingBase.addFields
+        addFields(marketingVendor.myEmma)
     End Sub
 
     '' Begin emma Email Functions
@@ -458,7 +515,7 @@ Public Class EmailMarketingCore
         End Try
     End Sub
 
-    Public Function getMailingSetup() As DataRow
+    Public Function getMailingSetup() As DataRow Implements IEmailMarketingBase.getMailingSetup
         d.RemoveParameters()
         d.AddParameter("@CompanyKey", companyKey)
         Dim ds As DataSet = d.ExecuteDataset("sptMailingSetupGet")
@@ -517,7 +574,7 @@ Public Class EmailMarketingCore
     ''' enabled step fetches bounces and opt-outs from the service again. campaign must supply
     ''' MailingID, MailingName and MailingDate.
     ''' </summary>
-    Public Sub emmaProcessCampaigns(ByVal campaign)
+    Public Sub emmaProcessCampaigns(ByVal campaign) Implements IEmailMarketingBase.processCampaigns
         Dim ooMailingID As String = ""
         Dim bbMailingID As String = ""
         Dim openMailingID As String = ""

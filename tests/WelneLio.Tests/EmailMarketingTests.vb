@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The EmailMarketing job: for each company with auto sync on it reads the company's mailings from the email
-''' marketing service (api.e2ma.net, JSON, basic authentication), records the opens of each mailing as an activity
-''' linked to the contacts who opened it, and stamps the company's last sync.
+''' marketing service (api.e2ma.net, JSON, basic authentication; for a MYEMMA company the SOAP service at rsvc1.e2ma.net),
+''' records the opens of each mailing as an activity linked to the contacts who opened it, and stamps the company's last sync.
 ''' </summary>
 Public Class EmailMarketingTests
     <Fact>
@@ -165,6 +165,103 @@ Public Class EmailMarketingTests
             For Each k In {61, 62, 65, 66}
                 Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = " & k))
             Next
+        End Using
+    End Sub
+
+    ''' <summary>The SOAP service's reply to a call of sMethod, returning the text sReturn.</summary>
+    Private Shared Function Soap(sMethod As String, sReturn As String) As XElement
+        Dim oEnvelope = <soap:Envelope xmlns:soap="http://schemas.xmlsoap.org/soap/envelope/"><soap:Body>
+                            <%= New XElement(XNamespace.Get("https://rsvc1.e2ma.net/emmaWebServices.wsdl") + (sMethod & "Response"), New XElement("return", sReturn)) %>
+                        </soap:Body></soap:Envelope>
+        Return <reply method="POST" host="rsvc1.e2ma.net" path="/emmaWebServices.php" bodyContains=<%= sMethod %>>
+                   <header name="Content-Type">text/xml; charset=utf-8</header><body><%= oEnvelope.ToString() %></body>
+               </reply>
+    End Function
+
+    ''' <summary>
+    ''' A MYEMMA company (60, not initialized) through the SOAP service: its field, deleted member, member, list and
+    ''' the bounces of its mailing go out with its login, and the bounce, initialized flag and last sync are written back.
+    ''' </summary>
+    <Fact>
+    Public Sub MyEmmaCompanySyncedThroughTheSoapService()
+        Dim sSql As String = <script>
+            <reply sql="SELECT * FROM tMailingSetup (NOLOCK) WHERE AutoSync = 1">
+                <result>
+                    <col name="CompanyKey" type="int"/><col name="EmailSystem" type="nvarchar(20)"/><col name="SyncUsers" type="tinyint"/>
+                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
+                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
+                    <col name="initialized" type="tinyint"/><col name="LastSync" type="datetime"/>
+                    <row CompanyKey="60" EmailSystem="MYEMMA" SyncUsers="1" AddActivityForBB="1" AddActivityForClick="0" AddActivityForOpens="0"
+                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" initialized="0"/>
+                </result>
+            </reply>
+            <reply proc="sptMailingSetupGet">
+                <result>
+                    <col name="SystemID" type="int"/><col name="UserID" type="nvarchar(50)"/><col name="Password" type="nvarchar(50)"/>
+                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
+                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
+                    <col name="AddActivityForSentEmail" type="tinyint"/>
+                    <row SystemID="600" UserID="emmauser" Password="emmapass" AddActivityForBB="1" AddActivityForClick="0" AddActivityForOpens="0"
+                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" AddActivityForSentEmail="0"/>
+                </result>
+            </reply>
+            <reply sql="SELECT * FROM vMailingMembers_EMMA WHERE 1 = 2">
+                <result><col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/><col name="DEFAULT_Email" type="nvarchar(50)"/><col name="Home_Phone" type="nvarchar(20)"/></result>
+            </reply>
+            <reply sql="SELECT * FROM vMailingMembers_EMMA WHERE IGNORE_ALWAYS_CompanyKey = 60">
+                <result>
+                    <col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/><col name="DEFAULT_Email" type="nvarchar(50)"/><col name="Home_Phone" type="nvarchar(20)"/>
+                    <row IGNORE_ALWAYS_MemberID="U601" DEFAULT_Email="pat@example.com" Home_Phone="555-0101"/>
+                </result>
+            </reply>
+            <reply proc="sptMarketingListListDeleteLogGet">
+                <result><col name="MemberID" type="nvarchar(20)"/><col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/><row MemberID="L77" IGNORE_ALWAYS_MemberID="L77"/></result>
+            </reply>
+            <reply proc="sptMarketingListGetList">
+                <result>
+                    <col name="MarketingListKey" type="int"/><col name="ListName" type="nvarchar(50)"/><col name="ExternalMarketingKey" type="bigint"/>
+                    <row MarketingListKey="31" ListName="Newsletter"/>
+                </result>
+            </reply>
+            <reply proc="sptMarketingListListGetGroups"><result><col name="EntityKey" type="nvarchar(20)"/><row EntityKey="U601"/></result></reply>
+            <reply proc="sptMarketingListListGetDeletes"><result><col name="EntityKey" type="nvarchar(20)"/><row EntityKey="L77"/></result></reply>
+            <reply proc="sptActivityUpdateEmailMarketing" return="321"/>
+            <reply proc="sptActivityLinkUpdate" return="1"/>
+        </script>.ToString()
+        Dim sHttp As String = <script>
+            <%= Soap("addField", "1") %>
+            <%= Soap("deleteMembersFromGroup", "1") %>
+            <%= Soap("deleteMember", "1") %>
+            <%= Soap("editMember", "A1") %>
+            <%= Soap("addGroup", "1") %>
+            <%= Soap("addMembersToGroup", "1") %>
+            <%= Soap("getMailings", "<mailings><mailing><mailing_id>81</mailing_id><name>June</name><started_or_finished>2026-06-01 10:00:00</started_or_finished></mailing></mailings>") %>
+            <%= Soap("getBounces", "<bounces><member><remote_id>U601</remote_id></member></bounces>") %>
+            <%= Soap("getOptOuts", "<unsubs/>") %>
+        </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp, bHttps:=True)
+            h.Settings.EmailMarketingScheduleTime = Now.AddMinutes(-5)
+
+            h.Run(Support.Process.enService.EmailMarketing)
+
+            Dim colSoap = h.Http.Log.Where(Function(r) r.Host = "rsvc1.e2ma.net").ToList()
+            Assert.Equal({"addField", "deleteMember", "editMember", "addGroup", "addMembersToGroup", "deleteMembersFromGroup", "getMailings", "getBounces", "getOptOuts"},
+                         colSoap.Select(Function(r) r.Headers("SOAPAction").Trim(""""c).Split("#"c)(1)))
+            Assert.All(colSoap, Sub(r) Assert.True(r.Matched AndAlso r.Body.Contains("emmauser") AndAlso r.Body.Contains("emmapass") AndAlso r.Body.Contains(">600<"), r.Body))
+            Assert.Contains("home_phone", colSoap(0).Body)
+            Assert.Contains("L77", colSoap(1).Body)
+            Assert.True(colSoap(2).Body.Contains("U601") AndAlso colSoap(2).Body.Contains("pat@example.com") AndAlso colSoap(2).Body.Contains("555-0101"), colSoap(2).Body)
+            Assert.True(colSoap(3).Body.Contains(">31<") AndAlso colSoap(3).Body.Contains("Newsletter"), colSoap(3).Body)
+            Assert.True(colSoap(4).Body.Contains("U601") AndAlso colSoap(5).Body.Contains("L77"))
+            Assert.Contains(">81<", colSoap(7).Body)
+            Dim oActivity As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActivityUpdateEmailMarketing"))
+            Assert.Equal("Bounce Backs / OptOuts For June", oActivity.Param("@Subject"))
+            Assert.Equal(60, CInt(oActivity.Param("@CompanyKey")))
+            Dim oLink As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActivityLinkUpdate"))
+            Assert.Equal({321, 601}, {CInt(oLink.Param("@ActivityKey")), CInt(oLink.Param("@EntityKey"))})
+            Assert.Single(h.Calls("UPDATE tUser SET DoNotEmail = 1 WHERE OwnerCompanyKey = 60 AND UserKey = 601"))
+            Assert.Single(h.Calls("UPDATE tMailingSetup SET Initialized = 1 WHERE CompanyKey = 60"))
+            Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = 60"))
         End Using
     End Sub
 End Class
