@@ -2,6 +2,7 @@
 # STAND-IN SETUP: points the fixed host names the code calls at this machine (127.0.0.1), where
 # stubs/HttpStandIn (the stand-in for those services) answers on port 443 (HTTPS) and plain ports.
 # Makes a local CA and a server certificate for those names and has Debian and Mono trust the CA.
+# Gives Mono's machine registry the .NET Framework setup keys a Windows host has.
 # Run as root, by .ci/run and by hand; running it again changes nothing.
 # Output: /etc/httpstandin/{ca.crt,ca.key,server.crt,server.key,server.pfx}; server.pfx (no password)
 # is what `HttpStandIn.exe --https-port 443 --cert /etc/httpstandin/server.pfx` takes.
@@ -53,4 +54,20 @@ if ! cmp -s ca.crt /usr/local/share/ca-certificates/httpstandin-ca.crt; then
     update-ca-certificates >/dev/null
 fi
 cert-sync --quiet /etc/ssl/certs/ca-certificates.crt >/dev/null
-echo "setup-hosts: $(echo $HOSTS | wc -w) names -> 127.0.0.1; certificate $DIR/server.pfx"
+
+# 4. Mono's machine registry (Registry.LocalMachine: a folder per key, in lower case, under $MONO_REGISTRY_PATH
+#    or else /etc/mono/registry, the key's values in its values.xml) gets the .NET Framework setup keys and
+#    values that a Windows host with .NET Framework 4.8 has.
+NDP="${MONO_REGISTRY_PATH:-/etc/mono/registry}/LocalMachine/software/microsoft/net framework setup/ndp"
+regkey() { # regkey KEY NAME:TYPE:VALUE ... (TYPE string or int)
+    local k="$NDP/${1,,}" v n t x; shift; mkdir -p "$k"
+    { echo "<values>"; for v in "$@"; do IFS=: read -r n t x <<< "$v"; echo "<value name=\"$n\" type=\"$t\">$x</value>"; done
+      echo "</values>"; } > "$k/values.xml"
+}
+regkey v2.0.50727 Install:int:1 SP:int:2 Version:string:2.0.50727.4927
+regkey v3.0 Install:int:1 SP:int:2 Version:string:3.0.30729.4926
+regkey v3.5 Install:int:1 SP:int:1 Version:string:3.5.30729.4926
+regkey v4/Client Install:int:1 Release:int:528049 Version:string:4.8.03761
+regkey v4/Full Install:int:1 Release:int:528049 Version:string:4.8.03761
+regkey v4.0/Client Install:int:1 Version:string:4.0.0.0
+echo "setup-hosts: $(echo $HOSTS | wc -w) names -> 127.0.0.1; certificate $DIR/server.pfx; .NET Framework 4.8 keys in Mono's registry"

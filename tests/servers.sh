@@ -78,6 +78,9 @@ Listen 127.0.0.1:8090
 </VirtualHost>
 EOF
 a2ensite -q welnelio-dav > /dev/null
+# apache2 keeps to the WebDAV port: ports 80 and 443 are left to the HTTP stand-in (stubs/HttpStandIn).
+a2dissite -q 000-default > /dev/null
+: > /etc/apache2/ports.conf
 chown www-data $W
 (apache2ctl -k graceful 2> /dev/null || apache2ctl -k start)
 

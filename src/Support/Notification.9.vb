@@ -63,7 +63,7 @@ Partial Public Class Notification
     ''' gives the "generated" wording, and any other value gives "ready to be generated". Only "Show
     ''' Reminder" adds the accounting link.
     ''' </summary>
-    Private Sub SendRecurringTransactionEmail(ByVal lCompanyKey As Long, ByVal sEmail As String, ByVal sEntity As String, ByVal lEntityKey As Long, ByVal remindOption As String, Optional ByVal userKey As Int16 = 0)
+    Private Sub SendRecurringTransactionEmail(ByVal lCompanyKey As Long, ByVal sEmail As String, ByVal sEntity As String, ByVal lEntityKey As Long, ByVal remindOption As String, Optional ByVal userKey As Long = 0)
         Dim sBody As String = String.Empty
         Dim sStatus As String
         Dim sSubject As String

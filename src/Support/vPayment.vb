@@ -71,11 +71,11 @@ Public Class vPayment
     End Sub
 
     Private Function post(voucherKey As Long, companyKey As Long, invoiceNumber As String, vendorID As String) As Boolean
-        Dim fX As New Functions
+        Dim fX As New Functions(d)
         d.RemoveParameters()
         ' PostingDate is written before the posting call and is not rolled back if the call fails.
         ' The date text uses the server's short date format.
-        d.ExecNonQuery("Update tVoucher Set PostingDate = '" & Now.ToShortDateString & "' Where VoucherKey = " & voucherKey)
+        d.ExecNonQuery(CommandType.Text, "Update tVoucher Set PostingDate = '" & Now.ToShortDateString & "' Where VoucherKey = " & voucherKey)
         Try
             d.RemoveParameters()
             d.AddParameter("@CompanyKey", companyKey, 0, 0)

@@ -130,4 +130,73 @@ Public Class DailyTasksTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PostsVPaymentVoucherReportsFrameworkVersionsAndRemindsLargeUserKeys()
+        ' A vPayment voucher the payment service reports charged, and a recurring invoice whose reminder goes to user
+        ' 40000 (a key above Int16's range).
+        Dim u As New Utilities()
+        Dim sScript As String =
+            <script>
+                <reply proc="sptGLAccountGetVPaymentList">
+                    <result>
+                        <col name="VoucherKey" type="int"/><col name="CompanyKey" type="int"/><col name="CardPoolID" type="nvarchar(200)"/><col name="SenderID" type="nvarchar(200)"/>
+                        <col name="CCNumber" type="nvarchar(50)"/><col name="InvoiceNumber" type="nvarchar(50)"/><col name="VendorID" type="nvarchar(50)"/>
+                        <row VoucherKey="900" CompanyKey="7" CardPoolID=<%= u.Encrypt("pool-1", True, False) %> SenderID=<%= u.Encrypt("sender-1", True, False) %> CCNumber="4111" InvoiceNumber="INV-9" VendorID="V1"/>
+                    </result>
+                </reply>
+                <reply proc="sptVPaymentLogInsert"><out name="@VPaymentLogKey" value="3f2504e0-4f89-11d3-9a0c-0305e82c3301"/></reply>
+                <reply proc="sptRecurTranGetList">
+                    <when name="@ReminderOption" value="Show Reminder"/>
+                    <result>
+                        <col name="RecurTranKey" type="int"/><col name="Entity" type="nvarchar(20)"/><col name="CompanyKey" type="int"/><col name="EntityKey" type="int"/>
+                        <row RecurTranKey="61" Entity="INVOICE" CompanyKey="7" EntityKey="501"/>
+                    </result>
+                </reply>
+                <reply proc="sptRecurTranGetList"><result><col name="RecurTranKey" type="int"/></result></reply>
+                <reply proc="sptRecurTranGetNotifyList">
+                    <result>
+                        <col name="RecurTranKey" type="int"/><col name="CompanyKey" type="int"/><col name="Email" type="nvarchar(100)"/><col name="UserKey" type="int"/>
+                        <row RecurTranKey="61" CompanyKey="7" Email="ann@example.com" UserKey="40000"/>
+                    </result>
+                </reply>
+                <reply proc="sptRecurTranGetNotifyInfo">
+                    <result><col name="InvoiceNumber" type="nvarchar(50)"/><col name="ClientName" type="nvarchar(50)"/><col name="BilledAmount" type="money"/><row InvoiceNumber="I-501" ClientName="Acme" BilledAmount="10"/></result>
+                </reply>
+                <reply sql="SELECT @@Version AS Version">
+                    <result><col name="Version" type="nvarchar(200)"/><row Version="Microsoft SQL Server 2019"/></result>
+                </reply>
+            </script>.ToString()
+        Dim sHttp As String =
+            <script>
+                <reply method="GET" host="vpayment.example" path="/default.aspx"><body>{"hasError": false, "transactionAmount": 125.5}</body></reply>
+                <reply method="POST" host="admin.vendor.example" path="/companyPerformance.aspx"><body>&lt;response/&gt;</body></reply>
+            </script>.ToString()
+        Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
+        Dim sTimes As String = File.ReadAllText(sTimesFile)
+
+        Using h As New JobHarness(sScript, sHttp, bHttps:=True)
+            Try
+                h.Settings.AutoDailyTasksTime = Now.Date.AddHours(-19)
+                h.Run(Support.Process.enService.DailyTasks)
+
+                ' The voucher is checked with the service, its posting date set by a SQL batch, posted and logged.
+                Assert.Single(h.Http.Log, Function(r) r.Host = "vpayment.example" AndAlso r.Path = "/default.aspx")
+                Assert.Equal("SQL", Assert.Single(h.Calls("Update tVoucher Set PostingDate")).Kind)
+                Assert.Equal(900, CInt(Assert.Single(h.Calls("spGLPostVoucher")).Param("@VoucherKey")))
+                Dim oEvent As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActionLogInsert"))
+                Assert.Equal(900, CInt(oEvent.Param("@EntityKey")))
+                Assert.Equal("Credit Card Charge INV-9 was posted.", oEvent.Param("@Comments"))
+
+                ' The framework versions read from the registry are posted to the vendor's site as XML (the usage upload
+                ' there goes form-typed).
+                Assert.Single(h.Http.Log, Function(r) r.Path = "/companyPerformance.aspx" AndAlso r.Headers("Content-Type") = "application/xml")
+
+                ' The reminder checks the rights of user 40000.
+                Assert.Equal(40000, CInt(Assert.Single(h.Calls("sptRightAssignedGet")).Param("@UserKey")))
+            Finally
+                File.WriteAllText(sTimesFile, sTimes)
+            End Try
+        End Using
+    End Sub
 End Class

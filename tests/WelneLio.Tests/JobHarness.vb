@@ -12,7 +12,7 @@ Public Class JobHarness
     ''' <summary>A fresh folder for the site's files (FilePath).</summary>
     Public ReadOnly Folder As String
 
-    ''' <summary>sHttpScript: also start the HTTP stand-in on port 8088, and with bHttps on 443 for the fixed host names.</summary>
+    ''' <summary>sHttpScript: also start the HTTP stand-in on port 8088, and with bHttps on 443 and 80 for the fixed host names.</summary>
     ''' <summary>
     ''' The code joins file names straight onto the application base, which xunit under Mono gives without its closing
     ''' slash, as Windows gives it; the slash is put back once.
@@ -26,7 +26,7 @@ Public Class JobHarness
         Sql = New SqlServerStandIn.Server(0, sSqlScript)
         Sql.Start()
         If sHttpScript IsNot Nothing Then
-            Http = New HttpStandIn.Server(sHttpScript, Nothing, {8088}, If(bHttps, 443, 0), "/etc/httpstandin/server.pfx")
+            Http = New HttpStandIn.Server(sHttpScript, Nothing, If(bHttps, {8088, 80}, {8088}), If(bHttps, 443, 0), "/etc/httpstandin/server.pfx")
             Http.Start()
         End If
         ConfigMgr = New ConfigMgr(AppDomain.CurrentDomain.BaseDirectory)
