@@ -140,8 +140,9 @@ Public Class PlaidConnect
         Catch e2 As PlaidException
             Return New PlaidResponse(e2.status)
         End Try
-        ' Success is reported as an empty error_code and error_message. The /item/remove response
-        ' body is not passed back.
+        ' Plaid's error body is passed back as it is; success is reported as an empty error_code
+        ' and error_message.
+        If resp.hasError Then Return resp
         args.Add("error_code", "")
         args.Add("error_message", "")
         Return New PlaidResponse(args)
@@ -231,6 +232,7 @@ Public Class PlaidConnect
             Return New PlaidResponse(e2.status)
         End Try
 
+        If resp.hasError Then Return resp
         args.Add("error_code", "")
         args.Add("error_message", "")
         args.Add("link_token", resp.resp("link_token"))
@@ -254,6 +256,7 @@ Public Class PlaidConnect
             Return New PlaidResponse(e2.status)
         End Try
 
+        If resp.hasError Then Return resp
         args.Add("error_code", "")
         args.Add("error_message", "")
         args.Add("public_token", resp.resp("public_token"))

@@ -18,8 +18,8 @@ Public Class AvaTaxResponse
     End Property
     Public ReadOnly Property hasError As Boolean
         Get
-            ' Any non-empty "error" value counts as an error, whatever "error_message" holds.
-            Return IIf(u.OverrideNull(resp.Item("error")).Length > 0, True, False)
+            ' Any non-empty "error", text or object, counts as an error, whatever "error_message" holds.
+            Return IIf(Convert.ToString(resp.Item("error")).Length > 0, True, False)
         End Get
     End Property
     Public ReadOnly Property errorMessage As String
