@@ -8,7 +8,7 @@ Partial Public Class Import
 #Region "Vendor Invoices"
 	''' <summary>
 	''' Inserts one payment header per run of adjacent rows sharing VendorID, CheckNumber and
-	''' PaymentDate, then one detail per row. Each header and its details share a single
+	''' CheckDate, then one detail per row. Each header and its details share a single
 	''' transaction, committed only when the group ended with no errors.
 	''' </summary>
 	Private Sub ImportVendorPayments()
@@ -35,7 +35,7 @@ Partial Public Class Import
 				' Each row is compared only with the previous row, so the rows of one payment must
 				' be adjacent. If the same key appears again after other rows, a second header is
 				' created for it.
-				If sVendorID <> GetField(dr, "VendorID") Or sCheckNumber <> GetField(dr, "CheckNumber") Or sPaymentDate <> GetField(dr, "PaymentDate") Then
+				If sVendorID <> GetField(dr, "VendorID") Or sCheckNumber <> GetField(dr, "CheckNumber") Or sPaymentDate <> GetField(dr, "CheckDate") Then
 					If TranRows.Count > 0 Then
 						If Not TranErrors Then
 							ToDelete.AddRange(TranRows)
@@ -136,7 +136,7 @@ Partial Public Class Import
 
 				sVendorID = GetField(dr, "VendorID")
 				sCheckNumber = GetField(dr, "CheckNumber")
-				sPaymentDate = GetField(dr, "PaymentDate")
+				sPaymentDate = GetField(dr, "CheckDate")
 
 				' Only rows with no recorded errors join the group. When the group commits, they
 				' are copied to ToDelete, so rows with errors stay in Data for reporting.

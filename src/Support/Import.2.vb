@@ -271,7 +271,7 @@ Partial Public Class Import
                                 ' Duplicate names within the company are narrowed by Phone1. If
                                 ' none match, the first match is used.
                                 If dv.Count > 1 Then
-                                    dv.RowFilter = "Phone1 = '" & Replace(GetStrippedField(row, "Phone1"), "'", "''") & "'"
+                                    dv.RowFilter = "Phone1 = '" & Replace(GetStrippedField(row, "Contact_Phone1"), "'", "''") & "'"
                                     If dv.Count > 0 Then
                                         UpdateContact(dv(0)("UserKey"), u.OverrideNull(dv(0)("CustomFieldKey"), 0), row)
                                         lUserKey = CType(dv(0)("UserKey"), Long)

@@ -191,7 +191,7 @@ Partial Public Class Import
                 d.AddParameter("@Outcome", u.DBValue(GetField(row, "Outcome")), 0, 0)
                 d.AddParameter("@ActivityDate", u.DBValue(GetField(row, "FollowUpDate")), 0, 0)
                 d.AddParameter("@ActivityTime", u.DBValue(GetField(row, "FollowUpTime")), 0, 0)
-                d.AddParameter("@DateCompleted", u.DBValue(GetField(row, "DateCompleted")), 0, 0)
+                d.AddParameter("@DateCompleted", u.DBValue(GetField(row, "CompletedDate")), 0, 0)
                 d.AddParameter("@Notes", u.DBValue(Trim(GetField(row, "Notes"))), 0, 0)
 
                 d.ExecNonQuery("spImportContactHistory")

@@ -50,7 +50,7 @@ Partial Public Class Import
         d.AddParameter("@CompanyKey", mlCompanyKey, 0, 0)
         d.AddParameter("@ProjectBillingStatusID", u.DBValue(GetField(row, "ProjectBillingStatusID")), 0, 0)
         d.AddParameter("@ProjectBillingStatus", u.DBValue(GetField(row, "ProjectBillingStatus")), 0, 0)
-        d.AddParameter("@DisplayOrder", u.OverrideNull(GetField(row, "DisplayOrder"), 0), 0, 0)
+        d.AddParameter("@DisplayOrder", u.OverrideBlank(GetField(row, "DisplayOrder"), 0L, ""), 0, 0)
         ' The inner Try keeps one failing row from stopping the loop; the exception text is stored
         ' on that row and the next row is still imported.
         Try
@@ -192,7 +192,7 @@ Partial Public Class Import
 			Dim i As Int16
       'check for CFs
 			For i = 0 To Data.Columns.Count - 1
-				If Left(Data.Columns.Item(i).ColumnName, 10).ToUpper = "CF_" Then mbHasCFHeader = True
+				If Left(Data.Columns.Item(i).ColumnName, 3).ToUpper = "CF_" Then mbHasCFHeader = True
 			Next
 			' The field set and its data are loaded once, before any row, and reused for every
 			' project in the sheet.
@@ -223,7 +223,7 @@ Partial Public Class Import
         d.AddParameter("@ClientProjectNumber", u.DBValue(GetField(row, "ClientProjectNumber")), 0, 0)
 
         d.AddParameter("@GetRateFrom", u.OverrideBlank(GetField(row, "GetRateFrom"), 2, ""), 0, 0)
-        d.AddParameter("@HourlyRate", u.OverrideBlank(GetField(row, "HourlyRate"), 0, ""), 0, 0)
+        d.AddParameter("@HourlyRate", u.OverrideBlank(GetField(row, "HourlyRate"), 0.0, ""), 0, 0)
         d.AddParameter("@RateSheet", u.DBValue(GetField(row, "RateSheet")), 0, 0)
 				d.AddParameter("@OverrideRate", GetYesNo(row, "OverrideRate", 0), 0, 0)
         d.AddParameter("@NonBillable", GetYesNo(row, "NonBillable", 0), 0, 0)
@@ -285,14 +285,13 @@ Partial Public Class Import
 							' successfully, and never for a rejected row.
 							mlCFHKey = moCFH.CreateNew()
 							For i = 0 To Data.Columns.Count - 1
-								' Names of 10 characters or fewer are skipped, because Mid from
-								' position 11 would leave no field name.
-								If Data.Columns.Item(i).ColumnName.Length > 10 Then
-									If Left(Data.Columns.Item(i).ColumnName, 10).ToUpper = "CF_" Then
-										' Mid from position 11 drops the first 10 characters of
-										' the column name, and the rest is passed as the custom
-										' field name.
-										moCFH.UpdateField(Mid(Data.Columns.Item(i).ColumnName, 11), GetField(row, Data.Columns.Item(i).ColumnName))
+								' Names of 3 characters or fewer are skipped, because Mid from
+								' position 4 would leave no field name.
+								If Data.Columns.Item(i).ColumnName.Length > 3 Then
+									If Left(Data.Columns.Item(i).ColumnName, 3).ToUpper = "CF_" Then
+										' Mid from position 4 drops the CF_ prefix of the column
+										' name, and the rest is passed as the custom field name.
+										moCFH.UpdateField(Mid(Data.Columns.Item(i).ColumnName, 4), GetField(row, Data.Columns.Item(i).ColumnName))
 									End If
 								End If
 							Next
@@ -388,7 +387,7 @@ Partial Public Class Import
         ValidateImportField(row, "IOCommission", ValidateType.Numeric)
         ValidateImportField(row, "BCCommission", ValidateType.Numeric)
 				ValidateImportField(row, "ShowDescOnEst", ValidateType.Numeric)
-        ValidateImportField(row, "Visiblity", ValidateType.YesNo)
+        ValidateImportField(row, "Visibility", ValidateType.YesNo)
         ValidateImportField(row, "Taxable", ValidateType.YesNo)
         ValidateImportField(row, "Taxable2", ValidateType.YesNo)
         ValidateImportField(row, "TaskStatus", ValidateType.Numeric)

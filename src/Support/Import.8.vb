@@ -365,15 +365,16 @@ Partial Public Class Import
 			End With
 
 			Try
+				d.AddReturnValue()
 				d.ExecNonQuery("spImportTasks")
 				' On -2, errors are read back per row from #tTask and appended to the pasted row
-				' with the same TempTaskKey. On -1, every pasted row of the project gets one
+				' whose TaskKey is that TempTaskKey. On -1, every pasted row of the project gets one
 				' general message. Other return values leave the pasted data unchanged.
 				If d.ReturnValue < 0 Then
 					Select Case d.ReturnValue
 						Case -2
 							d.RemoveParameters()
-							Dim dvErrors As DataView = d.ExecuteDataView("SELECT TempTaskKey, SystemErrors FROM #tTask WHERE SystemErrors IS NOT NULL")
+							Dim dvErrors As DataView = d.ExecuteDataView(CommandType.Text, "SELECT TempTaskKey, SystemErrors FROM #tTask WHERE SystemErrors IS NOT NULL")
 							With dvErrors
 								If d.Populated Then
 									With .GetEnumerator()
@@ -383,7 +384,7 @@ Partial Public Class Import
 											' A NULL TempTaskKey comes back as 0 and cannot be
 											' matched to a pasted row, so it is skipped.
 											If lTempTaskKey <> 0 Then
-												dvData.RowFilter = "ProjectKey = " & ProjectKey & " AND TempTaskKey = " & lTempTaskKey
+												dvData.RowFilter = "ProjectKey = " & ProjectKey & " AND TaskKey = " & lTempTaskKey
 												If dvData.Count > 0 Then
 													With dvData(0)
 														.BeginEdit()

@@ -251,7 +251,7 @@ Namespace Support
 							mgr = htMgrs.Item(sNumberKey)
 							If Not IsNothing(mgr) Then
 								If Me.InsertTasks(lProjectKey, mgr.TaskList, dv, mgr.PredList) Then
-									For Each dr In dv.Table.Rows
+									For Each dr In Data.Select("ProjectNumber = '" & sNumberKey.Replace("'", "''") & "'")
 										ToDelete.Add(dr)
 									Next
 								Else

@@ -139,7 +139,7 @@ Namespace Support
 
 		''' <summary>
 		''' Predecessors is a "|"-separated list of task IDs. Returns False for an unknown ID or a
-		''' circular link, and True once a link is added.
+		''' circular link, and True once every link is added.
 		''' </summary>
 		Public Function ImportTaskPredecessors(ProjectKey As Long, TaskKey As Long, Predecessors As String) As Boolean
 			If Predecessors.Length > 0 Then
@@ -162,7 +162,6 @@ Namespace Support
 
 						If Not CheckCircularPredecessor(ProjectKey, TaskKey, lPredecessorKey) Then
 							AddTaskPredecessor(TaskKey, lPredecessorKey)
-							Return True
 						Else
 							Return False
 						End If
@@ -170,6 +169,7 @@ Namespace Support
 					End If
 
 				Next
+				Return True
 			End If
 
 		End Function

@@ -6,23 +6,29 @@
 Public Class ImportTests
     ''' <summary>The SQL script: one open import of the type for sEmail, then none; plus sExtra replies.</summary>
     Private Shared Function Script(iType As Integer, sEmail As String, sExtra As String) As String
-        Return "<script>" &
-            <reply proc="sptImportGetList" times="1">
+        Return Script(sExtra, (iType, sEmail))
+    End Function
+
+    ''' <summary>The SQL script: the open imports 31, 32, ... of the given types and e-mails in turn, then none.</summary>
+    Private Shared Function Script(sExtra As String, ParamArray aImports() As (iType As Integer, sEmail As String)) As String
+        Return "<script>" & String.Concat(aImports.Select(Function(i, n) <reply proc="sptImportGetList" times="1">
                 <result>
                     <col name="ImportKey" type="int"/><col name="CompanyKey" type="int"/><col name="UserKey" type="int"/>
                     <col name="Delimiter" type="int"/><col name="TextQualifier" type="int"/><col name="ImportType" type="int"/>
                     <col name="FileName" type="nvarchar(100)"/><col name="OriginalFileName" type="nvarchar(100)"/>
                     <col name="Email" type="nvarchar(100)"/>
-                    <row ImportKey="31" CompanyKey="7" UserKey="5" Delimiter="1" TextQualifier="2" ImportType=<%= iType %>
-                        FileName="upload31.csv" OriginalFileName="mydata.csv" Email=<%= sEmail %>/>
+                    <row ImportKey=<%= 31 + n %> CompanyKey="7" UserKey="5" Delimiter="1" TextQualifier="2" ImportType=<%= i.iType %>
+                        FileName=<%= "upload" & (31 + n) & ".csv" %> OriginalFileName="mydata.csv" Email=<%= i.sEmail %>/>
                 </result>
-            </reply>.ToString() & sExtra & "</script>"
+            </reply>.ToString())) & sExtra & "</script>"
     End Function
 
-    ''' <summary>Runs the import of sCsv as the open import's file.</summary>
-    Private Shared Sub RunImport(h As JobHarness, sCsv As String)
+    ''' <summary>Runs the imports of the files asCsv, in turn the files of the open imports 31, 32, ...</summary>
+    Private Shared Sub RunImport(h As JobHarness, ParamArray asCsv() As String)
         Directory.CreateDirectory(Path.Combine(h.Folder, "dataexchange", "imports"))
-        File.WriteAllText(Path.Combine(h.Folder, "dataexchange", "imports", "upload31.csv"), sCsv)
+        For n As Integer = 0 To asCsv.Length - 1
+            File.WriteAllText(Path.Combine(h.Folder, "dataexchange", "imports", "upload" & (31 + n) & ".csv"), asCsv(n))
+        Next
         h.Settings.WebPath = h.Folder
         h.Settings.ImportRun = True
         h.Run(Support.Process.enService.Import)
@@ -101,6 +107,134 @@ Public Class ImportTests
             End Using
         Finally
             DeleteMails(sTo)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProjectsBillingStatusesContactHistoryPaymentsAndContactsSaveWhatTheFileGives()
+        Dim sExtra As String =
+            <x>
+                <reply proc="spImportProject" return="500"/>
+                <reply proc="spCF_GetAEFieldSet" return="12"/>
+                <reply proc="spCF_GetFieldSetFields">
+                    <result>
+                        <col name="FieldDefKey" type="int"/><col name="FieldName" type="nvarchar(50)"/>
+                        <col name="DisplayType" type="int"/><col name="OnlyAuthorEdit" type="int"/>
+                        <row FieldDefKey="41" FieldName="Region" DisplayType="4" OnlyAuthorEdit="0"/>
+                        <row FieldDefKey="42" FieldName="Budget_Code" DisplayType="4" OnlyAuthorEdit="0"/>
+                    </result>
+                </reply>
+                <reply proc="spCF_tObjectFieldSetInsert"><out name="@oIdentity" value="77"/></reply>
+                <reply proc="spImportPayment" times="1"><out name="@oIdentity" value="81"/></reply>
+                <reply proc="spImportPayment"><out name="@oIdentity" value="82"/></reply>
+                <reply sql="c.OwnerCompanyKey = 7 and CompanyName = 'Acme'">
+                    <result>
+                        <col name="CompanyKey" type="int"/><col name="Address1" type="nvarchar(50)"/><col name="PostalCode" type="nvarchar(50)"/>
+                        <col name="Phone" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
+                        <row CompanyKey="70" Address1=""/>
+                    </result>
+                </reply>
+                <reply sql="from tUser (NOLOCK) Where CompanyKey = 70">
+                    <result>
+                        <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
+                        <row UserKey="601" Phone1="555-9999"/><row UserKey="602" Phone1="555-0202"/>
+                    </result>
+                </reply>
+            </x>.Nodes.Aggregate("", Function(s, n) s & n.ToString())
+        Using h As New JobHarness(Script(sExtra, (13, ""), (29, ""), (2, ""), (20, ""), (1, "")))
+            RunImport(h, "ProjectNumber,ProjectName,ProjectStatusID,HourlyRate,CF_Region,CF_Budget_Code" & vbCrLf &
+                         "P1,Alpha,ACT,125.5,West,BC-7" & vbCrLf,
+                         "ProjectBillingStatusID,ProjectBillingStatus,DisplayOrder" & vbCrLf &
+                         "B1,Billable,1" & vbCrLf & "B2,On hold," & vbCrLf & "B3,Closed,3" & vbCrLf,
+                         "CompanyName,Subject,AssignedTo,FollowUpDate,CompletedDate" & vbCrLf &
+                         "Acme,Kickoff call,jdoe,2/3/2026,2/4/2026" & vbCrLf,
+                         "VendorID,CheckNumber,CheckDate,CashAccountNumber,InvoiceNumber,PaymentAmount" & vbCrLf &
+                         "V1,1001,1/5/2026,1000,INV-1,10" & vbCrLf & "V1,1001,1/5/2026,1000,INV-2,20" & vbCrLf &
+                         "V1,1001,1/9/2026,1000,INV-3,30" & vbCrLf,
+                         "CompanyName,Contact_FirstName,Contact_LastName,Contact_Phone1" & vbCrLf & "Acme,Bob,Stone,555-0202" & vbCrLf)
+
+            ' Projects: the rate keeps its cents, and the CF_ columns go to the project's fields.
+            Assert.Equal(125.5, CDbl(Assert.Single(h.Sql.Log, Function(r) r.Text = "spImportProject").Param("@HourlyRate")))
+            Dim colField = h.Calls("spCF_tFieldValueUpdate")
+            Assert.Equal({41, 42}, colField.Select(Function(r) CInt(r.Param("@FieldDefKey"))))
+            Assert.Equal({"West", "BC-7"}, colField.Select(Function(r) CStr(r.Param("@FieldValue"))))
+            Assert.All(colField, Sub(r) Assert.Equal(77, CInt(r.Param("@ObjectFieldSetKey"))))
+            ' Billing statuses: a blank display order is 0, and the rows after it are saved too.
+            Assert.Equal({1, 0, 3}, h.Calls("spImportProjectBillingStatus").Select(Function(r) CInt(r.Param("@DisplayOrder"))))
+            ' Contact history: the completed date of the file.
+            Assert.Equal("2/4/2026", Assert.Single(h.Calls("spImportContactHistory")).Param("@DateCompleted"))
+            ' Vendor payments: one payment per check date, each with its own details.
+            Assert.Equal({"1/5/2026", "1/9/2026"}, h.Sql.Log.Where(Function(r) r.Text = "spImportPayment").Select(Function(r) CStr(r.Param("@PaymentDate"))))
+            Assert.Equal({81, 81, 82}, h.Calls("spImportPaymentDetail").Select(Function(r) CInt(r.Param("@PaymentKey"))))
+            ' Contacts: of two Bob Stones, the one with the file's phone number is updated.
+            Assert.EndsWith("Where UserKey = 602", Assert.Single(h.Calls("Update tUser Set")).Text)
+            For lKey As Integer = 31 To 35
+                Assert.Equal(3, CInt(h.Calls("sptImportUpdate").Last(Function(r) CInt(r.Param("@ImportKey")) = lKey).Param("@Status")))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProjectTasksKeepEveryPredecessorAndMailBackOnlyTheRowsNotImported()
+        Dim sTo As String = "import-" & Guid.NewGuid.ToString("N")
+        Dim sTaskCols As String() = {"TaskType", "TaskKey", "SubtaskCount", "SummaryTaskKey", "TaskName", "TaskID", "TaskConstraint",
+            "ConstraintDayOfTheWeek", "Duration", "ConstraintDate", "ActStart", "ActComplete", "EventStart", "EventEnd", "WorkAnyDay",
+            "ExcludeFromStatus", "PercComp", "PercCompSeparate", "MustFinishOnPredComplete", "ScheduleTask", "MoneyTask", "TrackBudget",
+            "ProjectOrder", "DisplayOrder", "TaskLevel", "PlanStart", "PlanComplete", "BudgetTaskKey", "PredecessorsComplete",
+            "RecurringFreq", "RecurringParentKey"}
+        Dim sExtra As String =
+            <x>
+                <reply proc="sptProjectGetByNumber"><when name="@ProjectNumber" value="P-100"/>
+                    <result><col name="ProjectKey" type="int"/><row ProjectKey="100"/></result>
+                </reply>
+                <reply proc="sptProjectGetByNumber"><when name="@ProjectNumber" value="P-300"/>
+                    <result><col name="ProjectKey" type="int"/><row ProjectKey="300"/></result>
+                </reply>
+                <reply proc="spScheduleGetTasks">
+                    <result>
+                        <%= From c In sTaskCols Select <col name=<%= c %> type=<%= If(c = "TaskName" OrElse c = "TaskID", "nvarchar(50)", "int") %>/> %>
+                        <row TaskType="2" TaskKey="900" TaskName="Brief" TaskID="T0" ScheduleTask="1" DisplayOrder="1"/>
+                    </result>
+                </reply>
+                <reply proc="sptTaskGetProjectPredecessorList">
+                    <result><col name="TaskPredecessorKey" type="int"/><col name="TaskKey" type="int"/><col name="PredecessorKey" type="int"/></result>
+                </reply>
+                <reply proc="sptTaskPredecessorGetCrossProject">
+                    <result><col name="TaskKey" type="int"/><col name="PredecessorKey" type="int"/></result>
+                </reply>
+                <reply proc="spImportTasks" times="1"/>
+                <reply proc="spImportTasks" return="-2"/>
+                <reply sql="SELECT TempTaskKey, SystemErrors FROM #tTask">
+                    <result>
+                        <col name="TempTaskKey" type="int"/><col name="SystemErrors" type="nvarchar(100)"/>
+                        <row TempTaskKey="-2" SystemErrors="The Task ID T2 already exists."/>
+                    </result>
+                </reply>
+            </x>.Nodes.Aggregate(MAIL_REPLIES, Function(s, n) s & n.ToString())
+        Try
+            Using h As New JobHarness(Script(sExtra, (14, sTo & "-1@example.com"), (14, sTo & "-2@example.com"), (14, sTo & "-3@example.com")), HTTP_PAGE)
+                RunImport(h, "ProjectNumber,TaskID,TaskName,TaskType,Predecessors" & vbCrLf &
+                             "P-100,T1,Design,2," & vbCrLf & "P-200,X1,Ghost,2," & vbCrLf & "P-100,T2,Build,2,T1|T0" & vbCrLf,
+                             "ProjectNumber,TaskID,TaskName,TaskType" & vbCrLf & "P-300,T1,Design,2" & vbCrLf & "P-300,T2,Build,2" & vbCrLf,
+                             "ProjectNumber,TaskID,TaskName,TaskType,Visibility" & vbCrLf & "P-100,T5,Review,2,maybe" & vbCrLf)
+
+                ' P-100: T2 (new key -2) follows both the new T1 (-1) and the project's T0 (900).
+                Assert.Equal({"(-1, -2, -1)", "(-2, -2, 900)"}, h.Calls("INSERT #tTaskPredecessor").Select(Function(r) r.Text.Substring(r.Text.IndexOf("VALUES") + 7)))
+                ' Only the unknown project's row comes back, not the saved P-100 rows.
+                Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""PREDECESSORS"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
+                             """P-200"",""X1"",""Ghost"",""2"","""",""The Project Number: P-200 is not valid."","""",""""" & vbCrLf, MailedCsv(sTo & "-1@example.com"))
+                ' P-300: spImportTasks refuses (-2) and its error lands on the task it names.
+                Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
+                             """P-300"",""T1"",""Design"",""2"","""",""-1"",""300""" & vbCrLf &
+                             """P-300"",""T2"",""Build"",""2"",""The Task ID T2 already exists."",""-2"",""300""" & vbCrLf, MailedCsv(sTo & "-2@example.com"))
+                ' A Visibility that is not yes or no is refused.
+                Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""VISIBILITY"",""SystemErrors""" & vbCrLf &
+                             """P-100"",""T5"",""Review"",""2"",""maybe"",""The value for Visibility is not a valid Yes/No value. """ & vbCrLf, MailedCsv(sTo & "-3@example.com"))
+            End Using
+        Finally
+            For n As Integer = 1 To 3
+                DeleteMails(sTo & "-" & n & "@example.com")
+            Next
         End Try
     End Sub
 
