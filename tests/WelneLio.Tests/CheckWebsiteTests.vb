@@ -12,7 +12,7 @@ Public Class CheckWebsiteTests
 
     <Fact>
     Public Sub WorkingReplyIsLoggedAndOtherReplyRestartsAndMails()
-        Dim sLog As String = AppDomain.CurrentDomain.SetupInformation.ApplicationBase & "ServiceMessages_CheckWebsite.txt"
+        Dim sLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServiceMessages_CheckWebsite.txt")
         Dim sHttp As String = <script>
                                   <reply method="GET" path="/sitetest.aspx" query="test=1" times="1"><body>Working</body></reply>
                                   <reply method="GET" path="/sitetest.aspx" query="test=1"><body>Server Error in '/' Application</body></reply>
