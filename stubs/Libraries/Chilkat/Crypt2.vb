@@ -9,6 +9,8 @@ Namespace Chilkat
     ''' key or IV shorter than needed is padded with zero bytes, a longer one cut.
     ''' </summary>
     Public Class Crypt2
+        Inherits LastErrorBase
+
         Private Shared ReadOnly moCharset As Encoding = Encoding.GetEncoding(1252)
         Private mbKey As Byte() = {}
         Private mbIV As Byte() = {}
@@ -27,7 +29,6 @@ Namespace Chilkat
         Public Property HashAlgorithm As String = "sha1"
         ''' <summary>Key for HMAC; the plain hash methods do not use it.</summary>
         Public Property SecretKey As Byte()
-        Public Property LastErrorText As String = ""
 
         Public Sub SetEncodedKey(ByVal keyStr As String, ByVal encoding As String)
             mbKey = Decode(keyStr, encoding)
@@ -38,63 +39,27 @@ Namespace Chilkat
         End Sub
 
         Public Function EncryptString(ByVal str As String) As Byte()
-            LastErrorText = ""
-            Try
-                Return Transform(moCharset.GetBytes(str), True)
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return Attempt(Of Byte())(Nothing, Function() Transform(moCharset.GetBytes(str), True))
         End Function
 
         Public Function EncryptStringENC(ByVal str As String) As String
-            LastErrorText = ""
-            Try
-                Return Encode(Transform(moCharset.GetBytes(str), True), EncodingMode)
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return Attempt(Of String)(Nothing, Function() Encode(Transform(moCharset.GetBytes(str), True), EncodingMode))
         End Function
 
         Public Function DecryptString(ByVal data As Byte()) As String
-            LastErrorText = ""
-            Try
-                Return moCharset.GetString(Transform(data, False))
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return Attempt(Of String)(Nothing, Function() moCharset.GetString(Transform(data, False)))
         End Function
 
         Public Function DecryptStringENC(ByVal str As String) As String
-            LastErrorText = ""
-            Try
-                Return moCharset.GetString(Transform(Decode(str, EncodingMode), False))
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return Attempt(Of String)(Nothing, Function() moCharset.GetString(Transform(Decode(str, EncodingMode), False)))
         End Function
 
         Public Function HashString(ByVal str As String) As Byte()
-            LastErrorText = ""
-            Try
-                Return Hash(moCharset.GetBytes(str))
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return Attempt(Of Byte())(Nothing, Function() Hash(moCharset.GetBytes(str)))
         End Function
 
         Public Function HashStringENC(ByVal str As String) As String
-            LastErrorText = ""
-            Try
-                Return Encode(Hash(moCharset.GetBytes(str)), EncodingMode)
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return Attempt(Of String)(Nothing, Function() Encode(Hash(moCharset.GetBytes(str)), EncodingMode))
         End Function
 
         Public Sub Dispose()

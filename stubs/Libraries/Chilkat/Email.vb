@@ -18,8 +18,11 @@ Namespace Chilkat
     ''' An e-mail held as a MimeKit message. Addresses and subject live in the message; the bodies,
     ''' attachments and related (inline) items are kept apart and the body is rebuilt from them
     ''' once one of them changes. A message read from a server keeps its own body until then.
+    ''' An error stays in LastErrorText until the next one.
     ''' </summary>
     Public Class Email
+        Inherits LastErrorBase
+
         Private moMsg As MimeMessage
         Private msText As String
         Private msHtml As String
@@ -29,8 +32,6 @@ Namespace Chilkat
         Private moPatterns As New Dictionary(Of String, String)
         Private mbChanged As Boolean = True
         Friend Uidl As String = ""
-
-        Public Property LastErrorText As String = ""
 
         Public Sub New()
             moMsg = New MimeMessage()
@@ -131,13 +132,7 @@ Namespace Chilkat
         End Property
 
         Public Function AddTo(ByVal friendlyName As String, ByVal emailAddress As String) As Boolean
-            Try
-                moMsg.To.Add(New MailboxAddress(friendlyName, emailAddress))
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub() moMsg.To.Add(New MailboxAddress(friendlyName, emailAddress)), bClear:=False)
         End Function
 
         Public Sub ClearTo()
@@ -284,19 +279,15 @@ Namespace Chilkat
 
 #Region "Attachments and related items"
         Public Function AddDataAttachment(ByVal fileName As String, ByVal content As Byte()) As Boolean
-            Try
-                Dim oPart As New MimePart(MimeTypes.GetMimeType(fileName))
-                oPart.Content = New MimeContent(New MemoryStream(content))
-                oPart.ContentDisposition = New ContentDisposition(ContentDisposition.Attachment)
-                oPart.ContentTransferEncoding = ContentEncoding.Base64
-                oPart.FileName = Path.GetFileName(fileName)
-                moAttachments.Add(oPart)
-                mbChanged = True
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Dim oPart As New MimePart(MimeTypes.GetMimeType(fileName))
+                               oPart.Content = New MimeContent(New MemoryStream(content))
+                               oPart.ContentDisposition = New ContentDisposition(ContentDisposition.Attachment)
+                               oPart.ContentTransferEncoding = ContentEncoding.Base64
+                               oPart.FileName = Path.GetFileName(fileName)
+                               moAttachments.Add(oPart)
+                               mbChanged = True
+                           End Sub, bClear:=False)
         End Function
 
         Public ReadOnly Property NumAttachments As Integer
@@ -410,15 +401,11 @@ Namespace Chilkat
 
         Private Function SavePart(ByVal oPart As MimeEntity, ByVal index As Integer, ByVal sDir As String) As Boolean
             If oPart Is Nothing Then Return False
-            Try
-                Dim sName As String = Path.GetFileName(PartName(oPart))
-                If String.IsNullOrEmpty(sName) Then sName = "attachment" & index
-                File.WriteAllBytes(Path.Combine(sDir, sName), PartData(oPart))
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Dim sName As String = Path.GetFileName(PartName(oPart))
+                               If String.IsNullOrEmpty(sName) Then sName = "attachment" & index
+                               File.WriteAllBytes(Path.Combine(sDir, sName), PartData(oPart))
+                           End Sub, bClear:=False)
         End Function
 #End Region
 
@@ -488,44 +475,30 @@ Namespace Chilkat
 
         ''' <summary>Loads the e-mail from an .eml file (as SaveEml or MailMan.SendQ2 write it), replacing what it held.</summary>
         Public Function LoadEml(ByVal emlFilePath As String) As Boolean
-            Try
-                Dim oLoaded As New Email(MimeMessage.Load(emlFilePath), "")
-                moMsg = oLoaded.moMsg
-                msText = oLoaded.msText
-                msHtml = oLoaded.msHtml
-                moAttachments = oLoaded.moAttachments
-                moRelated = oLoaded.moRelated
-                moPatterns.Clear()
-                mbChanged = False
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Dim oLoaded As New Email(MimeMessage.Load(emlFilePath), "")
+                               moMsg = oLoaded.moMsg
+                               msText = oLoaded.msText
+                               msHtml = oLoaded.msHtml
+                               moAttachments = oLoaded.moAttachments
+                               moRelated = oLoaded.moRelated
+                               moPatterns.Clear()
+                               mbChanged = False
+                           End Sub, bClear:=False)
         End Function
 
         Public Function SaveEml(ByVal emlFilePath As String) As Boolean
-            Try
-                ToMime(False).WriteTo(emlFilePath)
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub() ToMime(False).WriteTo(emlFilePath), bClear:=False)
         End Function
 
         ''' <summary>Puts the whole MIME text of the e-mail into sb.</summary>
         Public Function GetMimeSb(ByVal sb As StringBuilder) As Boolean
-            Try
-                Using oStream As New MemoryStream()
-                    ToMime(False).WriteTo(oStream)
-                    sb.Value = Encoding.UTF8.GetString(oStream.ToArray())
-                End Using
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Using oStream As New MemoryStream()
+                                   ToMime(False).WriteTo(oStream)
+                                   sb.Value = Encoding.UTF8.GetString(oStream.ToArray())
+                               End Using
+                           End Sub, bClear:=False)
         End Function
 #End Region
 
@@ -582,20 +555,16 @@ Namespace Chilkat
     End Class
 
     Public Class Mime
+        Inherits LastErrorBase
+
         Private moMsg As MimeMessage
 
-        Public Property LastErrorText As String = ""
-
         Public Function LoadMimeSb(ByVal sb As StringBuilder) As Boolean
-            Try
-                Using oStream As New MemoryStream(Encoding.UTF8.GetBytes(sb.Value))
-                    moMsg = MimeMessage.Load(oStream)
-                End Using
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Using oStream As New MemoryStream(Encoding.UTF8.GetBytes(sb.Value))
+                                   moMsg = MimeMessage.Load(oStream)
+                               End Using
+                           End Sub)
         End Function
 
         ''' <summary>The top-level content type, e.g. "multipart/mixed"; "" before a load.</summary>

@@ -14,6 +14,8 @@ Namespace Chilkat
     ''' a delete (which ends it so the deletion is committed) or Dispose.
     ''' </summary>
     Public Class MailMan
+        Inherits LastErrorBase
+
         Private moPop As Pop3Client
 
         Public Property SmtpHost As String = ""
@@ -40,8 +42,6 @@ Namespace Chilkat
         ''' <summary>Seconds.</summary>
         Public Property ConnectTimeout As Integer = 30
 
-        Public Property LastErrorText As String = ""
-
 #Region "SMTP"
         Private Function SmtpOpen() As SmtpClient
             Dim oSmtp As New SmtpClient()
@@ -66,66 +66,44 @@ Namespace Chilkat
         End Sub
 
         Public Function VerifySmtpConnection() As Boolean
-            LastErrorText = ""
-            Try
-                Using oSmtp = SmtpOpen()
-                    oSmtp.Disconnect(True)
-                End Using
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Using oSmtp = SmtpOpen()
+                                   oSmtp.Disconnect(True)
+                               End Using
+                           End Sub)
         End Function
 
         Public Function VerifySmtpLogin() As Boolean
-            LastErrorText = ""
-            Try
-                Using oSmtp = SmtpOpen()
-                    SmtpLogin(oSmtp)
-                    oSmtp.Disconnect(True)
-                End Using
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Using oSmtp = SmtpOpen()
+                                   SmtpLogin(oSmtp)
+                                   oSmtp.Disconnect(True)
+                               End Using
+                           End Sub)
         End Function
 
         Public Function SendEmail(ByVal email As Email) As Boolean
-            LastErrorText = ""
-            Try
-                Dim oMsg As MimeMessage = email.ToMime(True)
-                Using oSmtp = SmtpOpen()
-                    SmtpLogin(oSmtp)
-                    If SendIndividual Then
-                        Dim oSender As MailboxAddress = If(oMsg.Sender, oMsg.From.Mailboxes.FirstOrDefault())
-                        If oSender Is Nothing Then Throw New InvalidOperationException("The e-mail has no From address.")
-                        For Each oBox In oMsg.To.Mailboxes.Concat(oMsg.Cc.Mailboxes).Concat(oMsg.Bcc.Mailboxes).ToList()
-                            oSmtp.Send(oMsg, oSender, {oBox})
-                        Next
-                    Else
-                        oSmtp.Send(oMsg)
-                    End If
-                    oSmtp.Disconnect(True)
-                End Using
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Dim oMsg As MimeMessage = email.ToMime(True)
+                               Using oSmtp = SmtpOpen()
+                                   SmtpLogin(oSmtp)
+                                   If SendIndividual Then
+                                       Dim oSender As MailboxAddress = If(oMsg.Sender, oMsg.From.Mailboxes.FirstOrDefault())
+                                       If oSender Is Nothing Then Throw New InvalidOperationException("The e-mail has no From address.")
+                                       For Each oBox In oMsg.To.Mailboxes.Concat(oMsg.Cc.Mailboxes).Concat(oMsg.Bcc.Mailboxes).ToList()
+                                           oSmtp.Send(oMsg, oSender, {oBox})
+                                       Next
+                                   Else
+                                       oSmtp.Send(oMsg)
+                                   End If
+                                   oSmtp.Disconnect(True)
+                               End Using
+                           End Sub)
         End Function
 
         ''' <summary>Writes the e-mail as a new .eml file into queueDir instead of sending it.</summary>
         Public Function SendQ2(ByVal email As Email, ByVal queueDir As String) As Boolean
-            LastErrorText = ""
-            Try
-                email.ToMime(True).WriteTo(Path.Combine(queueDir, Guid.NewGuid().ToString("N") & ".eml"))
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub() email.ToMime(True).WriteTo(Path.Combine(queueDir, Guid.NewGuid().ToString("N") & ".eml")))
         End Function
 #End Region
 
@@ -150,14 +128,7 @@ Namespace Chilkat
         End Sub
 
         Public Function Pop3Connect() As Boolean
-            LastErrorText = ""
-            Try
-                PopConnect()
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(AddressOf PopConnect)
         End Function
 
         Public Function Pop3Authenticate() As Boolean
@@ -165,26 +136,12 @@ Namespace Chilkat
         End Function
 
         Public Function Pop3BeginSession() As Boolean
-            LastErrorText = ""
-            Try
-                PopLogin()
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(AddressOf PopLogin)
         End Function
 
         ''' <summary>Sends QUIT, which commits any deletions.</summary>
         Public Function Pop3EndSession() As Boolean
-            LastErrorText = ""
-            Try
-                If moPop IsNot Nothing AndAlso moPop.IsConnected Then moPop.Disconnect(True)
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub() If moPop IsNot Nothing AndAlso moPop.IsConnected Then moPop.Disconnect(True))
         End Function
 
         Public Function VerifyPopConnection() As Boolean
@@ -197,103 +154,69 @@ Namespace Chilkat
 
         ''' <summary>Number of messages in the mailbox, -1 on failure.</summary>
         Public Function CheckMail() As Integer
-            LastErrorText = ""
-            Try
-                PopLogin()
-                Return moPop.Count
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return -1
-            End Try
+            Return Attempt(-1, Function()
+                                   PopLogin()
+                                   Return moPop.Count
+                               End Function)
         End Function
 
         ''' <summary>Headers of every message; numBodyLines above 0 fetches whole messages.</summary>
         Public Function GetAllHeaders(ByVal numBodyLines As Integer) As EmailBundle
-            LastErrorText = ""
-            Try
-                PopLogin()
-                Dim oUidls = moPop.GetMessageUids()
-                Dim oBundle As New EmailBundle
-                For i As Integer = 0 To moPop.Count - 1
-                    If numBodyLines = 0 Then
-                        Using oStream = moPop.GetStream(i, True)
-                            oBundle.Emails.Add(New Email(MimeMessage.Load(oStream), oUidls(i)))
-                        End Using
-                    Else
-                        oBundle.Emails.Add(New Email(moPop.GetMessage(i), oUidls(i)))
-                    End If
-                Next
-                Return oBundle
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return FetchAll(numBodyLines = 0, False)
         End Function
 
         ''' <summary>Downloads every message and leaves it on the server.</summary>
         Public Function CopyMail() As EmailBundle
-            Return FetchAll(False)
+            Return FetchAll(False, False)
         End Function
 
         ''' <summary>Downloads every message, then deletes them all and ends the session.</summary>
         Public Function TransferMail() As EmailBundle
-            Return FetchAll(True)
+            Return FetchAll(False, True)
         End Function
 
-        Private Function FetchAll(ByVal bDelete As Boolean) As EmailBundle
-            LastErrorText = ""
-            Try
-                PopLogin()
-                Dim oUidls = moPop.GetMessageUids()
-                Dim oBundle As New EmailBundle
-                For i As Integer = 0 To moPop.Count - 1
-                    oBundle.Emails.Add(New Email(moPop.GetMessage(i), oUidls(i)))
-                Next
-                If bDelete AndAlso oBundle.MessageCount > 0 Then
-                    moPop.DeleteMessages(0, oBundle.MessageCount)
-                    moPop.Disconnect(True)
-                End If
-                Return oBundle
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+        ' Reads every message, only its headers when bHeaders is set; bDelete then deletes them all and ends the session.
+        Private Function FetchAll(ByVal bHeaders As Boolean, ByVal bDelete As Boolean) As EmailBundle
+            Return Attempt(Of EmailBundle)(Nothing, Function()
+                                                        PopLogin()
+                                                        Dim oUidls = moPop.GetMessageUids()
+                                                        Dim oBundle As New EmailBundle
+                                                        For i As Integer = 0 To moPop.Count - 1
+                                                            Using oStream = moPop.GetStream(i, bHeaders)
+                                                                oBundle.Emails.Add(New Email(MimeMessage.Load(oStream), oUidls(i)))
+                                                            End Using
+                                                        Next
+                                                        If bDelete AndAlso oBundle.MessageCount > 0 Then
+                                                            moPop.DeleteMessages(0, oBundle.MessageCount)
+                                                            moPop.Disconnect(True)
+                                                        End If
+                                                        Return oBundle
+                                                    End Function)
+        End Function
+
+        ' Signs in and gives back the index of the message with this UIDL; throws when there is none.
+        Private Function PopIndex(ByVal uidl As String) As Integer
+            PopLogin()
+            Dim i As Integer = moPop.GetMessageUids().IndexOf(uidl)
+            If i < 0 Then Throw New InvalidOperationException("No message with UIDL " & uidl & ".")
+            Return i
         End Function
 
         ''' <summary>Nothing when no message has this UIDL or the fetch fails.</summary>
         Public Function FetchEmail(ByVal uidl As String) As Email
-            LastErrorText = ""
-            Try
-                PopLogin()
-                Dim i As Integer = moPop.GetMessageUids().IndexOf(uidl)
-                If i < 0 Then
-                    LastErrorText = "No message with UIDL " & uidl & "."
-                    Return Nothing
-                End If
-                Return New Email(moPop.GetMessage(i), uidl)
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return Nothing
-            End Try
+            Return Attempt(Of Email)(Nothing, Function()
+                                                  Dim i As Integer = PopIndex(uidl)
+                                                  Return New Email(moPop.GetMessage(i), uidl)
+                                              End Function)
         End Function
 
         ''' <summary>Deletes the message and ends the session, so the deletion is committed at once.</summary>
         Public Function DeleteByUidl(ByVal uidl As String) As Boolean
-            LastErrorText = ""
-            Try
-                PopLogin()
-                Dim i As Integer = moPop.GetMessageUids().IndexOf(uidl)
-                If i < 0 Then
-                    LastErrorText = "No message with UIDL " & uidl & "."
-                    Return False
-                End If
-                moPop.DeleteMessage(i)
-                moPop.Disconnect(True)
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Dim i As Integer = PopIndex(uidl)
+                               moPop.DeleteMessage(i)
+                               moPop.Disconnect(True)
+                           End Sub)
         End Function
 #End Region
 

@@ -5,21 +5,16 @@ Imports System.Xml
 Namespace Chilkat
 
     Public Class Xml
+        Inherits LastErrorBase
+
         Private moDoc As New XmlDocument()
 
-        Public Property LastErrorText As String = ""
-
         Public Function LoadXml(ByVal xmlData As String) As Boolean
-            LastErrorText = ""
-            Try
-                Dim oDoc As New XmlDocument()
-                oDoc.LoadXml(xmlData)
-                moDoc = oDoc
-                Return True
-            Catch ex As Exception
-                LastErrorText = ex.Message
-                Return False
-            End Try
+            Return Attempt(Sub()
+                               Dim oDoc As New XmlDocument()
+                               oDoc.LoadXml(xmlData)
+                               moDoc = oDoc
+                           End Sub)
         End Function
 
         Public Function AddAttribute(ByVal name As String, ByVal value As String) As Boolean

@@ -28,7 +28,7 @@ Namespace ITHit.WebDAV.Client
         Public Function OpenFolder(path As String) As IFolder
             Dim url As String = If(path.EndsWith("/"), path, path & "/")
             Send("PROPFIND", url, Nothing, "0")
-            Return New WebDavFolder(Me, url)
+            Return New WebDavItem(Me, url)
         End Function
 
         Friend Sub Send(method As String, url As String, data() As Byte, depth As String)
@@ -48,8 +48,9 @@ Namespace ITHit.WebDAV.Client
         End Sub
     End Class
 
-    Friend Class WebDavFolder
-        Implements IFolder
+    ''' <summary>A folder (its URL ends in "/") or a resource.</summary>
+    Friend Class WebDavItem
+        Implements IFolder, IResource
 
         Private moSession As WebDavSession
         Private msUrl As String
@@ -62,24 +63,12 @@ Namespace ITHit.WebDAV.Client
         Public Function CreateFolder(name As String) As IFolder Implements IFolder.CreateFolder
             Dim url As String = msUrl & Uri.EscapeDataString(name) & "/"
             moSession.Send("MKCOL", url, Nothing, Nothing)
-            Return New WebDavFolder(moSession, url)
+            Return New WebDavItem(moSession, url)
         End Function
 
         Public Function CreateResource(name As String) As IResource Implements IFolder.CreateResource
-            Return New WebDavResource(moSession, msUrl & Uri.EscapeDataString(name))
+            Return New WebDavItem(moSession, msUrl & Uri.EscapeDataString(name))
         End Function
-    End Class
-
-    Friend Class WebDavResource
-        Implements IResource
-
-        Private moSession As WebDavSession
-        Private msUrl As String
-
-        Friend Sub New(session As WebDavSession, url As String)
-            moSession = session
-            msUrl = url
-        End Sub
 
         Public Function GetWriteStream(contentLength As Long) As Stream Implements IResource.GetWriteStream
             Return New PutStream(moSession, msUrl, contentLength)

@@ -63,6 +63,7 @@ Namespace nsoftware.IPWorksSSL
 
     Public Class Caldavs
         Private Const CALDAV_NS As String = "urn:ietf:params:xml:ns:caldav"
+        Private Const CALENDAR_BEGIN As String = "BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//WelneLio//Caldavs stand-in//EN" & vbCrLf
 
         ''' <summary>Raised by GetCalendarReport once per VEVENT, with the event's fields loaded.</summary>
         Public Event OnEventDetails(sender As Object, e As CaldavsEventDetailsEventArgs)
@@ -106,7 +107,7 @@ Namespace nsoftware.IPWorksSSL
         Public Function Config(configurationString As String) As String
             Select Case configurationString.Trim().ToLower()
                 Case "startcalendar"
-                    msbCalendar = New StringBuilder("BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//WelneLio//Caldavs stand-in//EN" & vbCrLf)
+                    msbCalendar = New StringBuilder(CALENDAR_BEGIN)
                 Case "buildevent"
                     msbCalendar.Append(BuildEvent())
                 Case "endcalendar"
@@ -163,7 +164,7 @@ Namespace nsoftware.IPWorksSSL
                 ics = msbCalendar.ToString()
                 msbCalendar = Nothing
             Else
-                ics = "BEGIN:VCALENDAR" & vbCrLf & "VERSION:2.0" & vbCrLf & "PRODID:-//WelneLio//Caldavs stand-in//EN" & vbCrLf & BuildEvent() & OtherEvents() & "END:VCALENDAR" & vbCrLf
+                ics = CALENDAR_BEGIN & BuildEvent() & OtherEvents() & "END:VCALENDAR" & vbCrLf
             End If
             Send("PUT", resourceURI, ics, "text/calendar; charset=utf-8", Nothing)
         End Sub
