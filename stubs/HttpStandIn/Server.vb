@@ -99,17 +99,11 @@ Public Class Server
     ''' <param name="script">A script file's path, or the script's XML itself when it starts with "&lt;".</param>
     ''' <param name="logPath">The log file (appended to); "" for none.</param>
     Public Sub New(script As String, logPath As String, httpPorts As IEnumerable(Of Integer), Optional httpsPort As Integer = 0, Optional certPath As String = "")
-        LoadScript(script)
         msLogPath = logPath
         moHttpPorts = httpPorts.ToArray()
         mlHttpsPort = httpsPort
         If httpsPort > 0 Then moCert = New X509Certificate2(certPath, "")
-    End Sub
-
-    ''' <summary>Replaces the script (its use counts start again). Takes a path or the XML itself.</summary>
-    Public Sub LoadScript(script As String)
         Dim doc = If(script.TrimStart().StartsWith("<"), XDocument.Parse(script), XDocument.Load(script))
-        Dim entries As New List(Of Entry)
         For Each x In doc.Root.Elements("reply")
             Dim e As New Entry With {.Method = x.@method, .Host = x.@host, .Path = x.@path, .Query = x.@query, .BodyContains = x.@bodyContains, .Forward = x.@forward}
             If x.@times IsNot Nothing Then e.Times = CInt(x.@times)
@@ -118,12 +112,8 @@ Public Class Server
                 e.Headers.Add(New KeyValuePair(Of String, String)(h.@name, h.Value))
             Next
             e.Body = If(x.Element("body") Is Nothing, "", x.Element("body").Value)
-            entries.Add(e)
+            moEntries.Add(e)
         Next
-        SyncLock moEntries
-            moEntries.Clear()
-            moEntries.AddRange(entries)
-        End SyncLock
     End Sub
 
     ''' <summary>A copy of the requests received so far, in order.</summary>
@@ -202,7 +192,7 @@ Public Class Server
                 r.Host = If(r.Headers("Host"), "").Split(":"c)(0)
                 r.Url = If(https, "https://", "http://") & r.Headers("Host") & sTarget
                 If String.Compare(r.Headers("Expect"), "100-continue", True) = 0 Then Write(s, "HTTP/1.1 100 Continue" & vbCrLf & vbCrLf)
-                r.Body = Encoding.UTF8.GetString(ReadBody(s, r.Headers))
+                r.Body = Encoding.UTF8.GetString(New BinaryReader(s).ReadBytes(CInt(If(r.Headers("Content-Length"), "0"))))
 
                 Dim e = Answer(r)
                 Dim sb As New StringBuilder
@@ -213,7 +203,7 @@ Public Class Server
                 Dim body = Encoding.UTF8.GetBytes(e.Body)
                 sb.Append("Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
                 Write(s, sb.ToString())
-                If r.Method <> "HEAD" Then s.Write(body, 0, body.Length)
+                s.Write(body, 0, body.Length)
                 s.Flush()
                 s.Close()
             End Using
@@ -321,33 +311,6 @@ Public Class Server
         Loop
         Return Encoding.UTF8.GetString(bytes.ToArray())
     End Function
-
-    Private Shared Function ReadBody(s As Stream, headers As NameValueCollection) As Byte()
-        Dim ms As New MemoryStream
-        If String.Compare(headers("Transfer-Encoding"), "chunked", True) = 0 Then
-            Do
-                Dim n = Convert.ToInt32(ReadLine(s).Split(";"c)(0).Trim(), 16)
-                If n = 0 Then Exit Do
-                ReadExactly(s, n, ms)
-                ReadLine(s)
-            Loop
-            Do While ReadLine(s) <> "" ' trailer
-            Loop
-        ElseIf headers("Content-Length") IsNot Nothing Then
-            ReadExactly(s, CInt(headers("Content-Length")), ms)
-        End If
-        Return ms.ToArray()
-    End Function
-
-    Private Shared Sub ReadExactly(s As Stream, n As Integer, into As MemoryStream)
-        Dim buf(8191) As Byte
-        Do While n > 0
-            Dim got = s.Read(buf, 0, Math.Min(n, buf.Length))
-            If got <= 0 Then Exit Do
-            into.Write(buf, 0, got)
-            n -= got
-        Loop
-    End Sub
 
     Private Shared Sub Write(s As Stream, sText As String)
         Dim b = Encoding.ASCII.GetBytes(sText)

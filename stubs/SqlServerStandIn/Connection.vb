@@ -6,7 +6,7 @@ Namespace SqlServerStandIn
 
 Friend Class Connection
     Private Const DONE_MORE As Integer = &H1, DONE_ERROR As Integer = &H2, DONE_COUNT As Integer = &H10, DONE_ATTN As Integer = &H20
-    Private Const CMD_SELECT As Integer = &HC1, CMD_UPDATE As Integer = &HC5
+    Private Const CMD_SELECT As Integer = &HC1
 
     Private moServer As Server
     Private moClient As TcpClient
@@ -65,26 +65,18 @@ Friend Class Connection
     ''' <summary>The payload of the next message (its packets joined); Nothing when the client has gone.</summary>
     Private Function ReadMessage() As Byte()
         Dim ms As New MemoryStream
+        Dim oReader As New BinaryReader(moStream)
         Dim bFirst As Boolean = True
         Do
-            Dim bHeader As Byte() = ReadExactly(8)
-            If bHeader Is Nothing Then Return Nothing
+            Dim bHeader As Byte() = oReader.ReadBytes(8)
+            If bHeader.Length < 8 Then Return Nothing
             If bFirst Then mbyType = bHeader(0) : mbyStatus = bHeader(1) : bFirst = False
-            Dim bBody As Byte() = ReadExactly(bHeader(2) * 256 + bHeader(3) - 8)
-            If bBody Is Nothing Then Return Nothing
+            Dim lLen As Integer = bHeader(2) * 256 + bHeader(3) - 8
+            Dim bBody As Byte() = oReader.ReadBytes(lLen)
+            If bBody.Length < lLen Then Return Nothing
             ms.Write(bBody, 0, bBody.Length)
             If (bHeader(1) And &H1) <> 0 Then Return ms.ToArray
         Loop
-    End Function
-    Private Function ReadExactly(lCount As Integer) As Byte()
-        Dim bData(lCount - 1) As Byte
-        Dim lDone As Integer = 0
-        Do While lDone < lCount
-            Dim lRead As Integer = moStream.Read(bData, lDone, lCount - lDone)
-            If lRead <= 0 Then Return Nothing
-            lDone += lRead
-        Loop
-        Return bData
     End Function
 
     ''' <summary>Sends a token stream as tabular-result packets of the agreed size.</summary>
@@ -195,7 +187,7 @@ Friend Class Connection
         Send(w)
     End Sub
 
-    ''' <summary>Result sets, each ended by a DONE or DONEINPROC with its row count, then the affected count.</summary>
+    ''' <summary>Result sets, each ended by a DONE or DONEINPROC with its row count.</summary>
     Private Sub WriteResults(w As TdsWriter, rep As Reply, bDone As Byte)
         For Each rs In rep.Results
             If rs.Cols.Count = 0 Then Continue For
@@ -215,7 +207,6 @@ Friend Class Connection
             Next
             w.Done(bDone, DONE_MORE Or DONE_COUNT, CMD_SELECT, rs.Rows.Count)
         Next
-        If rep.Affected >= 0 Then w.Done(bDone, DONE_MORE Or DONE_COUNT, CMD_UPDATE, rep.Affected)
     End Sub
 
     Private Class RpcParam

@@ -59,11 +59,9 @@ End Class
 Friend Class Reply
     Public Proc As String
     Public Sql As String
-    Public IsRegex As Boolean
     Public Times As Integer = -1
     Public Used As Integer
     Public ReturnStatus As Integer
-    Public Affected As Long = -1
     Public Whens As New List(Of KeyValuePair(Of String, String))
     Public Outs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Public Results As New List(Of ResultSet)
@@ -78,10 +76,8 @@ Public Class Script
             Dim rep As New Reply
             rep.Proc = CStr(x.Attribute("proc"))
             rep.Sql = CStr(x.Attribute("sql"))
-            rep.IsRegex = CStr(x.Attribute("regex")) = "1" OrElse CStr(x.Attribute("regex")) = "true"
             If x.Attribute("times") IsNot Nothing Then rep.Times = CInt(x.Attribute("times").Value)
             If x.Attribute("return") IsNot Nothing Then rep.ReturnStatus = CInt(x.Attribute("return").Value)
-            If x.Attribute("affected") IsNot Nothing Then rep.Affected = CLng(x.Attribute("affected").Value)
             For Each xWhen In x.Elements("when")
                 rep.Whens.Add(New KeyValuePair(Of String, String)(xWhen.Attribute("name").Value.TrimStart("@"c), CStr(xWhen.Attribute("value"))))
             Next
@@ -94,18 +90,7 @@ Public Class Script
                     rs.Cols.Add(TdsCol.FromScript(If(CStr(xCol.Attribute("name")), ""), xCol.Attribute("type").Value))
                 Next
                 For Each xRow In xResult.Elements("row")
-                    Dim oRow(rs.Cols.Count - 1) As Object
-                    Dim colV As List(Of XElement) = xRow.Elements("v").ToList
-                    For i As Integer = 0 To rs.Cols.Count - 1
-                        Dim sValue As String
-                        If colV.Count > 0 Then
-                            sValue = If(CStr(colV(i).Attribute("null")) = "1", Nothing, colV(i).Value)
-                        Else
-                            sValue = CStr(xRow.Attribute(rs.Cols(i).Name))
-                        End If
-                        oRow(i) = rs.Cols(i).ToValue(sValue)
-                    Next
-                    rs.Rows.Add(oRow)
+                    rs.Rows.Add(rs.Cols.Select(Function(c) c.ToValue(CStr(xRow.Attribute(c.Name)))).ToArray)
                 Next
                 rep.Results.Add(rs)
             Next
@@ -133,7 +118,6 @@ Public Class Script
     Private Shared Function TextMatches(rep As Reply, bProc As Boolean, sText As String) As Boolean
         Dim sPattern As String = If(bProc, rep.Proc, rep.Sql)
         If sPattern Is Nothing Then Return False
-        If rep.IsRegex Then Return Regex.IsMatch(sText, sPattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If bProc Then Return String.Equals(ProcName(sText), ProcName(sPattern), StringComparison.OrdinalIgnoreCase)
         Return Squash(sText).Contains(Squash(sPattern))
     End Function

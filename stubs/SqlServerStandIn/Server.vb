@@ -4,7 +4,7 @@
 ' no encryption, and nothing is stored: a reply gives only what its script entry says.
 '
 '   mono SqlServerStandIn.exe --port 14330 --script s.xml [--log calls.log]
-'   (runs until killed, or until stdin closes when stdin is not /dev/null)
+'   (runs until killed)
 '   In-process: Dim s As New SqlServerStandIn.Server(14330, sXml, "calls.log") : s.Start() ... s.Log ... s.Stop()
 '   Connection string: server=127.0.0.1,14330;database=X;User ID=u;password=p
 '
@@ -17,23 +17,20 @@
 '         <col name="Name" type="nvarchar(50)"/>                 numeric money smallmoney float real datetime date
 '         <row ImportID="1" Name="a"/>                           smalldatetime datetime2 uniqueidentifier nvarchar(n|max)
 '         <row ImportID="2"/>                                    nchar ntext varchar(n|max) char text varbinary(n|max)
-'         <row><v>3</v><v null="1"/></row>                       binary image xml (the last seven go out as their
-'       </result>                                                var/max forms); a missing attribute = NULL;
-'                                                                <v> children give the values by position
+'       </result>                                                binary image xml (the last seven go out as their
+'                                                                var/max forms); a missing attribute = NULL
 '       <out name="@oIdentity" value="17"/>                    output parameter (no value = NULL; none = input value)
 '     </reply>
-'     <reply sql="update tImport set" affected="2"/>          sql: substring of the batch or sp_executesql text,
-'     <reply sql="^select\s+1$" regex="1"/>                     ignoring case, whitespace and []; regex="1": a pattern
-'   </script>
+'     <reply sql="update tImport set"/>                       sql: substring of the batch or sp_executesql text,
+'   </script>                                                   ignoring case, whitespace and []
 ' Values are invariant culture: 12.50, 2024-01-31 13:45:00, 0x0A0B. times="N": used N times, then the next
-' matching reply answers. return: RETURNSTATUS (default 0); affected: rows affected. Unmatched calls get
+' matching reply answers. return: RETURNSTATUS (default 0). Unmatched calls get
 ' no rows and return status 0, and are logged with "-- no match". SqlBulkCopy takes the target columns
 ' from the reply to "select * from [dbo].[table]" and each row it sends is logged as a BULK request.
 ' Log lines: KIND text name=value, ... with KIND one of LOGIN RPC SQL TRAN BULK ATTENTION.
 
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Runtime.InteropServices
 Imports System.Threading
 
 Namespace SqlServerStandIn
@@ -42,7 +39,6 @@ Public Class Server
     Private mlPort As Integer
     Private msLogPath As String
     Private moListener As TcpListener
-    Private moThread As Thread
     Private mcolLog As New List(Of Request)
     Private mcolClients As New List(Of TcpClient)
     Private mlSpid As Integer = 50
@@ -76,8 +72,8 @@ Public Class Server
         moListener = New TcpListener(IPAddress.Loopback, mlPort)
         moListener.Start()
         mlPort = CType(moListener.LocalEndpoint, IPEndPoint).Port
-        moThread = New Thread(AddressOf Accept) With {.IsBackground = True}
-        moThread.Start()
+        Dim t As New Thread(AddressOf Accept) With {.IsBackground = True}
+        t.Start()
     End Sub
 
     Public Sub [Stop]()
@@ -128,10 +124,6 @@ Public Class Server
         Console.Error.WriteLine("SqlServerStandIn: " & sMessage)
     End Sub
 
-    <DllImport("libc", EntryPoint:="readlink")>
-    Private Shared Function ReadLink(sPath As String, bBuffer As Byte(), lSize As IntPtr) As IntPtr
-    End Function
-
     Public Shared Function Main(args As String()) As Integer
         Dim lPort As Integer = 14330
         Dim sScript As String = Nothing, sLog As String = Nothing
@@ -149,14 +141,7 @@ Public Class Server
         Dim oServer As New Server(lPort, File.ReadAllText(sScript), sLog)
         oServer.Start()
         Console.WriteLine("SqlServerStandIn listening on 127.0.0.1," & oServer.Port)
-        Dim bLink(255) As Byte
-        Dim lLen As Integer = ReadLink("/proc/self/fd/0", bLink, New IntPtr(256)).ToInt32
-        If lLen > 0 AndAlso Encoding.ASCII.GetString(bLink, 0, lLen) = "/dev/null" Then
-            Thread.Sleep(Timeout.Infinite)
-        End If
-        Do While Console.In.ReadLine() IsNot Nothing
-        Loop
-        oServer.Stop()
+        Thread.Sleep(Timeout.Infinite)
         Return 0
     End Function
 End Class
