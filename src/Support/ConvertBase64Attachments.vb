@@ -14,7 +14,6 @@ Namespace Support
     ''' </summary>
     Public Class ConvertBase64Attachments
 
-        Private msConn As String
         Private d As DAL
         Private u As New Utilities
 
@@ -28,7 +27,6 @@ Namespace Support
         Private Const ksDataURI As String = "data:image/([a-zA-Z0-9.+-]+);base64,([A-Za-z0-9+/=\s]+)"
 
         Public Sub New(ByVal connectionString As String, ByVal companySettings As CompanySettings, ByVal settings As Config, ByVal tzs As Hashtable)
-            msConn = connectionString
             d = New DAL(connectionString)
         End Sub
 
@@ -37,13 +35,7 @@ Namespace Support
         ''' swallowed.
         ''' </summary>
         Private Sub LogMessage(ByVal ms As String)
-            Try
-                Dim oWrite As New StreamWriter(System.AppDomain.CurrentDomain.SetupInformation.ApplicationBase & "MessagesBase64.txt", True)
-                oWrite.WriteLine(Now.ToString & " " & ms)
-                oWrite.Close()
-            Catch ex As Exception
-
-            End Try
+            Common.LogMessage(Now.ToString & " " & ms, "MessagesBase64.txt", True)
         End Sub
 
         ''' <summary>

@@ -52,16 +52,11 @@ Public Class Recurrence
     Public Sub GetEvents(ByVal row As DataRowView)
         dtResult = row.Row.Table.Clone()
         Try
-            Dim tz As Win32TimeZone = Nothing
-            Dim lIndex As Long = u.OverrideNull(ColumnValue(row, "TimeZoneIndex"), CLng(mlTimeZoneIndex))
-            If tzs.ContainsKey(CInt(lIndex)) Then
-                tz = tzs(CInt(lIndex))
-            ElseIf tzs.ContainsKey(mlTimeZoneIndex) Then
-                tz = tzs(mlTimeZoneIndex)
-            End If
+            Dim lIndex As Integer = u.OverrideNull(ColumnValue(row, "TimeZoneIndex"), CLng(mlTimeZoneIndex))
+            If Not tzs.ContainsKey(lIndex) Then lIndex = mlTimeZoneIndex
 
-            Dim dteFirst As Date = ToLocal(tz, CDate(row("EventStart")))
-            Dim tsLength As TimeSpan = ToLocal(tz, CDate(row("EventEnd"))) - dteFirst
+            Dim dteFirst As Date = u.ToLocalTime(CDate(row("EventStart")), lIndex, tzs)
+            Dim tsLength As TimeSpan = u.ToLocalTime(CDate(row("EventEnd")), lIndex, tzs) - dteFirst
             Dim sFreq As String = u.OverrideNull(ColumnValue(row, "Freq"), "").Trim.ToUpper
             Dim lInterval As Long = u.OverrideNull(ColumnValue(row, "Interval"), 0L)
             Dim lByMonthDay As Long = u.OverrideNull(ColumnValue(row, "ByMonthDay"), 0L)
@@ -146,12 +141,12 @@ Public Class Recurrence
                     lFound += 1
                     Dim dteOccEnd As Date = dteOccStart.Add(tsLength)
                     If dteOccEnd >= dteStartDate Then
-                        Dim dteUtcStart As Date = ToUtc(tz, dteOccStart)
+                        Dim dteUtcStart As Date = u.ToUTCTime(dteOccStart, lIndex, tzs)
                         If Not alSkip.Contains(dteUtcStart.Date) Then
                             dtResult.ImportRow(row.Row)
                             Dim rowNew As DataRow = dtResult.Rows(dtResult.Rows.Count - 1)
                             rowNew("EventStart") = dteUtcStart
-                            rowNew("EventEnd") = ToUtc(tz, dteOccEnd)
+                            rowNew("EventEnd") = u.ToUTCTime(dteOccEnd, lIndex, tzs)
                         End If
                     End If
                 Next
@@ -229,16 +224,6 @@ Public Class Recurrence
     Private Function ColumnValue(ByVal row As DataRowView, ByVal sColumn As String) As Object
         If Not row.Row.Table.Columns.Contains(sColumn) Then Return DBNull.Value
         Return row(sColumn)
-    End Function
-
-    Private Function ToLocal(ByVal tz As Win32TimeZone, ByVal dteUtc As Date) As Date
-        If tz Is Nothing Then Return dteUtc
-        Return tz.ToLocalTime(dteUtc)
-    End Function
-
-    Private Function ToUtc(ByVal tz As Win32TimeZone, ByVal dteLocal As Date) As Date
-        If tz Is Nothing Then Return dteLocal
-        Return tz.ToUniversalTime(dteLocal, tz.IsDaylightSavingTime(dteLocal))
     End Function
 End Class
 End Namespace

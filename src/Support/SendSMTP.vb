@@ -14,12 +14,10 @@ Namespace Support
     ''' </summary>
     Public Class SendSMTP
 
-        Private msConn As String
         Private d As DAL
         Private u As New Utilities
 
         Public Sub New(ByVal connectionString As String)
-            msConn = connectionString
             d = New DAL(connectionString)
         End Sub
 
@@ -28,13 +26,7 @@ Namespace Support
         ''' swallowed.
         ''' </summary>
         Private Sub LogMessage(ByVal ms As String)
-            Try
-                Dim oWrite As New StreamWriter(System.AppDomain.CurrentDomain.SetupInformation.ApplicationBase & "MessagesSMTP.txt", True)
-                oWrite.WriteLine(Now.ToString & " " & ms)
-                oWrite.Close()
-            Catch ex As Exception
-
-            End Try
+            Common.LogMessage(Now.ToString & " " & ms, "MessagesSMTP.txt", True)
         End Sub
 
         ''' <summary>
@@ -43,17 +35,10 @@ Namespace Support
         ''' </summary>
         Public Sub process(ByVal settings As Config)
             Try
-                Dim sSQL As String
                 Dim sPath As String
                 Dim dr As DataRow
-
-                sSQL = "select c.CompanyKey "
-                sSQL &= "from tPreference p (nolock) "
-                sSQL &= "inner join tCompany c (nolock) on p.CompanyKey = c.CompanyKey "
-                sSQL &= "where c.OwnerCompanyKey is null "
-                sSQL &= "and c.Active = 1 "
-                sSQL &= "and ISNULL(p.SMTPServer, '') > ''"
-                Dim dt As DataTable = d.ExecuteDataTable(CommandType.Text, sSQL)
+                Dim dt As DataTable = d.ExecuteDataTable(CommandType.Text, "select c.CompanyKey from tPreference p (nolock) inner join tCompany c (nolock) on p.CompanyKey = c.CompanyKey " &
+                                                         "where c.OwnerCompanyKey is null and c.Active = 1 and ISNULL(p.SMTPServer, '') > ''")
 
                 For Each dr In dt.Rows
                     sPath = u.EndsWith(u.OverrideNull(settings.SMTPPath), "\") & dr("CompanyKey")
