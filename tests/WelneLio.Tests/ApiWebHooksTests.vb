@@ -4,11 +4,15 @@
 ''' archived, failed ones get another attempt, and rows that have had ten attempts are archived as given up.
 ''' </summary>
 Public Class ApiWebHooksTests
-    Private Const QUEUE_COLUMNS As String =
-        "<col name='Action' type='nvarchar(1)'/><col name='Attempts' type='int'/><col name='Entity' type='nvarchar(50)'/>" &
-        "<col name='EntityKey' type='int'/><col name='Url' type='nvarchar(200)'/><col name='APIAccessToken' type='nvarchar(50)'/>" &
-        "<col name='UserToken' type='nvarchar(50)'/><col name='CompanyKey' type='int'/><col name='ActionDate' type='datetime'/>" &
-        "<col name='ApiHookKey' type='int'/><col name='ProjectNumber' type='nvarchar(50)'/><col name='ProjectName' type='nvarchar(50)'/>"
+    ''' <summary>The SQL script: the queued changes sRows (rows of sptApiQueueGetList).</summary>
+    Private Shared Function Queue(sRows As String) As String
+        Return "<script><reply proc='sptApiQueueGetList'><result>" &
+            "<col name='Action' type='nvarchar(1)'/><col name='Attempts' type='int'/><col name='Entity' type='nvarchar(50)'/>" &
+            "<col name='EntityKey' type='int'/><col name='Url' type='nvarchar(200)'/><col name='APIAccessToken' type='nvarchar(50)'/>" &
+            "<col name='UserToken' type='nvarchar(50)'/><col name='CompanyKey' type='int'/><col name='ActionDate' type='datetime'/>" &
+            "<col name='ApiHookKey' type='int'/><col name='ProjectNumber' type='nvarchar(50)'/><col name='ProjectName' type='nvarchar(50)'/>" &
+            sRows & "</result></reply></script>"
+    End Function
 
     ''' <summary>The entity key as the job puts it in a URL: encrypted, then URL-token encoded.</summary>
     Private Shared Function Key(sKey As String) As String
@@ -17,10 +21,9 @@ Public Class ApiWebHooksTests
 
     <Fact>
     Public Sub PostsChangedAndDeletedRecordsToSubscribersAndArchivesThem()
-        Dim sSql As String = "<script><reply proc='sptApiQueueGetList'><result>" & QUEUE_COLUMNS &
+        Dim sSql As String = Queue(
             "<row Action='U' Attempts='0' Entity='tTask' EntityKey='501' Url='http://localhost:8088/hooks/a' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ActionDate='2026-01-02 10:00:00' ApiHookKey='11'/>" &
-            "<row Action='D' Attempts='0' Entity='tProject' EntityKey='77' Url='http://localhost:8088/hooks/b' CompanyKey='7' ActionDate='2026-01-02 11:00:00' ApiHookKey='12' ProjectNumber='P-1' ProjectName='Roof'/>" &
-            "</result></reply></script>"
+            "<row Action='D' Attempts='0' Entity='tProject' EntityKey='77' Url='http://localhost:8088/hooks/b' CompanyKey='7' ActionDate='2026-01-02 11:00:00' ApiHookKey='12' ProjectNumber='P-1' ProjectName='Roof'/>")
         Dim sHttp As String = <script>
                                   <reply method="GET" path="/api/beta1/tasks"><body>{"data":{"TaskName":"Frame walls"}}</body></reply>
                                   <reply method="POST" path="/hooks/*"><body>ok</body></reply>
@@ -50,10 +53,9 @@ Public Class ApiWebHooksTests
     ''' <summary>A subscriber that answers with an error counts an attempt; a row with ten attempts is given up unsent.</summary>
     <Fact>
     Public Sub FailedDeliveryCountsAnAttemptAndTenthAttemptIsGivenUp()
-        Dim sSql As String = "<script><reply proc='sptApiQueueGetList'><result>" & QUEUE_COLUMNS &
+        Dim sSql As String = Queue(
             "<row Action='D' Attempts='10' Entity='tTodo' EntityKey='5' Url='http://localhost:8088/hooks/gone' CompanyKey='7' ApiHookKey='21'/>" &
-            "<row Action='U' Attempts='3' Entity='tTodo' EntityKey='6' Url='http://localhost:8088/hooks/down' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='22'/>" &
-            "</result></reply></script>"
+            "<row Action='U' Attempts='3' Entity='tTodo' EntityKey='6' Url='http://localhost:8088/hooks/down' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='22'/>")
         Dim sHttp As String = <script>
                                   <reply method="GET" path="/api/beta1/todos"><body>{"data":{"TodoKey":"6"}}</body></reply>
                                   <reply method="POST" path="/hooks/down" status="500"><body>down</body></reply>
@@ -74,12 +76,11 @@ Public Class ApiWebHooksTests
     ''' <summary>Each row is judged by its own reply: errors of a refused delete or of a failed fetch do not fail the next row.</summary>
     <Fact>
     Public Sub DeliveredRowAfterAFailedCallIsArchived()
-        Dim sSql As String = "<script><reply proc='sptApiQueueGetList'><result>" & QUEUE_COLUMNS &
+        Dim sSql As String = Queue(
             "<row Action='D' Attempts='0' Entity='tProject' EntityKey='77' Url='http://localhost:8088/hooks/refuse' CompanyKey='7' ApiHookKey='31'/>" &
             "<row Action='U' Attempts='0' Entity='tTodo' EntityKey='602' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='32'/>" &
             "<row Action='U' Attempts='0' Entity='tDiary' EntityKey='603' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='33'/>" &
-            "<row Action='U' Attempts='0' Entity='tTodo' EntityKey='604' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='34'/>" &
-            "</result></reply></script>"
+            "<row Action='U' Attempts='0' Entity='tTodo' EntityKey='604' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='34'/>")
         ' the todos answer; the conversation fetch gets no script entry (404)
         Dim sHttp As String = <script>
                                   <reply method="GET" path="/api/beta1/todos"><body>{"data":{}}</body></reply>

@@ -57,19 +57,9 @@ Public Class CalendarTests
                         <row Email=<%= sTo %> FirstName="Ann" LastName="Lee" TimeZoneIndex="35" LanguageID="EN"/>
                     </result>
                 </reply>
-                <reply proc="sptPreferenceGet">
-                    <result>
-                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/><col name="EmailFooter" type="nvarchar(50)"/>
-                        <row SMTPServer="" SSOURLPrefix="" EmailFooter=""/>
-                    </result>
-                </reply>
-                <reply proc="sptEmailDataInsert" return="55"/>
-                <reply proc="sptUrlInsert" return="901"/>
+                <%= JobHarness.MailReplies() %>
             </script>.ToString()
-        Dim sHttp As String = <script>
-                                  <reply method="GET" path="/platinum/launch.aspx"><body>&lt;p&gt;Design review starts soon&lt;/p&gt;</body></reply>
-                              </script>.ToString()
-        Using h As New JobHarness(sSql, sHttp)
+        Using h As New JobHarness(sSql, JobHarness.LaunchPage("<p>Design review starts soon</p>"))
             h.Settings.CalendarRun = True
             h.Run(Support.Process.enService.Calendar)
 

@@ -1,5 +1,18 @@
 ''' <summary>DailyTasks: once the daily time has passed, one pass runs the nightly steps and moves the time on a day.</summary>
 Public Class DailyTasksTests
+    ''' <summary>One pass of the job due at dteDue; returns the times file it saved, which is put back as it was.</summary>
+    Private Shared Function RunDue(h As JobHarness, dteDue As Date) As String
+        Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
+        Dim sTimes As String = File.ReadAllText(sTimesFile)
+        Try
+            h.Settings.AutoDailyTasksTime = dteDue
+            h.Run(Support.Process.enService.DailyTasks)
+            Return File.ReadAllText(sTimesFile)
+        Finally
+            File.WriteAllText(sTimesFile, sTimes)
+        End Try
+    End Function
+
     <Fact>
     Public Sub ValidatesProjectTaskCodesRunsNightlyStepsAndMovesTimeOn()
         ' The other steps' lists come back empty, as from a database holding nothing for them.
@@ -33,38 +46,29 @@ Public Class DailyTasksTests
                 <reply method="GET" path="/validate" query="projectNumber=1001"><body>{"valid": true}</body></reply>
                 <reply method="GET" path="/validate" query="projectNumber=1002"><body>{"valid": false, "errorMessage": "Task closed", "errorMessageCode": "E12"}</body></reply>
             </script>.ToString()
-        ' The job saves the next run time into the site's times file; it is put back afterwards.
-        Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
-        Dim sTimes As String = File.ReadAllText(sTimesFile)
-
         Using h As New JobHarness(sScript, sHttp)
-            Try
-                Dim dteDue As Date = Now.Date.AddHours(-19)
-                h.Settings.AutoDailyTasksTime = dteDue
-                h.Run(Support.Process.enService.DailyTasks)
+            Dim dteDue As Date = Now.Date.AddHours(-19)
+            Dim sSaved As String = RunDue(h, dteDue)
 
-                ' Each task code is checked with the service (twice: the LL check and the PRIVEBEX check) and its result stored.
-                Assert.Contains("projectNumber=1001&taskNumber=T1&taskId=&workOrderNumber=&expenditureType=Labor&expenditureItemDate=04-Mar-2030&personNumber=P7", h.Http.Log(0).Query)
-                Dim colResults = h.Calls("sptCBCodePercentSetValidation")
-                Assert.Equal(4, colResults.Count)
-                Assert.Equal(31, CInt(colResults(0).Param("@CBCodePercentKey")))
-                Assert.Equal("OK", colResults(0).Param("@ValidationError"))
-                Assert.Equal(32, CInt(colResults(1).Param("@CBCodePercentKey")))
-                Assert.StartsWith("<br>Error Code: E12<br>Error: Task closed<br><b>Input Parameters used are:</b>", CStr(colResults(1).Param("@ValidationError")))
+            ' Each task code is checked with the service (twice: the LL check and the PRIVEBEX check) and its result stored.
+            Assert.Contains("projectNumber=1001&taskNumber=T1&taskId=&workOrderNumber=&expenditureType=Labor&expenditureItemDate=04-Mar-2030&personNumber=P7", h.Http.Log(0).Query)
+            Dim colResults = h.Calls("sptCBCodePercentSetValidation")
+            Assert.Equal(4, colResults.Count)
+            Assert.Equal(31, CInt(colResults(0).Param("@CBCodePercentKey")))
+            Assert.Equal("OK", colResults(0).Param("@ValidationError"))
+            Assert.Equal(32, CInt(colResults(1).Param("@CBCodePercentKey")))
+            Assert.StartsWith("<br>Error Code: E12<br>Error: Task closed<br><b>Input Parameters used are:</b>", CStr(colResults(1).Param("@ValidationError")))
 
-                ' Planning project hours, the purge, metrics and the nightly rollups all ran.
-                Assert.Equal(100, CInt(Assert.Single(h.Calls("sptTaskUserHourGetForPlanningProject")).Param("@PlanningProjectKey")))
-                For Each sProc In {"spCMPurge", "sptCompanyMetricsUpdate", "sptProjectRollupDailyMetrics", "spBurnChartRollup", "sptTimeRollupQueueUpdate", "sptCampaignRollupQueueUpdate"}
-                    Assert.Single(h.Calls(sProc))
-                Next
-                Assert.Equal(DBNull.Value, Assert.Single(h.Calls("sptProjectRollupUpdateCompany")).Param("@CompanyKey"))
+            ' Planning project hours, the purge, metrics and the nightly rollups all ran.
+            Assert.Equal(100, CInt(Assert.Single(h.Calls("sptTaskUserHourGetForPlanningProject")).Param("@PlanningProjectKey")))
+            For Each sProc In {"spCMPurge", "sptCompanyMetricsUpdate", "sptProjectRollupDailyMetrics", "spBurnChartRollup", "sptTimeRollupQueueUpdate", "sptCampaignRollupQueueUpdate"}
+                Assert.Single(h.Calls(sProc))
+            Next
+            Assert.Equal(DBNull.Value, Assert.Single(h.Calls("sptProjectRollupUpdateCompany")).Param("@CompanyKey"))
 
-                ' The next run is a day on, in the settings and in the saved file.
-                Assert.Equal(dteDue.AddDays(1), h.Settings.AutoDailyTasksTime)
-                Assert.Contains(dteDue.AddDays(1).ToString(), File.ReadAllText(sTimesFile))
-            Finally
-                File.WriteAllText(sTimesFile, sTimes)
-            End Try
+            ' The next run is a day on, in the settings and in the saved file.
+            Assert.Equal(dteDue.AddDays(1), h.Settings.AutoDailyTasksTime)
+            Assert.Contains(dteDue.AddDays(1).ToString(), sSaved)
         End Using
     End Sub
 
@@ -103,31 +107,23 @@ Public Class DailyTasksTests
                         {"account_id": "acc-1", "transaction_id": "tx-2", "amount": 9, "name": "Taxi", "date": "2026-03-03", "pending": true, "account_owner": null}]}</body>
                 </reply>
             </script>.ToString()
-        Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
-        Dim sTimes As String = File.ReadAllText(sTimesFile)
-
         Using h As New JobHarness(sScript, sHttp, bHttps:=True)
-            Try
-                h.Settings.AutoDailyTasksTime = Now.Date.AddHours(-19)
-                h.Run(Support.Process.enService.DailyTasks)
+            RunDue(h, Now.Date.AddHours(-19))
 
-                Dim oRequest As HttpStandIn.LoggedRequest = Assert.Single(h.Http.Log, Function(r) r.Host = "production.plaid.com")
-                Assert.Contains("""access_token"":""access-prod-77""", oRequest.Body)
-                Assert.Contains("""start_date"":""" & Today.AddDays(-90).ToString("yyyy-MM-dd") & """", oRequest.Body)
-                Dim oEntry As SqlServerStandIn.Request = Assert.Single(h.Calls("sptCCEntryUpdate"))
-                Assert.Equal(7, CInt(oEntry.Param("@CompanyKey")))
-                Assert.Equal(300, CInt(oEntry.Param("@GLAccountKey")))
-                Assert.Equal(42, CInt(oEntry.Param("@ChargedByKey")))
-                Assert.Equal(42.5, CDbl(oEntry.Param("@Amount")))
-                Assert.Equal("tx-1", oEntry.Param("@FITID"))
-                Assert.Equal("Coffee Shop", oEntry.Param("@PayeeName"))
-                Assert.Equal("COFFEE SHOP 0123", oEntry.Param("@Memo"))
-                Assert.Equal(New Date(2026, 3, 2), CDate(oEntry.Param("@TransactionPostedDate")))
-                Assert.Equal("acc-1", oEntry.Param("@TransactionAccountID"))
-                Assert.Single(h.Calls("sptPlaidAccountLastTransactionDateUpdate"))
-            Finally
-                File.WriteAllText(sTimesFile, sTimes)
-            End Try
+            Dim oRequest As HttpStandIn.LoggedRequest = Assert.Single(h.Http.Log, Function(r) r.Host = "production.plaid.com")
+            Assert.Contains("""access_token"":""access-prod-77""", oRequest.Body)
+            Assert.Contains("""start_date"":""" & Today.AddDays(-90).ToString("yyyy-MM-dd") & """", oRequest.Body)
+            Dim oEntry As SqlServerStandIn.Request = Assert.Single(h.Calls("sptCCEntryUpdate"))
+            Assert.Equal(7, CInt(oEntry.Param("@CompanyKey")))
+            Assert.Equal(300, CInt(oEntry.Param("@GLAccountKey")))
+            Assert.Equal(42, CInt(oEntry.Param("@ChargedByKey")))
+            Assert.Equal(42.5, CDbl(oEntry.Param("@Amount")))
+            Assert.Equal("tx-1", oEntry.Param("@FITID"))
+            Assert.Equal("Coffee Shop", oEntry.Param("@PayeeName"))
+            Assert.Equal("COFFEE SHOP 0123", oEntry.Param("@Memo"))
+            Assert.Equal(New Date(2026, 3, 2), CDate(oEntry.Param("@TransactionPostedDate")))
+            Assert.Equal("acc-1", oEntry.Param("@TransactionAccountID"))
+            Assert.Single(h.Calls("sptPlaidAccountLastTransactionDateUpdate"))
         End Using
     End Sub
 
@@ -172,31 +168,23 @@ Public Class DailyTasksTests
                 <reply method="GET" host="vpayment.example" path="/default.aspx"><body>{"hasError": false, "transactionAmount": 125.5}</body></reply>
                 <reply method="POST" host="admin.vendor.example" path="/companyPerformance.aspx"><body>&lt;response/&gt;</body></reply>
             </script>.ToString()
-        Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
-        Dim sTimes As String = File.ReadAllText(sTimesFile)
-
         Using h As New JobHarness(sScript, sHttp, bHttps:=True)
-            Try
-                h.Settings.AutoDailyTasksTime = Now.Date.AddHours(-19)
-                h.Run(Support.Process.enService.DailyTasks)
+            RunDue(h, Now.Date.AddHours(-19))
 
-                ' The voucher is checked with the service, its posting date set by a SQL batch, posted and logged.
-                Assert.Single(h.Http.Log, Function(r) r.Host = "vpayment.example" AndAlso r.Path = "/default.aspx")
-                Assert.Equal("SQL", Assert.Single(h.Calls("Update tVoucher Set PostingDate")).Kind)
-                Assert.Equal(900, CInt(Assert.Single(h.Calls("spGLPostVoucher")).Param("@VoucherKey")))
-                Dim oEvent As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActionLogInsert"))
-                Assert.Equal(900, CInt(oEvent.Param("@EntityKey")))
-                Assert.Equal("Credit Card Charge INV-9 was posted.", oEvent.Param("@Comments"))
+            ' The voucher is checked with the service, its posting date set by a SQL batch, posted and logged.
+            Assert.Single(h.Http.Log, Function(r) r.Host = "vpayment.example" AndAlso r.Path = "/default.aspx")
+            Assert.Equal("SQL", Assert.Single(h.Calls("Update tVoucher Set PostingDate")).Kind)
+            Assert.Equal(900, CInt(Assert.Single(h.Calls("spGLPostVoucher")).Param("@VoucherKey")))
+            Dim oEvent As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActionLogInsert"))
+            Assert.Equal(900, CInt(oEvent.Param("@EntityKey")))
+            Assert.Equal("Credit Card Charge INV-9 was posted.", oEvent.Param("@Comments"))
 
-                ' The framework versions read from the registry are posted to the vendor's site as XML (the usage upload
-                ' there goes form-typed).
-                Assert.Single(h.Http.Log, Function(r) r.Path = "/companyPerformance.aspx" AndAlso r.Headers("Content-Type") = "application/xml")
+            ' The framework versions read from the registry are posted to the vendor's site as XML (the usage upload
+            ' there goes form-typed).
+            Assert.Single(h.Http.Log, Function(r) r.Path = "/companyPerformance.aspx" AndAlso r.Headers("Content-Type") = "application/xml")
 
-                ' The reminder checks the rights of user 40000.
-                Assert.Equal(40000, CInt(Assert.Single(h.Calls("sptRightAssignedGet")).Param("@UserKey")))
-            Finally
-                File.WriteAllText(sTimesFile, sTimes)
-            End Try
+            ' The reminder checks the rights of user 40000.
+            Assert.Equal(40000, CInt(Assert.Single(h.Calls("sptRightAssignedGet")).Param("@UserKey")))
         End Using
     End Sub
 End Class

@@ -4,55 +4,63 @@
 ''' records the opens of each mailing as an activity linked to the contacts who opened it, and stamps the company's last sync.
 ''' </summary>
 Public Class EmailMarketingTests
+    ''' <summary>The companies with auto sync: the tMailingSetup rows xRows.</summary>
+    Private Shared Function Companies(ParamArray xRows As XElement()) As XElement
+        Return <reply sql="SELECT * FROM tMailingSetup (NOLOCK) WHERE AutoSync = 1">
+                   <result>
+                       <col name="CompanyKey" type="int"/><col name="EmailSystem" type="nvarchar(20)"/><col name="SyncUsers" type="tinyint"/>
+                       <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
+                       <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
+                       <col name="initialized" type="tinyint"/><col name="LastSync" type="datetime"/>
+                       <%= xRows %>
+                   </result>
+               </reply>
+    End Function
+
+    ''' <summary>The setup sptMailingSetupGet gives for company lCompanyKey: the row xRow (account, login, activity and bounce flags).</summary>
+    Private Shared Function Setup(lCompanyKey As Integer, xRow As XElement) As XElement
+        Return <reply proc="sptMailingSetupGet">
+                   <when name="@CompanyKey" value=<%= lCompanyKey %>/>
+                   <result>
+                       <col name="SystemID" type="int"/><col name="UserID" type="nvarchar(50)"/><col name="Password" type="nvarchar(50)"/>
+                       <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
+                       <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
+                       <col name="AddActivityForSentEmail" type="tinyint"/>
+                       <%= xRow %>
+                   </result>
+               </reply>
+    End Function
+
+    ''' <summary>No marketing lists; a mailing's activity is 321, every member is the site's user 42, who has no activities yet.</summary>
+    Private Shared Function Activity() As XElement()
+        Return {<reply proc="sptMarketingListGetList"><result><col name="MarketingListKey" type="int"/><col name="ExternalMarketingKey" type="bigint"/></result></reply>,
+                <reply proc="sptActivityUpdateEmailMarketing" return="321"/>,
+                <reply proc="sptMailingListFindUser">
+                    <result><col name="Entity" type="nvarchar(20)"/><col name="EntityKey" type="int"/><row Entity="tUser" EntityKey="42"/></result>
+                </reply>,
+                <reply proc="sptActivityGetAllForEntity">
+                    <result>
+                        <col name="ActivityKey" type="int"/><col name="ActivityDate" type="datetime"/><col name="Completed" type="tinyint"/>
+                        <col name="DateCompleted" type="datetime"/><col name="DateUpdated" type="datetime"/>
+                    </result>
+                </reply>}
+    End Function
+
     <Fact>
     Public Sub RecordsOpensOfEachMailingAsActivity()
         Dim sSql As String = <script>
-            <reply sql="SELECT * FROM tMailingSetup (NOLOCK) WHERE AutoSync = 1">
-                <result>
-                    <col name="CompanyKey" type="int"/><col name="EmailSystem" type="nvarchar(20)"/><col name="SyncUsers" type="tinyint"/>
-                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
-                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
-                    <col name="initialized" type="tinyint"/><col name="LastSync" type="datetime"/>
-                    <row CompanyKey="7" EmailSystem="EmmaJSON" SyncUsers="0" AddActivityForBB="0" AddActivityForClick="0" AddActivityForOpens="1"
-                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" initialized="1"/>
-                </result>
-            </reply>
-            <reply proc="sptMailingSetupGet">
-                <when name="@CompanyKey" value="7"/>
-                <result>
-                    <col name="SystemID" type="nvarchar(20)"/><col name="UserID" type="nvarchar(50)"/><col name="Password" type="nvarchar(50)"/>
-                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
-                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
-                    <row SystemID="1234" UserID="pubkey" Password="privkey" AddActivityForBB="0" AddActivityForClick="0" AddActivityForOpens="1"
-                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0"/>
-                </result>
-            </reply>
-            <reply proc="sptMarketingListGetList">
-                <result><col name="MarketingListKey" type="int"/><col name="ExternalMarketingKey" type="bigint"/></result>
-            </reply>
-            <reply proc="sptActivityUpdateEmailMarketing" return="321"/>
-            <reply proc="sptMailingListFindUser">
-                <result><col name="Entity" type="nvarchar(20)"/><col name="EntityKey" type="int"/><row Entity="tUser" EntityKey="42"/></result>
-            </reply>
+            <%= Companies(<row CompanyKey="7" EmailSystem="EmmaJSON" SyncUsers="0" AddActivityForBB="0" AddActivityForClick="0" AddActivityForOpens="1"
+                              BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" initialized="1"/>) %>
+            <%= Setup(7, <row SystemID="1234" UserID="pubkey" Password="privkey" AddActivityForBB="0" AddActivityForClick="0" AddActivityForOpens="1"
+                             BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0"/>) %>
+            <%= Activity() %>
             <reply proc="sptActivityLinkUpdate" return="1"/>
-            <reply proc="sptActivityGetAllForEntity">
-                <result>
-                    <col name="ActivityKey" type="int"/><col name="ActivityDate" type="datetime"/><col name="Completed" type="tinyint"/>
-                    <col name="DateCompleted" type="datetime"/><col name="DateUpdated" type="datetime"/>
-                </result>
-            </reply>
         </script>.ToString()
         ' The service asks for credentials first (401), as HttpWebRequest sends them only when challenged.
         Dim sHttp As String = <script>
-            <reply host="api.e2ma.net" path="/1234/mailings" times="1" status="401"><header name="WWW-Authenticate">Basic realm="emma"</header></reply>
-            <reply method="GET" host="api.e2ma.net" path="/1234/mailings">
-                <body>[{"mailing_id": 55, "name": "Spring News", "mailing_status": "c", "started_or_finished": "@D:2026-03-01T10:00:00"},
-                       {"mailing_id": 56, "name": "Cancelled", "mailing_status": "x", "started_or_finished": null}]</body>
-            </reply>
-            <reply host="api.e2ma.net" path="/1234/response/55/opens" times="1" status="401"><header name="WWW-Authenticate">Basic realm="emma"</header></reply>
-            <reply method="GET" host="api.e2ma.net" path="/1234/response/55/opens">
-                <body>[{"member_id": 900, "email": "pat@example.com"}]</body>
-            </reply>
+            <%= Emma("/1234/mailings", "[{""mailing_id"": 55, ""name"": ""Spring News"", ""mailing_status"": ""c"", ""started_or_finished"": ""@D:2026-03-01T10:00:00""}," &
+                                       "{""mailing_id"": 56, ""name"": ""Cancelled"", ""mailing_status"": ""x"", ""started_or_finished"": null}]") %>
+            <%= Emma("/1234/response/55/opens", "[{""member_id"": 900, ""email"": ""pat@example.com""}]") %>
         </script>.ToString()
         Using h As New JobHarness(sSql, sHttp, bHttps:=True)
             h.Settings.EmailMarketingScheduleTime = Now.AddMinutes(-5)
@@ -94,29 +102,13 @@ Public Class EmailMarketingTests
     <Fact>
     Public Sub EachCompanyAndMailingSyncedOnItsOwn()
         Dim sSql As String = <script>
-            <reply sql="SELECT * FROM tMailingSetup (NOLOCK) WHERE AutoSync = 1">
-                <result>
-                    <col name="CompanyKey" type="int"/><col name="EmailSystem" type="nvarchar(20)"/><col name="SyncUsers" type="tinyint"/>
-                    <col name="AddActivityForBB" type="tinyint"/><col name="BBDelete" type="tinyint"/><col name="initialized" type="tinyint"/>
-                    <col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/><col name="BBDeactivate" type="tinyint"/>
-                    <col name="BBRemoveFromLists" type="tinyint"/><col name="LastSync" type="datetime"/>
-                    <row CompanyKey="61" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="1" BBDelete="0" initialized="1"/>
-                    <row CompanyKey="62" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="0"/>
-                    <row CompanyKey="65" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="1"/>
-                    <row CompanyKey="66" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="0" BBDelete="1" initialized="1"/>
-                </result>
-            </reply>
+            <%= Companies(<row CompanyKey="61" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="1" BBDelete="0" initialized="1"/>,
+                          <row CompanyKey="62" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="0"/>,
+                          <row CompanyKey="65" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="1"/>,
+                          <row CompanyKey="66" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="0" BBDelete="1" initialized="1"/>) %>
             <%= From k In {61, 62, 65, 66} Select
-                <reply proc="sptMailingSetupGet">
-                    <when name="@CompanyKey" value=<%= k %>/>
-                    <result>
-                        <col name="SystemID" type="int"/><col name="UserID" type="nvarchar(50)"/><col name="Password" type="nvarchar(50)"/>
-                        <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
-                        <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
-                        <row SystemID=<%= k %> UserID="pubkey" Password="privkey" AddActivityForBB=<%= If(k = 61, 1, 0) %> AddActivityForClick="0"
-                            AddActivityForOpens="0" BBDeactivate="0" BBRemoveFromLists="0" BBDelete=<%= If(k = 66, 1, 0) %>/>
-                    </result>
-                </reply> %>
+                Setup(k, <row SystemID=<%= k %> UserID="pubkey" Password="privkey" AddActivityForBB=<%= If(k = 61, 1, 0) %> AddActivityForClick="0"
+                             AddActivityForOpens="0" BBDeactivate="0" BBRemoveFromLists="0" BBDelete=<%= If(k = 66, 1, 0) %>/>) %>
             <reply sql="SELECT * FROM vMailingMembers_EMMA WHERE 1 = 2"><result><col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/></result></reply>
             <reply sql="SELECT * FROM vMailingMembers_EMMA WHERE IGNORE_ALWAYS_CompanyKey = 65">
                 <result>
@@ -126,17 +118,7 @@ Public Class EmailMarketingTests
             </reply>
             <reply sql="SELECT * FROM vMailingMembers_EMMA"><result><col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/></result></reply>
             <reply proc="sptMarketingListListDeleteLogGet"><result><col name="ExternalMarketingKey" type="bigint"/></result></reply>
-            <reply proc="sptMarketingListGetList"><result><col name="MarketingListKey" type="int"/><col name="ExternalMarketingKey" type="bigint"/></result></reply>
-            <reply proc="sptActivityUpdateEmailMarketing" return="321"/>
-            <reply proc="sptMailingListFindUser">
-                <result><col name="Entity" type="nvarchar(20)"/><col name="EntityKey" type="int"/><row Entity="tUser" EntityKey="42"/></result>
-            </reply>
-            <reply proc="sptActivityGetAllForEntity">
-                <result>
-                    <col name="ActivityKey" type="int"/><col name="ActivityDate" type="datetime"/><col name="Completed" type="tinyint"/>
-                    <col name="DateCompleted" type="datetime"/><col name="DateUpdated" type="datetime"/>
-                </result>
-            </reply>
+            <%= Activity() %>
             <reply proc="sptUserGet">
                 <result><col name="FirstName" type="nvarchar(20)"/><col name="LastName" type="nvarchar(20)"/><col name="OwnerKey" type="int"/><row FirstName="Lee" LastName="Ray"/></result>
             </reply>
@@ -185,26 +167,10 @@ Public Class EmailMarketingTests
     <Fact>
     Public Sub MyEmmaCompanySyncedThroughTheSoapService()
         Dim sSql As String = <script>
-            <reply sql="SELECT * FROM tMailingSetup (NOLOCK) WHERE AutoSync = 1">
-                <result>
-                    <col name="CompanyKey" type="int"/><col name="EmailSystem" type="nvarchar(20)"/><col name="SyncUsers" type="tinyint"/>
-                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
-                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
-                    <col name="initialized" type="tinyint"/><col name="LastSync" type="datetime"/>
-                    <row CompanyKey="60" EmailSystem="MYEMMA" SyncUsers="1" AddActivityForBB="1" AddActivityForClick="0" AddActivityForOpens="0"
-                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" initialized="0"/>
-                </result>
-            </reply>
-            <reply proc="sptMailingSetupGet">
-                <result>
-                    <col name="SystemID" type="int"/><col name="UserID" type="nvarchar(50)"/><col name="Password" type="nvarchar(50)"/>
-                    <col name="AddActivityForBB" type="tinyint"/><col name="AddActivityForClick" type="tinyint"/><col name="AddActivityForOpens" type="tinyint"/>
-                    <col name="BBDeactivate" type="tinyint"/><col name="BBRemoveFromLists" type="tinyint"/><col name="BBDelete" type="tinyint"/>
-                    <col name="AddActivityForSentEmail" type="tinyint"/>
-                    <row SystemID="600" UserID="emmauser" Password="emmapass" AddActivityForBB="1" AddActivityForClick="0" AddActivityForOpens="0"
-                        BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" AddActivityForSentEmail="0"/>
-                </result>
-            </reply>
+            <%= Companies(<row CompanyKey="60" EmailSystem="MYEMMA" SyncUsers="1" AddActivityForBB="1" AddActivityForClick="0" AddActivityForOpens="0"
+                              BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" initialized="0"/>) %>
+            <%= Setup(60, <row SystemID="600" UserID="emmauser" Password="emmapass" AddActivityForBB="1" AddActivityForClick="0" AddActivityForOpens="0"
+                              BBDeactivate="0" BBRemoveFromLists="0" BBDelete="0" AddActivityForSentEmail="0"/>) %>
             <reply sql="SELECT * FROM vMailingMembers_EMMA WHERE 1 = 2">
                 <result><col name="IGNORE_ALWAYS_MemberID" type="nvarchar(20)"/><col name="DEFAULT_Email" type="nvarchar(50)"/><col name="Home_Phone" type="nvarchar(20)"/></result>
             </reply>

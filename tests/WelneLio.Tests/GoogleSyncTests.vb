@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Xml.Linq
 
 ''' <summary>
 ''' GoogleSync (GoogleSyncEngine with GoogleSyncCalDAV): for each user folder the site (HTTP stand-in) lists, the
@@ -25,33 +24,70 @@ Public Class GoogleSyncTests
         End Using
     End Function
 
-    <Fact>
-    Public Sub CalendarEventGoesToSiteAndSiteItemGoesToCalendar()
-        Dim u As New Utilities
-        Dim sFolderID As String = "cal-" & Guid.NewGuid.ToString("N")
+    ''' <summary>
+    ''' A fresh calendar on radicale where folder sFolderID's CalDAV path leads, holding sFile with the lines asLines,
+    ''' each VEVENT stamped an hour ago; returns the calendar's address.
+    ''' </summary>
+    Private Shared Function NewCalendar(sFolderID As String, sFile As String, ParamArray asLines As String()) As String
         Dim sCalendar As String = RADICALE & "/caldav/v2/" & sFolderID & "/events/"
         Dim sStamp As String = DateTime.UtcNow.AddHours(-1).ToString("yyyyMMdd\THHmmss\Z")
         Send("MKCOL", RADICALE & "/caldav/")
         Send("MKCOL", RADICALE & "/caldav/v2/")
         Send("MKCOL", RADICALE & "/caldav/v2/" & sFolderID & "/")
         Send("MKCALENDAR", sCalendar)
-        Send("PUT", sCalendar & "google-evt-1.ics", String.Join(vbCrLf, {"BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN",
-            "BEGIN:VEVENT", "UID:google-evt-1", "DTSTAMP:" & sStamp, "CREATED:" & sStamp, "LAST-MODIFIED:" & sStamp,
-            "DTSTART:" & DateTime.UtcNow.AddDays(3).ToString("yyyyMMdd") & "T120000Z", "DTEND:" & DateTime.UtcNow.AddDays(3).ToString("yyyyMMdd") & "T130000Z",
-            "SUMMARY:Team lunch", "LOCATION:Cafe", "STATUS:CONFIRMED", "END:VEVENT", "END:VCALENDAR", ""}))
+        Send("PUT", sCalendar & sFile, String.Join(vbCrLf, {"BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN"}.Concat(asLines).Concat({"END:VCALENDAR", ""})).
+            Replace("BEGIN:VEVENT", String.Join(vbCrLf, "BEGIN:VEVENT", "DTSTAMP:" & sStamp, "CREATED:" & sStamp, "LAST-MODIFIED:" & sStamp)))
+        Return sCalendar
+    End Function
 
-        Dim oUsers = <response>
-                         <folders applicationUserKey="5" userKey=<%= u.Encrypt("5", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
-                             systemEmail="system@example.com" dorlemexID="u5" timeZoneIndex="35">
-                             <folder userID="u5@example.com" password="">
-                                 <applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey>
-                                 <googleAuthToken>linked</googleAuthToken><userKey>5</userKey><folderID><%= sFolderID %></folderID>
-                                 <folderName>Work</folderName><folderType>tCalendar</folderType><syncDirection>2</syncDirection><lastSync/>
-                             </folder>
-                         </folders>
-                     </response>
+    ''' <summary>User 5's Work calendar (folder 8, sync folder 3, linked to Google as sFolderID), as the site lists it.</summary>
+    Private Shared Function Work(sFolderID As String) As XElement
+        Dim u As New Utilities
+        Return <folders applicationUserKey="5" userKey=<%= u.Encrypt("5", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
+                   systemEmail="system@example.com" dorlemexID="u5" timeZoneIndex="35">
+                   <folder userID="u5@example.com" password="">
+                       <applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey>
+                       <googleAuthToken>linked</googleAuthToken><userKey>5</userKey><folderID><%= sFolderID %></folderID>
+                       <folderName>Work</folderName><folderType>tCalendar</folderType><syncDirection>2</syncDirection><lastSync/>
+                   </folder>
+               </folders>
+    End Function
+
+    ''' <summary>The details of the Work calendar in the site's Sync reply.</summary>
+    Private Shared Function Details(sFolderID As String) As XElement
+        Return <details><folderID><%= sFolderID %></folderID><applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey></details>
+    End Function
+
+    ''' <summary>The site's replies to getUsers (oUsers) and Sync (oItems); the CalDAV host forwarded to radicale.</summary>
+    Private Shared Function Site(oUsers As XElement, oItems As XElement) As XElement()
+        Return {<reply method="POST" host="localhost" bodyContains="&lt;action&gt;getUsers&lt;/action&gt;"><body><%= oUsers.ToString(SaveOptions.DisableFormatting) %></body></reply>,
+                <reply method="POST" host="localhost" bodyContains="&lt;action&gt;Sync&lt;/action&gt;"><body><%= oItems.ToString(SaveOptions.DisableFormatting) %></body></reply>,
+                <reply host="apidata.googleusercontent.com" path="/caldav/*" forward=<%= RADICALE %>/>}
+    End Function
+
+    ''' <summary>The user's Google tokens: sToken, expiring at sExpires, and refresh token rt-1 (lTimes: answered that often, 0: always).</summary>
+    Private Shared Function GoogleAuth(sToken As String, sExpires As String, Optional lTimes As Integer = 0) As XElement
+        Return <reply proc="sptUserPreferenceGetGoogleAuth" times=<%= If(lTimes > 0, CStr(lTimes), Nothing) %>>
+                   <result>
+                       <col name="GoogleCalendarAuthToken" type="varchar(100)"/><col name="GoogleCalendarAuthTokenExpires" type="datetime"/>
+                       <col name="GoogleCalendarRefreshToken" type="varchar(100)"/><col name="GoogleCalendarRefreshTokenExpires" type="datetime"/>
+                       <col name="ServerDate" type="datetime"/>
+                       <row GoogleCalendarAuthToken=<%= sToken %> GoogleCalendarAuthTokenExpires=<%= sExpires %> GoogleCalendarRefreshToken="rt-1"
+                           GoogleCalendarRefreshTokenExpires="2099-01-01 00:00:00" ServerDate=<%= Now.ToString("yyyy-MM-dd HH:mm:ss") %>/>
+                   </result>
+               </reply>
+    End Function
+
+    <Fact>
+    Public Sub CalendarEventGoesToSiteAndSiteItemGoesToCalendar()
+        Dim sFolderID As String = "cal-" & Guid.NewGuid.ToString("N")
+        Dim sCalendar As String = NewCalendar(sFolderID, "google-evt-1.ics", "BEGIN:VEVENT", "UID:google-evt-1",
+            "DTSTART:" & DateTime.UtcNow.AddDays(3).ToString("yyyyMMdd") & "T120000Z", "DTEND:" & DateTime.UtcNow.AddDays(3).ToString("yyyyMMdd") & "T130000Z",
+            "SUMMARY:Team lunch", "LOCATION:Cafe", "STATUS:CONFIRMED", "END:VEVENT")
+
+        Dim oUsers = <response><%= Work(sFolderID) %></response>
         Dim oItems = <response><folder>
-                         <details><folderID><%= sFolderID %></folderID><applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey></details>
+                         <%= Details(sFolderID) %>
                          <add><event>
                              <parentApplicationItemKey>0</parentApplicationItemKey><applicationItemKey>77</applicationItemKey><deleted>0</deleted>
                              <allDayEvent>0</allDayEvent><startDateTime>12/22/2026 09:00:00</startDateTime><endDateTime>12/22/2026 10:00:00</endDateTime>
@@ -61,33 +97,15 @@ Public Class GoogleSyncTests
                          </event></add>
                      </folder></response>
         Dim oHttp = <script>
-                        <reply method="POST" host="localhost" bodyContains="&lt;action&gt;getUsers&lt;/action&gt;"><body><%= oUsers.ToString(SaveOptions.DisableFormatting) %></body></reply>
-                        <reply method="POST" host="localhost" bodyContains="&lt;action&gt;Sync&lt;/action&gt;"><body><%= oItems.ToString(SaveOptions.DisableFormatting) %></body></reply>
+                        <%= Site(oUsers, oItems) %>
                         <reply method="POST" host="localhost" bodyContains="&lt;action&gt;Commit&lt;/action&gt;"><body>&lt;response/&gt;</body></reply>
                         <reply method="POST" host="accounts.google.com" path="/o/oauth2/token">
                             <header name="Content-Type">application/json</header><body>{"access_token": "at-new", "expires_in": 3599}</body>
                         </reply>
-                        <reply host="apidata.googleusercontent.com" path="/caldav/*" forward=<%= RADICALE %>/>
                     </script>
         Dim oSql = <script>
-                       <reply proc="sptUserPreferenceGetGoogleAuth" times="1">
-                           <result>
-                               <col name="GoogleCalendarAuthToken" type="varchar(100)"/><col name="GoogleCalendarAuthTokenExpires" type="datetime"/>
-                               <col name="GoogleCalendarRefreshToken" type="varchar(100)"/><col name="GoogleCalendarRefreshTokenExpires" type="datetime"/>
-                               <col name="ServerDate" type="datetime"/>
-                               <row GoogleCalendarAuthToken="at-old" GoogleCalendarAuthTokenExpires="2020-01-01 00:00:00" GoogleCalendarRefreshToken="rt-1"
-                                   GoogleCalendarRefreshTokenExpires="2099-01-01 00:00:00" ServerDate=<%= Now.ToString("yyyy-MM-dd HH:mm:ss") %>/>
-                           </result>
-                       </reply>
-                       <reply proc="sptUserPreferenceGetGoogleAuth">
-                           <result>
-                               <col name="GoogleCalendarAuthToken" type="varchar(100)"/><col name="GoogleCalendarAuthTokenExpires" type="datetime"/>
-                               <col name="GoogleCalendarRefreshToken" type="varchar(100)"/><col name="GoogleCalendarRefreshTokenExpires" type="datetime"/>
-                               <col name="ServerDate" type="datetime"/>
-                               <row GoogleCalendarAuthToken="at-new" GoogleCalendarAuthTokenExpires="2099-01-01 00:00:00" GoogleCalendarRefreshToken="rt-1"
-                                   GoogleCalendarRefreshTokenExpires="2099-01-01 00:00:00" ServerDate=<%= Now.ToString("yyyy-MM-dd HH:mm:ss") %>/>
-                           </result>
-                       </reply>
+                       <%= GoogleAuth("at-old", "2020-01-01 00:00:00", 1) %>
+                       <%= GoogleAuth("at-new", "2099-01-01 00:00:00") %>
                        <reply proc="sptSyncFolderIsProcessing" return="1"/>
                    </script>
         Try
@@ -126,20 +144,13 @@ Public Class GoogleSyncTests
     Public Sub SeriesExceptionsAlarmsAndEarlyTimesGoBothWays()
         Dim u As New Utilities
         Dim sFolderID As String = "cal-" & Guid.NewGuid.ToString("N")
-        Dim sCalendar As String = RADICALE & "/caldav/v2/" & sFolderID & "/events/"
-        Dim sStamp As String = DateTime.UtcNow.AddHours(-1).ToString("yyyyMMdd\THHmmss\Z")
-        Dim sStamps As String = "DTSTAMP:" & sStamp & vbCrLf & "CREATED:" & sStamp & vbCrLf & "LAST-MODIFIED:" & sStamp
-        Send("MKCOL", RADICALE & "/caldav/")
-        Send("MKCOL", RADICALE & "/caldav/v2/")
-        Send("MKCOL", RADICALE & "/caldav/v2/" & sFolderID & "/")
-        Send("MKCALENDAR", sCalendar)
-        Send("PUT", sCalendar & "google-series.ics", String.Join(vbCrLf, {"BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN",
-            "BEGIN:VEVENT", "UID:google-series", sStamps, "DTSTART:20261216T090000Z", "DTEND:20261216T100000Z", "RRULE:FREQ=WEEKLY",
+        Dim sCalendar As String = NewCalendar(sFolderID, "google-series.ics",
+            "BEGIN:VEVENT", "UID:google-series", "DTSTART:20261216T090000Z", "DTEND:20261216T100000Z", "RRULE:FREQ=WEEKLY",
             "EXDATE:20261223T090000Z,20261230T090000Z", "SUMMARY:Standup", "STATUS:CONFIRMED",
             "BEGIN:VALARM", "ACTION:DISPLAY", "TRIGGER:-PT15M", "DESCRIPTION:Standup", "END:VALARM",
             "BEGIN:VALARM", "ACTION:EMAIL", "TRIGGER:-PT30M", "DESCRIPTION:Standup", "SUMMARY:Standup", "END:VALARM", "END:VEVENT",
-            "BEGIN:VEVENT", "UID:google-series", sStamps, "RECURRENCE-ID:20270106T090000Z", "DTSTART:20270106T110000Z",
-            "DTEND:20270106T120000Z", "SUMMARY:Standup", "STATUS:CANCELLED", "END:VEVENT", "END:VCALENDAR", ""}))
+            "BEGIN:VEVENT", "UID:google-series", "RECURRENCE-ID:20270106T090000Z", "DTSTART:20270106T110000Z",
+            "DTEND:20270106T120000Z", "SUMMARY:Standup", "STATUS:CANCELLED", "END:VEVENT")
 
         Dim oUsers = <response>
                          <folders applicationUserKey="6" userKey=<%= u.Encrypt("6", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
@@ -148,17 +159,10 @@ Public Class GoogleSyncTests
                                  <applicationCMFolderKey>9</applicationCMFolderKey><syncFolderKey>42</syncFolderKey><folderName>Home</folderName>
                              </folder>
                          </folders>
-                         <folders applicationUserKey="5" userKey=<%= u.Encrypt("5", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
-                             systemEmail="system@example.com" dorlemexID="u5" timeZoneIndex="35">
-                             <folder userID="u5@example.com" password="">
-                                 <applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey>
-                                 <googleAuthToken>linked</googleAuthToken><userKey>5</userKey><folderID><%= sFolderID %></folderID>
-                                 <folderName>Work</folderName><folderType>tCalendar</folderType><syncDirection>2</syncDirection><lastSync/>
-                             </folder>
-                         </folders>
+                         <%= Work(sFolderID) %>
                      </response>
         Dim oItems = <response><folder>
-                         <details><folderID><%= sFolderID %></folderID><applicationCMFolderKey>8</applicationCMFolderKey><syncFolderKey>3</syncFolderKey></details>
+                         <%= Details(sFolderID) %>
                          <add>
                              <event>
                                  <parentApplicationItemKey>900</parentApplicationItemKey><applicationItemKey>91</applicationItemKey><deleted>1</deleted>
@@ -182,21 +186,11 @@ Public Class GoogleSyncTests
                          </add>
                      </folder></response>
         Dim oHttp = <script>
-                        <reply method="POST" host="localhost" bodyContains="&lt;action&gt;getUsers&lt;/action&gt;"><body><%= oUsers.ToString(SaveOptions.DisableFormatting) %></body></reply>
-                        <reply method="POST" host="localhost" bodyContains="&lt;action&gt;Sync&lt;/action&gt;"><body><%= oItems.ToString(SaveOptions.DisableFormatting) %></body></reply>
+                        <%= Site(oUsers, oItems) %>
                         <reply method="POST" host="localhost"><body>&lt;response/&gt;</body></reply>
-                        <reply host="apidata.googleusercontent.com" path="/caldav/*" forward=<%= RADICALE %>/>
                     </script>
         Dim oSql = <script>
-                       <reply proc="sptUserPreferenceGetGoogleAuth">
-                           <result>
-                               <col name="GoogleCalendarAuthToken" type="varchar(100)"/><col name="GoogleCalendarAuthTokenExpires" type="datetime"/>
-                               <col name="GoogleCalendarRefreshToken" type="varchar(100)"/><col name="GoogleCalendarRefreshTokenExpires" type="datetime"/>
-                               <col name="ServerDate" type="datetime"/>
-                               <row GoogleCalendarAuthToken="at-1" GoogleCalendarAuthTokenExpires="2099-01-01 00:00:00" GoogleCalendarRefreshToken="rt-1"
-                                   GoogleCalendarRefreshTokenExpires="2099-01-01 00:00:00" ServerDate=<%= Now.ToString("yyyy-MM-dd HH:mm:ss") %>/>
-                           </result>
-                       </reply>
+                       <%= GoogleAuth("at-1", "2099-01-01 00:00:00") %>
                        <reply proc="sptCalendarGet">
                            <result>
                                <col name="GoogleUID" type="varchar(100)"/><col name="OriginalUID" type="varchar(100)"/><col name="EventStart" type="datetime"/>

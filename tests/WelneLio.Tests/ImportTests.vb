@@ -4,13 +4,8 @@
 ''' rows that were not imported are mailed back as a CSV with their errors.
 ''' </summary>
 Public Class ImportTests
-    ''' <summary>The SQL script: one open import of the type for sEmail, then none; plus sExtra replies.</summary>
-    Private Shared Function Script(iType As Integer, sEmail As String, sExtra As String) As String
-        Return Script(sExtra, (iType, sEmail))
-    End Function
-
-    ''' <summary>The SQL script: the open imports 31, 32, ... of the given types and e-mails in turn, then none.</summary>
-    Private Shared Function Script(sExtra As String, ParamArray aImports() As (iType As Integer, sEmail As String)) As String
+    ''' <summary>The SQL script: the open imports 31, 32, ... of the given types and e-mails in turn, then none; plus the replies in xExtra.</summary>
+    Private Shared Function Script(xExtra As XElement, ParamArray aImports() As (iType As Integer, sEmail As String)) As String
         Return "<script>" & String.Concat(aImports.Select(Function(i, n) <reply proc="sptImportGetList" times="1">
                 <result>
                     <col name="ImportKey" type="int"/><col name="CompanyKey" type="int"/><col name="UserKey" type="int"/>
@@ -20,7 +15,7 @@ Public Class ImportTests
                     <row ImportKey=<%= 31 + n %> CompanyKey="7" UserKey="5" Delimiter="1" TextQualifier="2" ImportType=<%= i.iType %>
                         FileName=<%= "upload" & (31 + n) & ".csv" %> OriginalFileName="mydata.csv" Email=<%= i.sEmail %>/>
                 </result>
-            </reply>.ToString())) & sExtra & "</script>"
+            </reply>.ToString())) & String.Concat(xExtra.Elements) & "</script>"
     End Function
 
     ''' <summary>Runs the imports of the files asCsv, in turn the files of the open imports 31, 32, ...</summary>
@@ -36,7 +31,7 @@ Public Class ImportTests
 
     <Fact>
     Public Sub ClassesAreSavedRowByRowAndTheImportIsMarkedDone()
-        Using h As New JobHarness(Script(26, "", ""))
+        Using h As New JobHarness(Script(<x/>, (26, "")))
             RunImport(h, "ClassID,ClassName,Description,Active" & vbCrLf &
                          "C1,""Design, print"",First class,Yes" & vbCrLf &
                          "C2,Web,,No" & vbCrLf)
@@ -57,62 +52,55 @@ Public Class ImportTests
     <Fact>
     Public Sub JournalEntriesAreSavedPerJournalInTransactionsAndOnlyTheRolledBackJournalIsMailedBack()
         Dim sTo As String = "import-" & Guid.NewGuid.ToString("N") & "@example.com"
-        Dim sExtra As String =
+        Dim xExtra =
             <x>
+                <%= JobHarness.MailReplies() %>
                 <reply proc="spImportJournalEntry" times="1"><out name="@oIdentity" value="55"/></reply>
                 <reply proc="spImportJournalEntry"><out name="@oIdentity" value="56"/></reply>
                 <reply proc="spImportJournalEntryDetail" return="-1"><when name="@GLAccountNumber" value="9999"/></reply>
-            </x>.Nodes.Aggregate(MAIL_REPLIES, Function(s, n) s & n.ToString())
-        Try
-            Using h As New JobHarness(Script(24, sTo, sExtra), HTTP_PAGE)
-                RunImport(h, "JournalNumber,PostingDate,GLAccountNumber,DebitAmount,CreditAmount" & vbCrLf &
-                             "JE1,1/15/2024,1000,100," & vbCrLf &
-                             "JE1,1/15/2024,4000,,100" & vbCrLf &
-                             "JE2,1/16/2024,1000,50," & vbCrLf &
-                             "JE2,1/16/2024,9999,,50" & vbCrLf)
+            </x>
+        Using h As New JobHarness(Script(xExtra, (24, sTo)), HTTP_PAGE)
+            RunImport(h, "JournalNumber,PostingDate,GLAccountNumber,DebitAmount,CreditAmount" & vbCrLf &
+                         "JE1,1/15/2024,1000,100," & vbCrLf &
+                         "JE1,1/15/2024,4000,,100" & vbCrLf &
+                         "JE2,1/16/2024,1000,50," & vbCrLf &
+                         "JE2,1/16/2024,9999,,50" & vbCrLf)
 
-                Dim colHead = h.Sql.Log.Where(Function(r) r.Text = "spImportJournalEntry").ToList()
-                Assert.Equal({"JE1", "JE2"}, colHead.Select(Function(r) CStr(r.Param("@JournalNumber"))))
-                Assert.Equal("1/15/2024", colHead(0).Param("@PostingDate"))
-                Assert.Equal(5, CInt(colHead(0).Param("@EnteredBy")))
-                ' Each journal's lines go under the key its header put out.
-                Dim colLine = h.Calls("spImportJournalEntryDetail")
-                Assert.Equal({55, 55, 56, 56}, colLine.Select(Function(r) CInt(r.Param("@JournalEntryKey"))))
-                Assert.Equal({"1000", "4000", "1000", "9999"}, colLine.Select(Function(r) CStr(r.Param("@GLAccountNumber"))))
-                ' JE1 is committed, JE2 (a line refused) rolled back.
-                Assert.Equal({"begin", "commit", "begin", "rollback"}, h.Sql.Log.Where(Function(r) r.Kind = "TRAN").Select(Function(r) r.Text))
-                Assert.Equal(2, CInt(h.Calls("sptImportUpdate").Last().Param("@Status")))
-                ' Only JE2's lines come back: the saved journal was dropped.
-                Assert.Equal("""JOURNALNUMBER"",""POSTINGDATE"",""GLACCOUNTNUMBER"",""DEBITAMOUNT"",""CREDITAMOUNT"",""SystemErrors""" & vbCrLf &
-                             """JE2"",""1/16/2024"",""1000"",""50"","""",""""" & vbCrLf &
-                             """JE2"",""1/16/2024"",""9999"","""",""50"",""The GL Account specified was not valid  """ & vbCrLf, MailedCsv(sTo))
-            End Using
-        Finally
-            DeleteMails(sTo)
-        End Try
+            Dim colHead = h.Sql.Log.Where(Function(r) r.Text = "spImportJournalEntry").ToList()
+            Assert.Equal({"JE1", "JE2"}, colHead.Select(Function(r) CStr(r.Param("@JournalNumber"))))
+            Assert.Equal("1/15/2024", colHead(0).Param("@PostingDate"))
+            Assert.Equal(5, CInt(colHead(0).Param("@EnteredBy")))
+            ' Each journal's lines go under the key its header put out.
+            Dim colLine = h.Calls("spImportJournalEntryDetail")
+            Assert.Equal({55, 55, 56, 56}, colLine.Select(Function(r) CInt(r.Param("@JournalEntryKey"))))
+            Assert.Equal({"1000", "4000", "1000", "9999"}, colLine.Select(Function(r) CStr(r.Param("@GLAccountNumber"))))
+            ' JE1 is committed, JE2 (a line refused) rolled back.
+            Assert.Equal({"begin", "commit", "begin", "rollback"}, h.Sql.Log.Where(Function(r) r.Kind = "TRAN").Select(Function(r) r.Text))
+            Assert.Equal(2, CInt(h.Calls("sptImportUpdate").Last().Param("@Status")))
+            ' Only JE2's lines come back: the saved journal was dropped.
+            Assert.Equal("""JOURNALNUMBER"",""POSTINGDATE"",""GLACCOUNTNUMBER"",""DEBITAMOUNT"",""CREDITAMOUNT"",""SystemErrors""" & vbCrLf &
+                         """JE2"",""1/16/2024"",""1000"",""50"","""",""""" & vbCrLf &
+                         """JE2"",""1/16/2024"",""9999"","""",""50"",""The GL Account specified was not valid  """ & vbCrLf, MailedCsv(sTo))
+        End Using
     End Sub
 
     <Fact>
     Public Sub RowFailingValidationStopsTheImportAndIsMailedBackWithItsError()
         Dim sTo As String = "import-" & Guid.NewGuid.ToString("N") & "@example.com"
-        Try
-            Using h As New JobHarness(Script(26, sTo, MAIL_REPLIES), HTTP_PAGE)
-                RunImport(h, "ClassID,ClassName" & vbCrLf & "C1,Design" & vbCrLf & "C2," & vbCrLf)
+        Using h As New JobHarness(Script(<x><%= JobHarness.MailReplies() %></x>, (26, sTo)), HTTP_PAGE)
+            RunImport(h, "ClassID,ClassName" & vbCrLf & "C1,Design" & vbCrLf & "C2," & vbCrLf)
 
-                Assert.Empty(h.Calls("spImportClass"))
-                Assert.Equal(2, CInt(h.Calls("sptImportUpdate").Last().Param("@Status")))
-                ' The reply carries every row of the file, the failing one with its error.
-                Assert.Equal("""CLASSID"",""CLASSNAME"",""SystemErrors""" & vbCrLf & """C1"",""Design"",""""" & vbCrLf &
-                             """C2"","""","" A Class Name is required """ & vbCrLf, MailedCsv(sTo))
-            End Using
-        Finally
-            DeleteMails(sTo)
-        End Try
+            Assert.Empty(h.Calls("spImportClass"))
+            Assert.Equal(2, CInt(h.Calls("sptImportUpdate").Last().Param("@Status")))
+            ' The reply carries every row of the file, the failing one with its error.
+            Assert.Equal("""CLASSID"",""CLASSNAME"",""SystemErrors""" & vbCrLf & """C1"",""Design"",""""" & vbCrLf &
+                         """C2"","""","" A Class Name is required """ & vbCrLf, MailedCsv(sTo))
+        End Using
     End Sub
 
     <Fact>
     Public Sub ProjectsBillingStatusesContactHistoryPaymentsAndContactsSaveWhatTheFileGives()
-        Dim sExtra As String =
+        Dim xExtra =
             <x>
                 <reply proc="spImportProject" return="500"/>
                 <reply proc="spCF_GetAEFieldSet" return="12"/>
@@ -140,8 +128,8 @@ Public Class ImportTests
                         <row UserKey="601" Phone1="555-9999"/><row UserKey="602" Phone1="555-0202"/>
                     </result>
                 </reply>
-            </x>.Nodes.Aggregate("", Function(s, n) s & n.ToString())
-        Using h As New JobHarness(Script(sExtra, (13, ""), (29, ""), (2, ""), (20, ""), (1, "")))
+            </x>
+        Using h As New JobHarness(Script(xExtra, (13, ""), (29, ""), (2, ""), (20, ""), (1, "")))
             RunImport(h, "ProjectNumber,ProjectName,ProjectStatusID,HourlyRate,CF_Region,CF_Budget_Code" & vbCrLf &
                          "P1,Alpha,ACT,125.5,West,BC-7" & vbCrLf,
                          "ProjectBillingStatusID,ProjectBillingStatus,DisplayOrder" & vbCrLf &
@@ -177,25 +165,16 @@ Public Class ImportTests
     <Fact>
     Public Sub ProjectTasksKeepEveryPredecessorAndMailBackOnlyTheRowsNotImported()
         Dim sTo As String = "import-" & Guid.NewGuid.ToString("N")
-        Dim sTaskCols As String() = {"TaskType", "TaskKey", "SubtaskCount", "SummaryTaskKey", "TaskName", "TaskID", "TaskConstraint",
-            "ConstraintDayOfTheWeek", "Duration", "ConstraintDate", "ActStart", "ActComplete", "EventStart", "EventEnd", "WorkAnyDay",
-            "ExcludeFromStatus", "PercComp", "PercCompSeparate", "MustFinishOnPredComplete", "ScheduleTask", "MoneyTask", "TrackBudget",
-            "ProjectOrder", "DisplayOrder", "TaskLevel", "PlanStart", "PlanComplete", "BudgetTaskKey", "PredecessorsComplete",
-            "RecurringFreq", "RecurringParentKey"}
-        Dim sExtra As String =
+        Dim xExtra =
             <x>
+                <%= JobHarness.MailReplies() %>
                 <reply proc="sptProjectGetByNumber"><when name="@ProjectNumber" value="P-100"/>
                     <result><col name="ProjectKey" type="int"/><row ProjectKey="100"/></result>
                 </reply>
                 <reply proc="sptProjectGetByNumber"><when name="@ProjectNumber" value="P-300"/>
                     <result><col name="ProjectKey" type="int"/><row ProjectKey="300"/></result>
                 </reply>
-                <reply proc="spScheduleGetTasks">
-                    <result>
-                        <%= From c In sTaskCols Select <col name=<%= c %> type=<%= If(c = "TaskName" OrElse c = "TaskID", "nvarchar(50)", "int") %>/> %>
-                        <row TaskType="2" TaskKey="900" TaskName="Brief" TaskID="T0" ScheduleTask="1" DisplayOrder="1"/>
-                    </result>
-                </reply>
+                <reply proc="spScheduleGetTasks"><%= JobHarness.TaskResult(<row TaskType="2" TaskKey="900" TaskName="Brief" TaskID="T0" ScheduleTask="1" DisplayOrder="1"/>) %></reply>
                 <reply proc="sptTaskGetProjectPredecessorList">
                     <result><col name="TaskPredecessorKey" type="int"/><col name="TaskKey" type="int"/><col name="PredecessorKey" type="int"/></result>
                 </reply>
@@ -210,44 +189,35 @@ Public Class ImportTests
                         <row TempTaskKey="-2" SystemErrors="The Task ID T2 already exists."/>
                     </result>
                 </reply>
-            </x>.Nodes.Aggregate(MAIL_REPLIES, Function(s, n) s & n.ToString())
-        Try
-            Using h As New JobHarness(Script(sExtra, (14, sTo & "-1@example.com"), (14, sTo & "-2@example.com"), (14, sTo & "-3@example.com")), HTTP_PAGE)
-                RunImport(h, "ProjectNumber,TaskID,TaskName,TaskType,Predecessors" & vbCrLf &
-                             "P-100,T1,Design,2," & vbCrLf & "P-200,X1,Ghost,2," & vbCrLf & "P-100,T2,Build,2,T1|T0" & vbCrLf,
-                             "ProjectNumber,TaskID,TaskName,TaskType" & vbCrLf & "P-300,T1,Design,2" & vbCrLf & "P-300,T2,Build,2" & vbCrLf,
-                             "ProjectNumber,TaskID,TaskName,TaskType,Visibility" & vbCrLf & "P-100,T5,Review,2,maybe" & vbCrLf)
+            </x>
+        Using h As New JobHarness(Script(xExtra, (14, sTo & "-1@example.com"), (14, sTo & "-2@example.com"), (14, sTo & "-3@example.com")), HTTP_PAGE)
+            RunImport(h, "ProjectNumber,TaskID,TaskName,TaskType,Predecessors" & vbCrLf &
+                         "P-100,T1,Design,2," & vbCrLf & "P-200,X1,Ghost,2," & vbCrLf & "P-100,T2,Build,2,T1|T0" & vbCrLf,
+                         "ProjectNumber,TaskID,TaskName,TaskType" & vbCrLf & "P-300,T1,Design,2" & vbCrLf & "P-300,T2,Build,2" & vbCrLf,
+                         "ProjectNumber,TaskID,TaskName,TaskType,Visibility" & vbCrLf & "P-100,T5,Review,2,maybe" & vbCrLf)
 
-                ' P-100: T2 (new key -2) follows both the new T1 (-1) and the project's T0 (900).
-                Assert.Equal({"(-1, -2, -1)", "(-2, -2, 900)"}, h.Calls("INSERT #tTaskPredecessor").Select(Function(r) r.Text.Substring(r.Text.IndexOf("VALUES") + 7)))
-                ' Only the unknown project's row comes back, not the saved P-100 rows.
-                Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""PREDECESSORS"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
-                             """P-200"",""X1"",""Ghost"",""2"","""",""The Project Number: P-200 is not valid."","""",""""" & vbCrLf, MailedCsv(sTo & "-1@example.com"))
-                ' P-300: spImportTasks refuses (-2) and its error lands on the task it names.
-                Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
-                             """P-300"",""T1"",""Design"",""2"","""",""-1"",""300""" & vbCrLf &
-                             """P-300"",""T2"",""Build"",""2"",""The Task ID T2 already exists."",""-2"",""300""" & vbCrLf, MailedCsv(sTo & "-2@example.com"))
-                ' A Visibility that is not yes or no is refused.
-                Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""VISIBILITY"",""SystemErrors""" & vbCrLf &
-                             """P-100"",""T5"",""Review"",""2"",""maybe"",""The value for Visibility is not a valid Yes/No value. """ & vbCrLf, MailedCsv(sTo & "-3@example.com"))
-            End Using
-        Finally
-            For n As Integer = 1 To 3
-                DeleteMails(sTo & "-" & n & "@example.com")
-            Next
-        End Try
+            ' P-100: T2 (new key -2) follows both the new T1 (-1) and the project's T0 (900).
+            Assert.Equal({"(-1, -2, -1)", "(-2, -2, 900)"}, h.Calls("INSERT #tTaskPredecessor").Select(Function(r) r.Text.Substring(r.Text.IndexOf("VALUES") + 7)))
+            ' Only the unknown project's row comes back, not the saved P-100 rows.
+            Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""PREDECESSORS"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
+                         """P-200"",""X1"",""Ghost"",""2"","""",""The Project Number: P-200 is not valid."","""",""""" & vbCrLf, MailedCsv(sTo & "-1@example.com"))
+            ' P-300: spImportTasks refuses (-2) and its error lands on the task it names.
+            Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
+                         """P-300"",""T1"",""Design"",""2"","""",""-1"",""300""" & vbCrLf &
+                         """P-300"",""T2"",""Build"",""2"",""The Task ID T2 already exists."",""-2"",""300""" & vbCrLf, MailedCsv(sTo & "-2@example.com"))
+            ' A Visibility that is not yes or no is refused.
+            Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""VISIBILITY"",""SystemErrors""" & vbCrLf &
+                         """P-100"",""T5"",""Review"",""2"",""maybe"",""The value for Visibility is not a valid Yes/No value. """ & vbCrLf, MailedCsv(sTo & "-3@example.com"))
+        End Using
     End Sub
 
-    ''' <summary>What the reply mail needs: the company's (empty) SMTP preferences, a short link, the mail page.</summary>
-    Private Const MAIL_REPLIES As String =
-        "<reply proc=""sptPreferenceGet""><result><col name=""SMTPServer"" type=""nvarchar(50)""/><col name=""EmailFooter"" type=""nvarchar(50)""/>" &
-        "<col name=""SSOURLPrefix"" type=""nvarchar(50)""/><row SMTPServer=""""/></result></reply><reply proc=""sptUrlInsert"" return=""901""/>"
-    Private Const HTTP_PAGE As String =
-        "<script><reply method=""GET"" path=""/platinum/launch.aspx""><body>&lt;html&gt;&lt;body&gt;Import&lt;/body&gt;&lt;/html&gt;</body></reply></script>"
+    Private Shared ReadOnly HTTP_PAGE As String = JobHarness.LaunchPage("<html><body>Import</body></html>")
 
-    ''' <summary>The CSV attached to the one mail that arrived for sTo, after checking its subject and name.</summary>
+    ''' <summary>The CSV attached to the one mail that arrived for sTo, after checking its subject and name; the mail is removed.</summary>
     Private Shared Function MailedCsv(sTo As String) As String
-        Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(Assert.Single(JobHarness.MailFiles(sTo)))
+        Dim sFile As String = Assert.Single(JobHarness.MailFiles(sTo))
+        Dim oMail As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(sFile)
+        File.Delete(sFile)
         Assert.Equal("File Import", oMail.Subject)
         Dim oCsv As MimeKit.MimePart = Assert.Single(oMail.Attachments.OfType(Of MimeKit.MimePart))
         Assert.Equal("mydata.csv", oCsv.FileName)
@@ -255,10 +225,4 @@ Public Class ImportTests
             Return oRead.ReadToEnd()
         End Using
     End Function
-
-    Private Shared Sub DeleteMails(sTo As String)
-        For Each sFile In JobHarness.MailFiles(sTo)
-            File.Delete(sFile)
-        Next
-    End Sub
 End Class

@@ -12,7 +12,6 @@ Public Class JobHarness
     ''' <summary>A fresh folder for the site's files (FilePath).</summary>
     Public ReadOnly Folder As String
 
-    ''' <summary>sHttpScript: also start the HTTP stand-in on port 8088, and with bHttps on 443 and 80 for the fixed host names.</summary>
     ''' <summary>
     ''' The code joins file names straight onto the application base, which xunit under Mono gives without its closing
     ''' slash, as Windows gives it; the slash is put back once.
@@ -22,6 +21,7 @@ Public Class JobHarness
         If Not oSetup.ApplicationBase.EndsWith("/") Then oSetup.ApplicationBase &= "/"
     End Sub
 
+    ''' <summary>sHttpScript: also start the HTTP stand-in on port 8088, and with bHttps on 443 and 80 for the fixed host names.</summary>
     Public Sub New(sSqlScript As String, Optional sHttpScript As String = Nothing, Optional bHttps As Boolean = False)
         Sql = New SqlServerStandIn.Server(0, sSqlScript)
         Sql.Start()
@@ -57,6 +57,40 @@ Public Class JobHarness
         Const SMTP_FOLDER As String = "/var/tmp/welnelio/smtp/new"
         If Not Directory.Exists(SMTP_FOLDER) Then Return New List(Of String)
         Return Directory.GetFiles(SMTP_FOLDER).Where(Function(f) File.ReadAllText(f).Contains(sTo)).ToList()
+    End Function
+
+    ''' <summary>
+    ''' What EmailV2 asks while it builds a mail: the company's preferences, no SMTP server of its own (xCols: more
+    ''' columns), and the keys of the mail's data and its short link.
+    ''' </summary>
+    Public Shared Function MailReplies(ParamArray xCols As XElement()) As XElement()
+        Return {<reply proc="sptPreferenceGet">
+                    <result>
+                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/><col name="EmailFooter" type="nvarchar(50)"/>
+                        <%= xCols %>
+                        <row SMTPServer="" SSOURLPrefix="" EmailFooter=""/>
+                    </result>
+                </reply>,
+                <reply proc="sptEmailDataInsert" return="55"/>,
+                <reply proc="sptUrlInsert" return="901"/>}
+    End Function
+
+    ''' <summary>The HTTP stand-in's script: the web application's page of a mail (launch.aspx) is sHtml.</summary>
+    Public Shared Function LaunchPage(sHtml As String) As String
+        Return <script><reply method="GET" path="/platinum/launch.aspx"><body><%= sHtml %></body></reply></script>.ToString()
+    End Function
+
+    ''' <summary>The result of spScheduleGetTasks holding the given task rows.</summary>
+    Public Shared Function TaskResult(ParamArray xRows As XElement()) As XElement
+        Dim sTaskCols As String() = {"TaskType", "TaskKey", "SubtaskCount", "SummaryTaskKey", "TaskName", "TaskID", "TaskConstraint",
+            "ConstraintDayOfTheWeek", "Duration", "ConstraintDate", "ActStart", "ActComplete", "EventStart", "EventEnd", "WorkAnyDay",
+            "ExcludeFromStatus", "PercComp", "PercCompSeparate", "MustFinishOnPredComplete", "ScheduleTask", "MoneyTask", "TrackBudget",
+            "ProjectOrder", "DisplayOrder", "TaskLevel", "PlanStart", "PlanComplete", "BudgetTaskKey", "PredecessorsComplete",
+            "RecurringFreq", "RecurringParentKey"}
+        Return <result>
+                   <%= From c In sTaskCols Select <col name=<%= c %> type=<%= If(c Like "*Start" OrElse c Like "*Complete" AndAlso c <> "PredecessorsComplete" OrElse c Like "*Date" OrElse c = "EventEnd", "datetime", If(c = "TaskName" OrElse c = "TaskID", "nvarchar(50)", "int")) %>/> %>
+                   <%= xRows %>
+               </result>
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

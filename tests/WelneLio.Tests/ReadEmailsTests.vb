@@ -15,9 +15,6 @@ Public Class ReadEmailsTests
         Try
             Using h As New JobHarness(Script(0, 10110, 0).ToString)
                 RunAndCheckActivity(h, sSubject)
-                Dim oAttach = h.Calls("sptAttachmentInsert").Single()
-                Assert.Equal(101, oAttach.Param("@EntityKey"))
-                Assert.Equal("plan.txt", oAttach.Param("@FileName"))
                 Assert.Equal("Floor plan v2", File.ReadAllText(Path.Combine(h.Folder, "1", "Attachments", "7.txt")).Trim())
             End Using
         Finally
@@ -50,11 +47,8 @@ Public Class ReadEmailsTests
         Dim sUploadFolder As String = Nothing
         Try
             Using h As New JobHarness(oScript.ToString)
-                RunAndCheckActivity(h, sSubject)
-                Dim oAttach = h.Calls("sptAttachmentInsert").Single()
+                Dim oAttach = RunAndCheckActivity(h, sSubject)
                 Assert.Equal("sptAttachmentInsertWebDav", oAttach.Text)
-                Assert.Equal(101, oAttach.Param("@EntityKey"))
-                Assert.Equal("plan.txt", oAttach.Param("@FileName"))
                 sUploadFolder = CStr(oAttach.Param("@Path"))
                 Assert.StartsWith("tActivity_101_", sUploadFolder)
                 Dim sStored As String = Path.Combine(DAV_ATTACHMENTS, sUploadFolder, "plan.txt")
@@ -198,8 +192,11 @@ Public Class ReadEmailsTests
                </script>
     End Function
 
-    ''' <summary>Runs the job once and checks the activity made of the mail, the mail check logged, and the mail gone.</summary>
-    Private Shared Sub RunAndCheckActivity(h As JobHarness, sSubject As String)
+    ''' <summary>
+    ''' Runs the job once and checks the activity made of the mail, its attachment plan.txt recorded on it, the mail check
+    ''' logged, and the mail gone; returns the attachment's record.
+    ''' </summary>
+    Private Shared Function RunAndCheckActivity(h As JobHarness, sSubject As String) As SqlServerStandIn.Request
         h.Settings.DiaryEmailsRun = True
         h.Run(Support.Process.enService.ReadEmails)
 
@@ -209,5 +206,9 @@ Public Class ReadEmailsTests
         Assert.Equal(4, oNote.Param("@ActivityTypeKey"))
         Assert.Equal(DBNull.Value, h.Calls("sptCompanyUpdateDiaryLastMailCheck").Single().Param("@DiaryLastMailError"))
         Assert.Empty(Directory.GetFiles(MAILDIR, "*.reademailstest*", SearchOption.AllDirectories))
-    End Sub
+        Dim oAttach = h.Calls("sptAttachmentInsert").Single()
+        Assert.Equal(101, oAttach.Param("@EntityKey"))
+        Assert.Equal("plan.txt", oAttach.Param("@FileName"))
+        Return oAttach
+    End Function
 End Class

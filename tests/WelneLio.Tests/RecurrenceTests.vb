@@ -1,5 +1,3 @@
-Imports System.Xml.Linq
-
 ''' <summary>
 ''' Recurring calendar events (issue 13) as the reminder cache expands them: the ApiWebHooks job, on a site that sends
 ''' calendar reminders, queues one reminder per attendee for each occurrence whose reminder falls in the next two days.

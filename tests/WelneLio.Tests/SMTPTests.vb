@@ -19,23 +19,16 @@ Public Class SMTPTests
                 <reply sql="select c.CompanyKey from tPreference">
                     <result><col name="CompanyKey" type="int"/><row CompanyKey="7"/><row CompanyKey="8"/></result>
                 </reply>
-                <reply proc="sptPreferenceGet">
-                    <when name="@CompanyKey" value="7"/>
-                    <result>
-                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SMTPUserID" type="nvarchar(50)"/><col name="SMTPPassword" type="nvarchar(50)"/>
-                        <col name="SMTPAuthMethod" type="nvarchar(50)"/><col name="SMTPPort" type="int"/><col name="SMTPSSL" type="int"/>
-                        <col name="EmailFooter" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/>
-                        <row SMTPServer="127.0.0.1" SMTPPort="2525" SMTPSSL="0"/>
-                    </result>
-                </reply>
-                <reply proc="sptPreferenceGet">
-                    <result>
-                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SMTPUserID" type="nvarchar(50)"/><col name="SMTPPassword" type="nvarchar(50)"/>
-                        <col name="SMTPAuthMethod" type="nvarchar(50)"/><col name="SMTPPort" type="int"/><col name="SMTPSSL" type="int"/>
-                        <col name="EmailFooter" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/>
-                        <row SMTPServer="127.0.0.1" SMTPPort="1" SMTPSSL="0"/>
-                    </result>
-                </reply>
+                <%= From lPort In {2525, 1} Select
+                    <reply proc="sptPreferenceGet">
+                        <%= If(lPort = 2525, <when name="@CompanyKey" value="7"/>, Nothing) %>
+                        <result>
+                            <col name="SMTPServer" type="nvarchar(50)"/><col name="SMTPUserID" type="nvarchar(50)"/><col name="SMTPPassword" type="nvarchar(50)"/>
+                            <col name="SMTPAuthMethod" type="nvarchar(50)"/><col name="SMTPPort" type="int"/><col name="SMTPSSL" type="int"/>
+                            <col name="EmailFooter" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/>
+                            <row SMTPServer="127.0.0.1" SMTPPort=<%= lPort %> SMTPSSL="0"/>
+                        </result>
+                    </reply> %>
             </script>.ToString()
         Try
             Using h As New JobHarness(sSql)

@@ -1,53 +1,35 @@
 ''' <summary>ScheduleUpdate: one pass reschedules every active project of every unlocked company and writes the dates back.</summary>
 Public Class ScheduleUpdateTests
-    ''' <summary>The result of spScheduleGetTasks holding the given task rows.</summary>
-    Private Shared Function TaskResult(ParamArray xRows As XElement()) As XElement
-        Dim sTaskCols As String() = {"TaskType", "TaskKey", "SubtaskCount", "SummaryTaskKey", "TaskName", "TaskID", "TaskConstraint",
-            "ConstraintDayOfTheWeek", "Duration", "ConstraintDate", "ActStart", "ActComplete", "EventStart", "EventEnd", "WorkAnyDay",
-            "ExcludeFromStatus", "PercComp", "PercCompSeparate", "MustFinishOnPredComplete", "ScheduleTask", "MoneyTask", "TrackBudget",
-            "ProjectOrder", "DisplayOrder", "TaskLevel", "PlanStart", "PlanComplete", "BudgetTaskKey", "PredecessorsComplete",
-            "RecurringFreq", "RecurringParentKey"}
-        Return <result>
-                   <%= From c In sTaskCols Select <col name=<%= c %> type=<%= If(c Like "*Start" OrElse c Like "*Complete" AndAlso c <> "PredecessorsComplete" OrElse c Like "*Date" OrElse c = "EventEnd", "datetime", If(c = "TaskName" OrElse c = "TaskID", "nvarchar(50)", "int")) %>/> %>
-                   <%= xRows %>
-               </result>
-    End Function
-
-    <Fact>
-    Public Sub SchedulesTasksAroundWeekendsAndCompanyBlockoutAndRollsUpProject()
-        ' Company 1, project 100 from Monday 1/7/2030 (Mon-Fri), Tuesday 1/8 blocked out for the company.
-        ' Task 201 takes 3 days, task 202 (2 days) follows it.
-        Dim xTasks = TaskResult(<row TaskType="2" TaskKey="201" TaskName="Design" TaskID="1" TaskConstraint="0" Duration="3" PercComp="50" ScheduleTask="1"/>,
-                                <row TaskType="2" TaskKey="202" TaskName="Build" TaskID="2" TaskConstraint="0" Duration="2" PercComp="0" ScheduleTask="1"/>)
-        Dim sScript As String =
-            <script>
-                <reply sql="Customizations From tCompany c">
+    ''' <summary>
+    ''' Company 1 (no offices) with its one active project 100, Mon-Fri from sStart, the project's last plan date
+    ''' sMaxPlanComplete, and the day dteBlockout closed for lUserKey (0: the company, -1: everyone).
+    ''' </summary>
+    Private Shared Function Project(sStart As String, sMaxPlanComplete As String, dteBlockout As Date, lUserKey As Integer) As XElement()
+        Dim sBlockout As String = String.Format("[{{""CalendarDate"":""{0:yyyyMMdd}"",""UserKey"":{1},""Subject"":""Closed"",""EventStart"":""{0:yyyy-MM-dd}T00:00:00"",""EventEnd"":""{2:yyyy-MM-dd}T00:00:00""}}]", dteBlockout, lUserKey, dteBlockout.AddDays(1))
+        Return {<reply sql="Customizations From tCompany c">
                     <result>
                         <col name="CompanyKey" type="int"/><col name="CompanyName" type="nvarchar(50)"/><col name="AutoScheduleProjects" type="int"/>
                         <col name="RescheduleProjects" type="datetime"/><col name="UseOffice" type="int"/><col name="ScheduleByOffice" type="int"/>
                         <col name="Customizations" type="nvarchar(50)"/>
                         <row CompanyKey="1" CompanyName="Acme" AutoScheduleProjects="0" UseOffice="0" ScheduleByOffice="0" Customizations=""/>
                     </result>
-                </reply>
+                </reply>,
                 <reply sql="As OfficeCount">
                     <result><col name="OfficeCount" type="int"/><row OfficeCount="0"/></result>
-                </reply>
+                </reply>,
                 <reply sql="Select ProjectKey from tProject">
                     <result><col name="ProjectKey" type="int"/><row ProjectKey="100"/></result>
-                </reply>
+                </reply>,
                 <reply proc="sptPreferenceGet">
                     <result>
                         <col name="AutoScheduleProjects" type="int"/><col name="ActualDateUpdatesPlan" type="int"/>
                         <col name="AutoScheduleTaskEndDate" type="int"/><col name="Customizations" type="nvarchar(50)"/>
                         <row AutoScheduleProjects="0" ActualDateUpdatesPlan="1" AutoScheduleTaskEndDate="0" Customizations=""/>
                     </result>
-                </reply>
+                </reply>,
                 <reply sql="AS MaxPlanComplete">
-                    <result><col name="MaxPlanComplete" type="datetime"/><row MaxPlanComplete="2030-01-09"/></result>
-                </reply>
-                <reply proc="sptScheduleProcessLogStart">
-                    <out name="@ScheduleProcessKey" value="6f9619ff-8b86-d011-b42d-00c04fc964ff"/>
-                </reply>
+                    <result><col name="MaxPlanComplete" type="datetime"/><row MaxPlanComplete=<%= sMaxPlanComplete %>/></result>
+                </reply>,
                 <reply proc="sptProjectGet">
                     <result>
                         <col name="StartDate" type="datetime"/><col name="CompleteDate" type="datetime"/><col name="ScheduleDirection" type="int"/>
@@ -57,16 +39,27 @@ Public Class ScheduleUpdateTests
                         <col name="AutoScheduleTaskEndDate" type="int"/><col name="CompanyAutoScheduleTaskEndDate" type="int"/>
                         <col name="WorkSun" type="int"/><col name="WorkMon" type="int"/><col name="WorkTue" type="int"/><col name="WorkWed" type="int"/>
                         <col name="WorkThur" type="int"/><col name="WorkFri" type="int"/><col name="WorkSat" type="int"/>
-                        <row StartDate="2030-01-07" ScheduleDirection="1" ProjectNumber="P100" OfficeKey="0" AutoScheduleProjects="0"
+                        <row StartDate=<%= sStart %> ScheduleDirection="1" ProjectNumber="P100" OfficeKey="0" AutoScheduleProjects="0"
                             ActualDateUpdatesPlan="1" AutoScheduleTaskEndDate="0"
                             WorkSun="0" WorkMon="1" WorkTue="1" WorkWed="1" WorkThur="1" WorkFri="1" WorkSat="0"/>
                     </result>
-                </reply>
+                </reply>,
                 <reply proc="sptBlockoutCacheGet" return="1">
-                    <result>
-                        <col name="BlockoutData" type="nvarchar(max)"/>
-                        <row BlockoutData='[{"CalendarDate":"20300108","UserKey":0,"Subject":"Closed","EventStart":"2030-01-08T00:00:00","EventEnd":"2030-01-09T00:00:00"}]'/>
-                    </result>
+                    <result><col name="BlockoutData" type="nvarchar(max)"/><row BlockoutData=<%= sBlockout %>/></result>
+                </reply>}
+    End Function
+
+    <Fact>
+    Public Sub SchedulesTasksAroundWeekendsAndCompanyBlockoutAndRollsUpProject()
+        ' Company 1, project 100 from Monday 1/7/2030 (Mon-Fri), Tuesday 1/8 blocked out for the company.
+        ' Task 201 takes 3 days, task 202 (2 days) follows it.
+        Dim xTasks = JobHarness.TaskResult(<row TaskType="2" TaskKey="201" TaskName="Design" TaskID="1" TaskConstraint="0" Duration="3" PercComp="50" ScheduleTask="1"/>,
+                                <row TaskType="2" TaskKey="202" TaskName="Build" TaskID="2" TaskConstraint="0" Duration="2" PercComp="0" ScheduleTask="1"/>)
+        Dim sScript As String =
+            <script>
+                <%= Project("2030-01-07", "2030-01-09", #1/8/2030#, 0) %>
+                <reply proc="sptScheduleProcessLogStart">
+                    <out name="@ScheduleProcessKey" value="6f9619ff-8b86-d011-b42d-00c04fc964ff"/>
                 </reply>
                 <reply proc="spScheduleGetTasks"><%= xTasks %></reply>
                 <reply proc="sptTaskGetProjectPredecessorList">
@@ -115,50 +108,8 @@ Public Class ScheduleUpdateTests
         ' Assignments 703 (works any day, 9 h) and 702 (18 h) of the project both run Monday 1/14 to Wednesday 1/23.
         Dim sScript As String =
             <script>
-                <reply sql="Customizations From tCompany c">
-                    <result>
-                        <col name="CompanyKey" type="int"/><col name="AutoScheduleProjects" type="int"/><col name="RescheduleProjects" type="datetime"/>
-                        <col name="ScheduleByOffice" type="int"/><col name="Customizations" type="nvarchar(50)"/>
-                        <row CompanyKey="1" AutoScheduleProjects="0" ScheduleByOffice="0" Customizations=""/>
-                    </result>
-                </reply>
-                <reply sql="As OfficeCount">
-                    <result><col name="OfficeCount" type="int"/><row OfficeCount="0"/></result>
-                </reply>
-                <reply sql="Select ProjectKey from tProject">
-                    <result><col name="ProjectKey" type="int"/><row ProjectKey="100"/></result>
-                </reply>
-                <reply proc="sptPreferenceGet">
-                    <result>
-                        <col name="AutoScheduleProjects" type="int"/><col name="ActualDateUpdatesPlan" type="int"/>
-                        <col name="AutoScheduleTaskEndDate" type="int"/><col name="Customizations" type="nvarchar(50)"/>
-                        <row AutoScheduleProjects="0" ActualDateUpdatesPlan="1" AutoScheduleTaskEndDate="0" Customizations=""/>
-                    </result>
-                </reply>
-                <reply sql="AS MaxPlanComplete">
-                    <result><col name="MaxPlanComplete" type="datetime"/><row MaxPlanComplete="2030-03-05"/></result>
-                </reply>
-                <reply proc="sptProjectGet">
-                    <result>
-                        <col name="StartDate" type="datetime"/><col name="CompleteDate" type="datetime"/><col name="ScheduleDirection" type="int"/>
-                        <col name="ProjectNumber" type="nvarchar(50)"/><col name="OfficeKey" type="int"/>
-                        <col name="AutoScheduleProjects" type="int"/><col name="CompanyAutoScheduleProjects" type="int"/>
-                        <col name="ActualDateUpdatesPlan" type="int"/><col name="CompanyActualDateUpdatesPlan" type="int"/>
-                        <col name="AutoScheduleTaskEndDate" type="int"/><col name="CompanyAutoScheduleTaskEndDate" type="int"/>
-                        <col name="WorkSun" type="int"/><col name="WorkMon" type="int"/><col name="WorkTue" type="int"/><col name="WorkWed" type="int"/>
-                        <col name="WorkThur" type="int"/><col name="WorkFri" type="int"/><col name="WorkSat" type="int"/>
-                        <row StartDate="2030-03-04" ScheduleDirection="1" ProjectNumber="P100" OfficeKey="0" AutoScheduleProjects="0"
-                            ActualDateUpdatesPlan="1" AutoScheduleTaskEndDate="0"
-                            WorkSun="0" WorkMon="1" WorkTue="1" WorkWed="1" WorkThur="1" WorkFri="1" WorkSat="0"/>
-                    </result>
-                </reply>
-                <reply proc="sptBlockoutCacheGet" return="1">
-                    <result>
-                        <col name="BlockoutData" type="nvarchar(max)"/>
-                        <row BlockoutData='[{"CalendarDate":"20300120","UserKey":-1,"Subject":"Closed","EventStart":"2030-01-20T00:00:00","EventEnd":"2030-01-21T00:00:00"}]'/>
-                    </result>
-                </reply>
-                <reply proc="spScheduleGetTasks"><%= TaskResult(<row TaskType="2" TaskKey="321" TaskName="Fit" TaskID="1" TaskConstraint="0" Duration="2" PercComp="0" ScheduleTask="1"/>) %></reply>
+                <%= Project("2030-03-04", "2030-03-05", #1/20/2030#, -1) %>
+                <reply proc="spScheduleGetTasks"><%= JobHarness.TaskResult(<row TaskType="2" TaskKey="321" TaskName="Fit" TaskID="1" TaskConstraint="0" Duration="2" PercComp="0" ScheduleTask="1"/>) %></reply>
                 <reply proc="sptTaskGetProjectPredecessorList">
                     <result><col name="TaskKey" type="int"/><col name="PredecessorKey" type="int"/></result>
                 </reply>

@@ -37,19 +37,9 @@ Public Class SendNotificationsTests
                 <reply proc="sptUserGet">
                     <result><col name="LanguageID" type="nvarchar(5)"/><row LanguageID="EN"/></result>
                 </reply>
-                <reply proc="sptPreferenceGet">
-                    <result>
-                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/><col name="EmailFooter" type="nvarchar(50)"/>
-                        <row SMTPServer="" SSOURLPrefix="" EmailFooter=""/>
-                    </result>
-                </reply>
-                <reply proc="sptEmailDataInsert" return="56"/>
-                <reply proc="sptUrlInsert" return="902"/>
+                <%= JobHarness.MailReplies() %>
             </script>.ToString()
-        Dim sHttp As String = <script>
-                                  <reply method="GET" path="/platinum/launch.aspx"><body>&lt;p&gt;Please update your timesheet&lt;/p&gt;</body></reply>
-                              </script>.ToString()
-        Using h As New JobHarness(sSql, sHttp)
+        Using h As New JobHarness(sSql, JobHarness.LaunchPage("<p>Please update your timesheet</p>"))
             h.Run(Support.Process.enService.SendNotifications)
 
             Dim dteNext As Date = TimeZoneInfo.ConvertTimeToUtc(dteTomorrow.AddHours(8), oEastern)
@@ -117,20 +107,9 @@ Public Class SendNotificationsTests
                 <reply proc="sptUserGet">
                     <result><col name="LanguageID" type="nvarchar(5)"/><row LanguageID="EN"/></result>
                 </reply>
-                <reply proc="sptPreferenceGet">
-                    <result>
-                        <col name="SMTPServer" type="nvarchar(50)"/><col name="SSOURLPrefix" type="nvarchar(50)"/><col name="EmailFooter" type="nvarchar(50)"/>
-                        <col name="TaskReminderSendOnWeekEnd" type="int"/>
-                        <row SMTPServer="" SSOURLPrefix="" EmailFooter=""/>
-                    </result>
-                </reply>
-                <reply proc="sptEmailDataInsert" return="57"/>
-                <reply proc="sptUrlInsert" return="903"/>
+                <%= JobHarness.MailReplies(<col name="TaskReminderSendOnWeekEnd" type="int"/>) %>
             </script>.ToString()
-        Dim sHttp As String = <script>
-                                  <reply method="GET" path="/platinum/launch.aspx"><body>&lt;p&gt;Your tasks&lt;/p&gt;</body></reply>
-                              </script>.ToString()
-        Using h As New JobHarness(sSql, sHttp)
+        Using h As New JobHarness(sSql, JobHarness.LaunchPage("<p>Your tasks</p>"))
             h.Run(Support.Process.enService.SendNotifications)
 
             Dim colData = h.Calls("sptEmailDataInsert").Select(Function(r) CStr(r.Param("@EmailData"))).ToList()
