@@ -198,6 +198,7 @@ Public Class ApiWebHooks
                 sSQL &= " FROM tBrainLog (nolock)"
                 sSQL &= " WHERE BrainLogKey = @brainLogKey"
                 Dim brainLogTable As DataRow = d.ExecuteDataRow(CommandType.Text, sSQL)
+                If brainLogTable Is Nothing Then Return ""
 
                 brainLogData("LoggedUserName") = brainLogTable("LoggedUserName")
                 brainLogData("BrainUserName") = brainLogTable("BrainUserName")
@@ -221,8 +222,8 @@ Public Class ApiWebHooks
             Dim jrscb As New JObject
 
             If isStatusUpdate = True Then
-                ' If the fetch, the parse or the merge fails, the exception is swallowed. Whatever
-                ' jsonrsca holds at that point is returned, which can be an empty "{}".
+                ' If the fetch, the parse or the merge fails, the exception is logged and Nothing
+                ' is returned, so the row is retried.
                 Try
                     apikey = u.httpPostXML(eventType & HttpServerUtility.UrlTokenEncode(bytes), "", 180000, "GET", "application/json", oHead)
                     jsonrsca = JObject.Parse(apikey)
@@ -234,14 +235,16 @@ Public Class ApiWebHooks
                         Dim jsonAdditional As JObject = JObject.Parse(CStr(dr("AdditionalJson")))
 
                         For Each prop As JProperty In jsonAdditional.Properties()
-                            ' JObject.Add throws when the property name already exists, so an
-                            ' AdditionalJson key that repeats a key in data ends the merge early.
-                            jrscb.Add(prop.Name, prop.Value)
+                            ' An AdditionalJson key that repeats a key in data replaces that value.
+                            jrscb(prop.Name) = prop.Value
                         Next
 
                     End If
 
                 Catch ex As Exception
+                    LogMessage("Get Data Exception")
+                    LogMessage(ex.Message)
+                    Return Nothing
                 End Try
 
                 Return jsonrsca.ToString()
@@ -297,8 +300,14 @@ Public Class ApiWebHooks
             ' The payload is wrapped in a one-element JSON array. An entity not listed above still
             ' gets posted, with no key fields.
             u.httpPostXML(CStr(dr("url")), "[" & data & "]", 180000, "POST", "application/json", Nothing)
-            ' Any response that does not throw counts as success. Only an exception leads to a
-            ' retry.
+            ' An exception or errors recorded on the shared Utilities instance lead to a retry.
+            ' The errors are cleared so later rows are not marked as failed.
+            If u.ErrorCount > 0 Then
+                LogMessage("Error Count greater than 0")
+                LogMessage(u.ErrorGetHTML(True))
+                u.ErrorClearAll()
+                Return False
+            End If
             Return True
 
         Catch ex As Exception
@@ -345,6 +354,8 @@ Public Class ApiWebHooks
         Try
 
             Dim res As String = ""
+
+            If data Is Nothing Then Return False
 
             ' Empty data is treated as delivered, so the row gets archived. This covers a deleted
             ' key and also any entity that getData does not recognise, since that returns an empty

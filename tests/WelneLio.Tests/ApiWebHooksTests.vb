@@ -90,8 +90,8 @@ Public Class ApiWebHooksTests
         Using h As New JobHarness(sSql, sHttp)
             h.Run(Support.Process.enService.ApiWebHooks)
 
-            Assert.Equal({77, 602, 603, 604}, h.Calls("sptApiQueueArchive").Select(Function(r) CInt(r.Param("@EntityKey"))))
-            Assert.Empty(h.Calls("sptApiQueueUpdateAttempts"))
+            Assert.Equal({602, 603, 604}, h.Calls("sptApiQueueArchive").Select(Function(r) CInt(r.Param("@EntityKey"))))
+            Assert.Equal(77, CInt(Assert.Single(h.Calls("sptApiQueueUpdateAttempts")).Param("@EntityKey")))
         End Using
     End Sub
 End Class
