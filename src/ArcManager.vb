@@ -50,7 +50,7 @@ Public Class ArcManager
                 Case Is = "daily"
                     If Now.Hour >= 22 And Now.Hour < 23 Then  ' between 10pm to 11pm - execute once
                         Me.LogMessage("(A) Checking if file exists ")
-                        If Not System.IO.File.Exists(agingFile) Then
+                        If Not System.IO.File.Exists(agingFile) AndAlso ftp.Connected Then
                             Me.processDailyFiles()
                         End If
                     ElseIf Now.Hour >= 23 Then
@@ -65,7 +65,7 @@ Public Class ArcManager
                 Case Else
                     If Now.Hour >= 22 And Now.Hour < 23 Then  ' between 10pm to 11pm - execute once
                         Me.LogMessage("(B) Checking if file exists ")
-                        If Not System.IO.File.Exists(agingFile) Then
+                        If Not System.IO.File.Exists(agingFile) AndAlso ftp.Connected Then
                             Me.processDailyFiles()
                         End If
                     ElseIf Now.Hour >= 23 Then
@@ -137,6 +137,7 @@ Public Class ArcManager
         End If
 
         Dim swAgingFile As New System.IO.StreamWriter(agingFile, False)
+        Try
         swAgingFile.Write("HEADER" & ";" & fileTime.ToString("yyyyMMdd") & ";" & fileTime.ToString("HHmm") & vbCrLf)
 
         For Each drBarefootAging As DataRow In dtBarefootAging.Rows
@@ -153,6 +154,11 @@ Public Class ArcManager
             swAgingFile.Write(Math.Round(Convert.ToDecimal(drBarefootAging("Period5")), 2).ToString("F") & ";")      ' >121
             swAgingFile.Write("USD" & vbCrLf)      ' Currency
         Next
+        Catch
+            swAgingFile.Close()
+            System.IO.File.Delete(agingFile)
+            Throw
+        End Try
 
         swAgingFile.Close()
         swAgingFile = Nothing
@@ -239,9 +245,10 @@ Public Class ArcManager
         Dim aryPostBackFiles() As String = System.IO.Directory.GetFiles(postBack)
         For Each sPostbackFiles As String In aryPostBackFiles
 
+            Dim sr As IO.StreamReader = Nothing
             Try
                 ' get invoices from file
-                Dim sr As New IO.StreamReader(sPostbackFiles)
+                sr = New IO.StreamReader(sPostbackFiles)
                 Dim hashHeader As Hashtable = Nothing
                 Dim arInvoice As Hashtable = Nothing
                 Dim newCheckKey As Long = 0
@@ -349,9 +356,12 @@ Public Class ArcManager
                     Catch ex As Exception
                         Me.LogMessage("FILENAME: " & archive & u.FileName(sPostbackFiles) & vbCrLf & "ARCHIVE: " & ex.Message)
                     End Try
+                Else
+                    System.IO.File.Move(sPostbackFiles, archive & Now.Ticks.ToString & "_" & u.FileName(sPostbackFiles))
                 End If
 
             Catch ex As Exception
+                If sr IsNot Nothing Then sr.Close()
                 Me.LogMessage("ERROR: " & ex.Message)
             End Try
 
@@ -404,6 +414,7 @@ Public Class ArcManager
         If (info.Exists) Then
             sr = New System.IO.StreamReader(file)
             str = sr.ReadToEnd()
+            sr.Close()
 
             If Not str Is Nothing Then
                 xmlAIA = New System.Xml.XmlDocument
@@ -418,6 +429,7 @@ Public Class ArcManager
                         If Not xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerProcess", xmlNamespace) Is Nothing Then
                             processType = xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerProcess", xmlNamespace).InnerText
                         End If
+                        sr.Close()
                         Return True
                     End If
                 End If

@@ -32,6 +32,12 @@ Namespace nsoftware.IPWorksSSH
         Private mbAcceptAnyHostKey As Boolean = False
         Private moClient As SftpClient
 
+        Public ReadOnly Property Connected As Boolean
+            Get
+                Return moClient IsNot Nothing AndAlso moClient.IsConnected
+            End Get
+        End Property
+
         ''' <summary>Only "SSHAcceptAnyServerHostKey=true|false" has an effect.</summary>
         Public Function Config(configurationString As String) As String
             Dim parts() As String = configurationString.Split("="c)
