@@ -32,7 +32,12 @@ Public Class WJsonSerializer
 				Case JsonToken.StartArray
 					arrayStarted = True
 				Case JsonToken.StartObject
-					c = New ASObject
+					If propName.Length > 0 Then
+						c(propName) = dObj(reader)
+						propName = ""
+					Else
+						c = New ASObject
+					End If
 				Case JsonToken.PropertyName
 					propName = reader.Value
 				Case JsonToken.EndObject
@@ -43,7 +48,7 @@ Public Class WJsonSerializer
 						c(propName) = reader.Value
 						propName = ""
 					Else
-						If reader.TokenType = JsonToken.String Then
+						If reader.TokenType = JsonToken.String OrElse reader.TokenType = JsonToken.Date Then
 							records.Add(reader.Value)
 						End If
 					End If
@@ -127,6 +132,10 @@ Public Class WJsonSerializer
 			Select Case reader.TokenType
 				Case JsonToken.StartObject
 					arr.Add(dObj(reader))
+				Case JsonToken.StartArray
+					arr.Add(dArr(reader))
+				Case JsonToken.Date
+					arr.Add(CDate(reader.Value).ToString("yyyy'-'MM'-'dd'T'HH':'mm':'ss"))
 				Case JsonToken.Boolean
 					arr.Add(reader.Value)
 				Case JsonToken.Float
