@@ -51,8 +51,8 @@ Public MustInherit Class EmailMarketingBase
 
     Public Sub updateInitialized(data As Object) Implements IEmailMarketingBase.updateInitialized
         l.RemoveParameters()
-        ' The company comes from data, not from this instance's companyKey.
-        l.AddParameter("@CompanyKey", data("CompanyKey"), 0, 0)
+        ' The company comes from this instance's companyKey.
+        l.AddParameter("@CompanyKey", companyKey, 0, 0)
         l.ExecNonQuery(CommandType.Text, "UPDATE tMailingSetup SET Initialized = 1 WHERE CompanyKey = @CompanyKey")
     End Sub
 
