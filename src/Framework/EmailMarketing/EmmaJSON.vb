@@ -108,7 +108,7 @@ Namespace Framework.EmailMarketing
                     If response.Length > 0 Then
                         responseData = serializer.DeserializeObject(response)
                     End If
-                    If responseData("array").length > 0 Then
+                    If response.Length > 0 AndAlso responseData("array").length > 0 Then
                         If data("MailingDate") <> Date.MinValue Then
                             ' With AddActivityForEachClick off, one activity covers all clicks.
                             ' With it on, no shared activity is made here; earlyBirdStop is True
@@ -125,6 +125,7 @@ Namespace Framework.EmailMarketing
                 End If
 
                 If m.OverrideBlank(mailingSetup("AddActivityForOpens"), 0) = 1 Then
+                    response = ""
 
                     If underTheshold() Then
                         LogMessage("----Get Opens----", False)
@@ -137,7 +138,7 @@ Namespace Framework.EmailMarketing
                     If response.Length > 0 Then
                         responseData = serializer.DeserializeObject(response)
                     End If
-                    If responseData("array").length > 0 Then
+                    If response.Length > 0 AndAlso responseData("array").length > 0 Then
                         If data("MailingDate") <> Date.MinValue Then
                             activityKey = addActivity("Opened Email For " & data("MailingName"), CDate(data("MailingDate")))
                             processResponse(responseData("array"), RESPONSE_TYPE_OPEN, "", activityKey, False, Nothing)
@@ -296,6 +297,7 @@ Namespace Framework.EmailMarketing
                         emmaRequestCounter += 1
                     End If
 
+                    If responseString Is Nothing Then Exit Sub
                     post = serializer.DeserializeObject(responseString)
 
                     ' Names match case-insensitively and the loop does not stop at a match. If
@@ -317,10 +319,12 @@ Namespace Framework.EmailMarketing
                         requestBody.Add("groups", parameterArray)
 
                         Try
+                            responseString = Nothing
                             If underTheshold() Then
                                 responseString = HTTPService.Send(HOST_URL & "/" & systemID & "/groups", serializer.SerializeASObject(requestBody, "yyyy'-'MM'-'dd'T'HH':'mm':'ss"), HTTPService.HTTPMethod.HTTP_POST, "application/x-www-form-urlencoded", , False, mailingSetup("UserID"), mailingSetup("Password"), False, True, True, True)
                                 emmaRequestCounter += 1
                             End If
+                            If responseString Is Nothing Then Exit Sub
                             post = serializer.DeserializeObject(responseString)
                             externalKey = post("array")(0)("member_group_id")
                         Catch ex As Exception
@@ -495,6 +499,7 @@ Namespace Framework.EmailMarketing
                     response = HTTPService.Send(HOST_URL & "/" & systemID & "/members/add", serializer.SerializeASObject(bodyObj, "yyyy'-'MM'-'dd'T'HH':'mm':'ss"), HTTPService.HTTPMethod.HTTP_POST, "application/x-www-form-urlencoded", , False, mailingSetup("UserID"), mailingSetup("Password"), True, True, True, True)
                     emmaRequestCounter += 1
                 End If
+                If response Is Nothing Then Exit Sub
                 responseObj = serializer.DeserializeObject(response)
 
                 ' added is true for a new member. A status of "a" with a positive member_id is
@@ -668,8 +673,8 @@ Namespace Framework.EmailMarketing
                         ' first attempt passed True.
                         Return sendToEmma(url, data, method, type, uid, pwd, att, False)
                     Catch ex2 As Exception
-                        LogMessage("attempts: " & attempts & " ---MSG--- " & ex.Message & " ---STACK--- " & ex.StackTrace, False)
-                        Throw New Exception(ex.Message)
+                        LogMessage("attempts: " & attempts & " ---MSG--- " & ex2.Message & " ---STACK--- " & ex2.StackTrace, False)
+                        Throw New Exception(ex2.Message)
                     End Try
                 Else
                     LogMessage("attempts: " & attempts & " ---MSG--- " & ex.Message & " ---STACK--- " & ex.StackTrace, False)
