@@ -102,7 +102,7 @@ Public Class HTTPService
         ' That is, the text name, followed by '=', followed by the text value of the variable,
         ' followed by an ampersand if there are more variables.
         ' Exclude HTTP GET as this creates post data 0 length stream causing error.
-        If Method = HTTPMethod.HTTP_POST Or Method = HTTPMethod.HTTP_PROPFIND Then
+        If Method = HTTPMethod.HTTP_POST Or Method = HTTPMethod.HTTP_PROPFIND Or (Method = HTTPMethod.HTTP_DELETE And request.ContentLength > 0) Then
             Try
                 streamWriter = New StreamWriter(request.GetRequestStream())
                 streamWriter.Write(PostData)
