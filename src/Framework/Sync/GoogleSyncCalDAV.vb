@@ -147,6 +147,7 @@ Public Class GoogleSyncCalDAV
     Public Sub getEvents(ByVal folder As System.Xml.XmlNode)
         Try
             exceptionRaised = False
+            exceptionsArray.Clear()
             logMessage("    STARTING - getEvents (CalDAV)", loggingLevel.detail)
             currentFolder = folder
             If u.OverrideBlank(currentFolder.SelectSingleNode("userKey").InnerText, "0") > 0 Then
@@ -206,7 +207,7 @@ Public Class GoogleSyncCalDAV
                 xEventDoc += generateChildNode("lastModified", cDAV.LastModified, True)
                 xEventDoc += "</checkForDelete>"
                 calEventXML += xEventDoc
-            ElseIf cDAV.UID.ToString() > "" And Not hasExceptionBeenProcessed(cDAV.Recurrence.RecurrenceId) Then
+            ElseIf cDAV.UID.ToString() > "" And Not hasExceptionBeenProcessed(cDAV.UID & "|" & cDAV.Recurrence.RecurrenceId) Then
                 'insert all other events
                 If Date.Compare(DateTime.ParseExact(cDAV.LastModified, "yyyyMMddTHHmmssZ", provider), DateTime.ParseExact(sLastSyncDate, "yyyyMMddTHHmmssZ", provider)) > 0 Then
                     appendEvent(sender, e)
@@ -289,7 +290,7 @@ Public Class GoogleSyncCalDAV
                     xEventDoc += generateChildNode("recurrenceID", DateTime.ParseExact(cDAV.Recurrence.RecurrenceId.Replace("Z", ""), "yyyyMMddTHHmmss", provider).ToUniversalTime, True)
                 End If
 
-                exceptionsArray.Add(cDAV.Recurrence.RecurrenceId)
+                exceptionsArray.Add(cDAV.UID & "|" & cDAV.Recurrence.RecurrenceId)
             Else
                 xEventDoc += generateChildNode("instanceType", 1, True)
                 xEventDoc += generateChildNode("recurrenceID", "")
@@ -312,7 +313,7 @@ Public Class GoogleSyncCalDAV
                     xEventDoc += generateChildNode("attendeeStatus", "2", True)
                 Case "TENTATIVE"
                     xEventDoc += generateChildNode("attendeeStatus", "3", True)
-                Case "CANCELED"
+                Case "CANCELED", "CANCELLED"
                     xEventDoc += generateChildNode("attendeeStatus", "2", True)
                 Case Else
                     xEventDoc += generateChildNode("attendeeStatus", "1", True)
@@ -330,7 +331,6 @@ Public Class GoogleSyncCalDAV
                         Else
                             deletedExceptions &= CDate(DateTime.ParseExact(arrExceptions(thisException).ToString, "yyyyMMddTHHmmss", provider)) & "|"
                         End If
-                        thisException += 1
                     End If
 
                 Next
@@ -379,6 +379,7 @@ Public Class GoogleSyncCalDAV
             xEventDoc += "</event>"
             calEventXML += xEventDoc
         Catch ex As Exception
+            exceptionRaised = True
             logMessage("********** ERROR EXCEPTION (appendEvent CalDAV):  " & xEventDoc & " -- " & ex.Message, loggingLevel.errors)
         End Try
 
@@ -407,6 +408,8 @@ Public Class GoogleSyncCalDAV
                         Catch ex As Exception
                             If ex.Message.Contains("HTTP protocol error. 404") Then
                                 deleteException = True
+                            Else
+                                Throw
                             End If
                         End Try
                         If Not deleteException Then
@@ -465,7 +468,7 @@ Public Class GoogleSyncCalDAV
                                 If eventElement.SelectSingleNode("allDayEvent").InnerText = 1 Then
                                     .Recurrence.RecurrenceId = sdStartDate.ToString("yyyyMMdd")
                                 Else
-                                    .Recurrence.RecurrenceId = sdStartDate.ToString("yyyyMMdd") & "T" & sdEventStartDate.ToString("Hmmss") & "Z"
+                                    .Recurrence.RecurrenceId = sdStartDate.ToString("yyyyMMdd") & "T" & sdEventStartDate.ToString("HHmmss") & "Z"
                                 End If
 
                                 .Config("BuildEvent")
@@ -548,7 +551,7 @@ Public Class GoogleSyncCalDAV
                                         If eventElement.SelectSingleNode("allDayEvent").InnerText = 1 Then
                                             sUntil = "UNTIL=" & FormatICSDate(eventElement.SelectSingleNode("recurrenceRangeEnd").InnerText, False) & ";"
                                         Else
-                                            sUntil = "UNTIL=" & CDate(eventElement.SelectSingleNode("recurrenceRangeEnd").InnerText).AddDays(1).ToString("yyyyMMdd") & "T" & CDate(eventElement.SelectSingleNode("startDateTime").InnerText).ToString("Hmmss") & "Z;"
+                                            sUntil = "UNTIL=" & CDate(eventElement.SelectSingleNode("recurrenceRangeEnd").InnerText).AddDays(1).ToString("yyyyMMdd") & "T" & CDate(eventElement.SelectSingleNode("startDateTime").InnerText).ToString("HHmmss") & "Z;"
                                         End If
                                 End Select
                                 Dim sInterval As String = ""
@@ -718,6 +721,7 @@ Public Class GoogleSyncCalDAV
             If InStr(aTriggerTime, "P", CompareMethod.Text) > 0 And InStr(aTriggerTime, "D", CompareMethod.Text) > 0 Then aDays = aTriggerTime.Substring(InStr(aTriggerTime, "P"), InStr(aTriggerTime, "D") - InStr(aTriggerTime, "P") - 1)
             If InStr(aTriggerTime, "T", CompareMethod.Text) > 0 And InStr(aTriggerTime, "H", CompareMethod.Text) > 0 Then aTime = aTriggerTime.Substring(InStr(aTriggerTime, "T"), InStr(aTriggerTime, "H") - InStr(aTriggerTime, "T") - 1)
             If InStr(aTriggerTime, "H", CompareMethod.Text) > 0 And InStr(aTriggerTime, "M", CompareMethod.Text) > 0 Then aHours = aTriggerTime.Substring(InStr(aTriggerTime, "H"), InStr(aTriggerTime, "M") - InStr(aTriggerTime, "H") - 1)
+            If InStr(aTriggerTime, "H", CompareMethod.Text) = 0 And InStr(aTriggerTime, "T", CompareMethod.Text) > 0 And InStr(aTriggerTime, "M", CompareMethod.Text) > 0 Then aHours = aTriggerTime.Substring(InStr(aTriggerTime, "T"), InStr(aTriggerTime, "M") - InStr(aTriggerTime, "T") - 1)
             iReplyMins = (CInt(aDays) * 1440) + (CInt(aTime) * 60) + (CInt(aHours))
 
             Return iReplyMins
