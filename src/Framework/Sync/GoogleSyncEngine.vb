@@ -78,6 +78,8 @@ Public Class GoogleSyncEngine
 
     Private Function loadSettings(ByVal obSettings) As Boolean
 
+        Dim configReader As StreamReader = Nothing
+
         Try
             ' inProcess is raised here and cleared only on failure or at the end of synchronize.
             ' An engine built through the settings constructor therefore reports itself busy until
@@ -86,7 +88,6 @@ Public Class GoogleSyncEngine
 
             Dim configFileName = AppDomain.CurrentDomain.BaseDirectory.ToString & "TaskManagerConfig.xml"
             Dim configFile As New IO.FileInfo(configFileName)
-            Dim configReader As StreamReader
 
             ' Settings are read only when the file exists. Without it the method returns True with
             ' every field at its default. With the file present, a Nothing obSettings throws on
@@ -166,6 +167,7 @@ Public Class GoogleSyncEngine
             Me.inProcess = False
             Return False
         Finally
+            If configReader IsNot Nothing Then configReader.Close()
 
         End Try
 
@@ -218,6 +220,7 @@ Public Class GoogleSyncEngine
                         Dim reader As New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString & "requestUsers.xml")
                         Dim Text As String
                         Text = reader.ReadToEnd()
+                        reader.Close()
                         ' initRequestXML also creates responseXML when it is Nothing, so it must
                         ' run before LoadXml.
                         Me.initRequestXML()
@@ -294,6 +297,8 @@ Public Class GoogleSyncEngine
                                                 Else
                                                     Me.logMessage("   Set IsProcessing flag FAILED for: " & Me.u.XMLGetNodeValue(Me.folder.SelectSingleNode("."), "folderName", "======="), 1)
                                                 End If
+
+                                                Try
 
                                                 ' Fewer than 30 failed logins means the folder is
                                                 ' synced. Exactly 30 sends at most one notice per
@@ -457,16 +462,18 @@ Public Class GoogleSyncEngine
 
                                                 End If
 
+                                                Finally
                                                 ' This runs for every folder, whatever its login
-                                                ' count, but only when the steps above finish
-                                                ' without throwing. An exception goes straight to
-                                                ' the per-user handler, and this line is not reached
-                                                ' for that folder.
+                                                ' count, also when the steps above throw. An
+                                                ' exception then goes on to the per-user handler
+                                                ' after the flag is cleared.
+                                                gSyncCalDAV = Nothing
                                                 If Me.updateIsProcessingFlag(Me.u.XMLGetNodeValue(Me.folder.SelectSingleNode("."), "syncFolderKey"), False) Then
                                                     Me.logMessage("   IsProcessing flag disabled for: " & Me.u.XMLGetNodeValue(Me.folder.SelectSingleNode("."), "folderName", "======="), 1)
                                                 Else
                                                     Me.logMessage("   Set IsProcessing flag FAILED for: " & Me.u.XMLGetNodeValue(Me.folder.SelectSingleNode("."), "folderName", "======="), 1)
                                                 End If
+                                                End Try
 
                                             Next
 
@@ -824,9 +831,8 @@ Public Class GoogleSyncEngine
             Me.requestXML += Me.folderXML
         End If
 
-        ' gSyncCalDAV is never set back to Nothing here. Once one CalDAV folder has run, every
-        ' later buildRequest in this engine appends its events XML and the gSync branch is not
-        ' reached. That includes commit and email requests and the requests for later users.
+        ' gSyncCalDAV is set back to Nothing when each folder finishes, so only the requests
+        ' built for the current CalDAV folder append its events XML.
         If Me.gSyncCalDAV IsNot Nothing Then
             Me.requestXML += Me.gSyncCalDAV.getEventsXML()
         ElseIf Me.gSync IsNot Nothing Then
@@ -1007,11 +1013,11 @@ Public Class GoogleSyncEngine
             Me.folderXML = "<folder>"
             Me.folderXML += "<details>"
             ' The user is looked up by matching mlUserKey against applicationUserKey. userID and
-            ' password come from that user's first folder element, not from the folder passed in.
-            ' Exceptions in this method are logged and not rethrown.
+            ' password come from the folder passed in. Exceptions in this method are logged and
+            ' rethrown, so a partial folderXML is not sent.
             Me.folderXML += generateChildNode("applicationUserKey", Me.responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & Me.mlUserKey & "']/@applicationUserKey").InnerText, True)
-            Me.folderXML += generateChildNode("userId", Me.responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & Me.mlUserKey & "']/folder/@userID").InnerText, True)
-            Me.folderXML += generateChildNode("password", Me.responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & Me.mlUserKey & "']/folder/@password").InnerText, True)
+            Me.folderXML += generateChildNode("userId", folder.SelectSingleNode("@userID").InnerText, True)
+            Me.folderXML += generateChildNode("password", folder.SelectSingleNode("@password").InnerText, True)
             Me.folderXML += generateChildNode("folderType", dbFolderType(folder.SelectSingleNode("folderType").InnerText), True)
             Me.folderXML += generateChildNode("applicationCMFolderKey", folder.SelectSingleNode("applicationCMFolderKey").InnerText, True)
             Me.folderXML += generateChildNode("folderName", folder.SelectSingleNode("folderName").InnerText, True)
@@ -1030,6 +1036,7 @@ Public Class GoogleSyncEngine
 
         Catch ex As Exception
             Me.logMessage("********** ERROR EXCEPTION (appendExFolder): " & ex.Message, 0)
+            Throw
         End Try
 
     End Sub
