@@ -751,12 +751,13 @@ Partial Public Class GoogleSyncV3
         If u Is Nothing Then u = New Support.Utilities
         logMessage("    STARTING - getGoogleFolders", loggingLevel.detail)
         Try
-            If sRefreshToken.Length = 0 Then
+            If msGoogleRefreshToken.Length = 0 Then
                 aoResult = getRefreshToken()
-                If aoResult Is Nothing Then
+                If aoResult Is Nothing OrElse aoResult("refresh_token") Is Nothing Then
                     Return
                 End If
                 sRefreshToken = aoResult("refresh_token")
+                msGoogleRefreshToken = sRefreshToken
                 d.RemoveParameters()
                 ' Single quotes are doubled so that a quote inside the token cannot end the SQL
                 ' string literal.
@@ -776,7 +777,7 @@ Partial Public Class GoogleSyncV3
 
             ' items is read without a check. A reply with no items throws and lands in the catch.
             For i = 0 To aoCalendars("items").length - 1
-                appendFolder(aoCalendars("items")(i), CInt(mlUserKey))
+                folderXML &= appendFolder(aoCalendars("items")(i), CInt(mlUserKey))
             Next
         Catch ex As Exception
             logMessage("********** ERROR EXCEPTION (getGoogleFolders): " & ex.Message, loggingLevel.errors)
@@ -1166,7 +1167,12 @@ Partial Public Class GoogleSyncV3
             End If
             sResult &= generateChildNode("isRecurring", CStr(iRecurring), True)
 
-            If gEvent("reminders")("userDefault") Then
+            If gEvent("reminders")("useDefault") Then
+            ElseIf gEvent("reminders")("overrides") IsNot Nothing Then
+                lReminder = 0
+                For Each oOverride As Object In gEvent("reminders")("overrides")
+                    If oOverride("method") = "popup" Then lReminder = CLng(oOverride("minutes"))
+                Next
             Else
                 lReminder = 0
             End If
@@ -1492,7 +1498,7 @@ Partial Public Class GoogleSyncV3
 
     ''' <summary>
     ''' Contacts share eventsXML and allDSEventsXML with events, so one request carries one kind of
-    ''' item. Only the first page of the feed is read. Errors are logged and swallowed, unlike
+    ''' item. Every page of the feed is read. Errors are logged and swallowed, unlike
     ''' getEvents.
     ''' </summary>
     Public Overrides Sub getContacts(folder As XmlNode)
@@ -1514,36 +1520,44 @@ Partial Public Class GoogleSyncV3
             End If
 
             sParameters = "?v=3.0&group=" & HttpUtility.UrlEncode(folder.SelectSingleNode("folderID").InnerText)
-            sContacts = HTTPService.Send("https://www.google.com/m8/feeds/contacts/default/full" & sParameters, "", HTTPService.HTTPMethod.HTTP_GET, "application/x-www-form-urlencoded", sAuth, False, "", "", False)
-            xResponse = New XmlDocument()
-            xResponse.LoadXml(sContacts)
-            ns1 = New XmlNamespaceManager(xResponse.NameTable)
-            ns1.AddNamespace("a", "http://www.w3.org/2005/Atom")
-            ns1.AddNamespace("gContact", "http://schemas.google.com/contact/2008")
-            ns1.AddNamespace("batch", "http://schemas.google.com/gdata/batch")
-            ns1.AddNamespace("gd", "http://schemas.google.com/g/2005")
+            ' Each feed page names the following page in its next link; the last page has none.
+            Dim sPageUrl As String = "https://www.google.com/m8/feeds/contacts/default/full" & sParameters
+            Dim iRecords As Integer = 0
+            Do While sPageUrl.Length > 0
+                sContacts = HTTPService.Send(sPageUrl, "", HTTPService.HTTPMethod.HTTP_GET, "application/x-www-form-urlencoded", sAuth, False, "", "", False)
+                xResponse = New XmlDocument()
+                xResponse.LoadXml(sContacts)
+                ns1 = New XmlNamespaceManager(xResponse.NameTable)
+                ns1.AddNamespace("a", "http://www.w3.org/2005/Atom")
+                ns1.AddNamespace("gContact", "http://schemas.google.com/contact/2008")
+                ns1.AddNamespace("batch", "http://schemas.google.com/gdata/batch")
+                ns1.AddNamespace("gd", "http://schemas.google.com/g/2005")
 
-            Dim dtModified As Date
-            For Each contact As XmlElement In xResponse.SelectNodes("a:feed/a:entry", ns1)
-                Dim hasFolder As Boolean = False
-                For Each gMemInfo As XmlElement In contact.SelectNodes("gContact:groupMembershipInfo", ns1)
-                    If gMemInfo.SelectSingleNode("@href").Value.Contains(folder.SelectSingleNode("folderID").InnerText) Then
-                        dtModified = CDate(contact.SelectSingleNode("a:updated", ns1).InnerText)
-                        If dtModified.ToUniversalTime > dtLastSync Then
-                            eventsXML &= appendContact(xResponse, ns1, contact)
+                Dim dtModified As Date
+                For Each contact As XmlElement In xResponse.SelectNodes("a:feed/a:entry", ns1)
+                    Dim hasFolder As Boolean = False
+                    For Each gMemInfo As XmlElement In contact.SelectNodes("gContact:groupMembershipInfo", ns1)
+                        If gMemInfo.SelectSingleNode("@href").Value.Contains(folder.SelectSingleNode("folderID").InnerText) Then
+                            dtModified = CDate(contact.SelectSingleNode("a:updated", ns1).InnerText)
+                            If dtModified.ToUniversalTime > dtLastSync Then
+                                eventsXML &= appendContact(xResponse, ns1, contact)
+                            End If
+                            Dim entity As New EntityCheck
+                            entity.lastModified = CDate(getNodeValue(contact, "a:updated", ns1))
+                            entity.permanentURL = getNodeValue(contact, "a:id", ns1)
+                            ' Contacts carry an etag, which deleteContacts later sends as If-Match.
+                            ' Event entries leave it empty.
+                            entity.etag = getNodeValue(contact, "@gd:etag", ns1)
+                            allDSEventsXML &= appendCheckForDeletes(entity)
                         End If
-                        Dim entity As New EntityCheck
-                        entity.lastModified = CDate(getNodeValue(contact, "a:updated", ns1))
-                        entity.permanentURL = getNodeValue(contact, "a:id", ns1)
-                        ' Contacts carry an etag, which deleteContacts later sends as If-Match.
-                        ' Event entries leave it empty.
-                        entity.etag = getNodeValue(contact, "@gd:etag", ns1)
-                        allDSEventsXML &= appendCheckForDeletes(entity)
-                    End If
+                    Next
                 Next
-            Next
 
-            logMessage("          - GetEvents ... Number of Records: " & xResponse.SelectNodes("a:feed/a:entry", ns1).Count, loggingLevel.abbreviated)
+                iRecords += xResponse.SelectNodes("a:feed/a:entry", ns1).Count
+                sPageUrl = getAttrValue(xResponse.DocumentElement, "a:link[@rel='next']/@href", ns1)
+            Loop
+
+            logMessage("          - GetEvents ... Number of Records: " & iRecords, loggingLevel.abbreviated)
         Catch ex As Exception
             logMessage("      ERROR - in getContats ... " & ex.Message, loggingLevel.errors)
         End Try
@@ -1636,7 +1650,7 @@ Partial Public Class GoogleSyncV3
 
     ''' <summary>
     ''' Only queues batch insert entries in addContactsXML; nothing is sent until batchContactsSend.
-    ''' A contact that fails to build is skipped without a log entry.
+    ''' A contact that fails to build is skipped and logged.
     ''' </summary>
     Public Overrides Sub addContacts(responseItemsXML As XmlDocument)
         Dim sData As String
@@ -1650,7 +1664,7 @@ Partial Public Class GoogleSyncV3
                 sData &= "</entry>"
                 addContactsXML &= sData
             Catch ex As Exception
-
+                logMessage("********** ERROR EXCEPTION: (addContacts) " & ex.Message, loggingLevel.errors)
             End Try
 
         Next
@@ -2088,8 +2102,8 @@ Partial Public Class GoogleSyncV3
 
                 End If
             Else
-                If contactRoot.SelectSingleNode("a:entry/gd:structuredPostalAddress[@rel='http://schemas.google.com/g/2005#other']/gd:formattedAddress", nsMgr) IsNot Nothing Then
-                    contactRoot.RemoveChild(contactRoot.SelectSingleNode("a:entry/gd:structuredPostalAddress[@rel='http://schemas.google.com/g/2005#other']/gd:formattedAddress", nsMgr))
+                If contactRoot.SelectSingleNode("gd:structuredPostalAddress[@rel='" & sGooType & "']/gd:formattedAddress", nsMgr) IsNot Nothing Then
+                    contactRoot.SelectSingleNode("gd:structuredPostalAddress[@rel='" & sGooType & "']", nsMgr).RemoveChild(contactRoot.SelectSingleNode("gd:structuredPostalAddress[@rel='" & sGooType & "']/gd:formattedAddress", nsMgr))
                 End If
             End If
             logMessage("    COMPLETED - createFormattedAddress" & vbNewLine, loggingLevel.detail)
@@ -2362,7 +2376,7 @@ Partial Public Class GoogleSyncV3
                 getToken()
                 sAuth = "Authorization: Bearer " & msGoogleAccessToken & ", GData-Version: 3.0"
                 sConid = "?v=3.0"
-                Dim sResult As String = HTTPService.Send("https://www.google.com/m8/feeds/contacts/default/full/batch" & sConid, sData, HTTPService.HTTPMethod.HTTP_POST, "application/x-www-form-urlencoded", sAuth, False, "", "", False)
+                Dim sResult As String = HTTPService.Send("https://www.google.com/m8/feeds/contacts/default/full/batch" & sConid, sData, HTTPService.HTTPMethod.HTTP_POST, "application/atom+xml", sAuth, False, "", "", False)
 
                 logMessage("    COMPLETED - batchContactsSend" & vbNewLine, loggingLevel.detail)
             End If
