@@ -53,6 +53,7 @@ Public Class ArtReview
 
             Dim drvNotif As DataRowView
             For Each drvNotif In dvNotifs
+              Try
                 Dim companyKey As Long = u.OverrideNull(drvNotif("CompanyKey"), 0)
 
                 Dim html As String = "<html>"
@@ -93,7 +94,7 @@ Public Class ArtReview
 
                 If u.OverrideBlank(drvNotif("Description")).Length > 0 Then
                     html &= "<tr><td colspan=""2""><h2 style=""font-family:Tahoma;font-size:16pt;margin-bottom:5px;margin-top:5px"">Description:</h2></td></tr>"
-                    html &= "<tr><td colspan=""2""><span style=""font-family:Tahoma;font-size:12pt;margin-bottom:20px;margin-top:5px"">" & drvNotif("Description") & "</span></td></tr>"
+                    html &= "<tr><td colspan=""2""><span style=""font-family:Tahoma;font-size:12pt;margin-bottom:20px;margin-top:5px"">" & System.Net.WebUtility.HtmlEncode(u.OverrideBlank(drvNotif("Description"))) & "</span></td></tr>"
                 End If
 
                 html &= "</table>"
@@ -121,6 +122,9 @@ Public Class ArtReview
                 d.AddParameter("@nextReminder", nextReminder)
                 d.AddParameter("@approvalStepUserKey", drvNotif("ApprovalStepUserKey"))
                 d.ExecNonQuery(CommandType.Text, "UPDATE tApprovalStepUser SET NextReminder = @nextReminder WHERE ApprovalStepUserKey = @approvalStepUserKey")
+              Catch exRow As Exception
+                LogError(exRow.Message & exRow.StackTrace, True)
+              End Try
             Next
 
         Catch ex As Exception
