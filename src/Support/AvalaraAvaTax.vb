@@ -139,8 +139,8 @@ Namespace Support
             Dim responseTime As New Date
 
             ' Any exception in this block, including one thrown by the log insert after a good
-            ' response, sends the whole request a second time. A POST such as create, commit or
-            ' void is therefore sent twice when the first attempt fails at any point.
+            ' response, sends a GET a second time. A POST such as create, commit or void is not
+            ' resent; it goes straight to the error handling below.
             Try
                 requestTime = DateTime.UtcNow
                 If methodType = Framework.HTTPService.HTTPMethod.HTTP_GET Then
@@ -158,9 +158,10 @@ Namespace Support
                 insertAvalaraLog(companyKey, userKey, "", 0, url, methodType.ToString, contentType, getAuthHeader() & "^" & getClientHeader(), IIf(postData = "", jsonSer.SerializeASObject(req, "yyyy'-'MM'-'dd'T'HH':'mm':'ss"), postData), jsonSer.SerializeASObject(resp, "yyyy'-'MM'-'dd'T'HH':'mm':'ss"), u.OverrideBlank(resp("errorMessage")), requestTime, responseTime, resp("id"))
                 o = New AvaTaxResponse(resp)
             Catch exFirst As Exception 'Look for avatax error      
-                ' The second attempt repeats the first exactly. requestTime is reset so the logged
-                ' times cover only this attempt.
+                ' For a GET the second attempt repeats the first exactly. requestTime is reset so the logged
+                ' times cover only this attempt. A POST is not resent.
                 Try
+                    If methodType <> Framework.HTTPService.HTTPMethod.HTTP_GET Then Throw exFirst
                     requestTime = DateTime.UtcNow
                     If methodType = Framework.HTTPService.HTTPMethod.HTTP_GET Then
                         resp = jsonSer.DeserializeObject(Framework.HTTPService.Send(url & postData, "", methodType, contentType, getAuthHeader() & "^" & getClientHeader(), True, "", "", encodedContentLength, True, True, False))
@@ -171,7 +172,7 @@ Namespace Support
                     insertAvalaraLog(companyKey, userKey, "", 0, url, methodType.ToString, contentType.ToString, getAuthHeader() & "^" & getClientHeader(), IIf(postData = "", jsonSer.SerializeASObject(req, "yyyy'-'MM'-'dd'T'HH':'mm':'ss"), postData), jsonSer.SerializeASObject(resp, "yyyy'-'MM'-'dd'T'HH':'mm':'ss"), u.OverrideBlank(resp("errorMessage")), requestTime, responseTime, resp("id"))
                     o = New AvaTaxResponse(resp)
                 Catch exRetry As Exception
-                    ' Both attempts failed. The first exception's message is parsed as a JSON
+                    ' The request failed (both attempts, for a GET). The first exception's message is parsed as a JSON
                     ' body. If it does not parse, a generic error carrying the retry's message is
                     ' returned instead.
                     Try
@@ -301,6 +302,9 @@ Namespace Support
             Dim taxServiceConfig As New ASObject
             ' Only entries named exactly "AddressServiceConfig" or "TaxServiceConfig" are kept,
             ' each keyed by its name with its value as a string. All other entries are dropped.
+            If o("array") Is Nothing Then
+                Return New AvaTaxResponse(o)
+            End If
             For i As Integer = 0 To o("array").length - 1 Step 1
                 Select Case o("array")(i)("name").ToString
                     Case "AddressServiceConfig"
@@ -377,13 +381,13 @@ Namespace Support
 
             Try
                 'Build query string parameters from the address object that is passed in
-                postData = "?line1=" & address("address1")
-                postData = postData & "&line2=" & address("address2")
-                postData = postData & "&line3=" & address("address3")
-                postData = postData & "&city=" & address("city")
-                postData = postData & "&region=" & address("state")
-                postData = postData & "&postalcode=" & address("postalCode")
-                postData = postData & "&country=" & address("country")
+                postData = "?line1=" & System.Web.HttpUtility.UrlEncode("" & address("address1"))
+                postData = postData & "&line2=" & System.Web.HttpUtility.UrlEncode("" & address("address2"))
+                postData = postData & "&line3=" & System.Web.HttpUtility.UrlEncode("" & address("address3"))
+                postData = postData & "&city=" & System.Web.HttpUtility.UrlEncode("" & address("city"))
+                postData = postData & "&region=" & System.Web.HttpUtility.UrlEncode("" & address("state"))
+                postData = postData & "&postalcode=" & System.Web.HttpUtility.UrlEncode("" & address("postalCode"))
+                postData = postData & "&country=" & System.Web.HttpUtility.UrlEncode("" & address("country"))
                 postData &= "&textCase=Mixed"
                 requestTime = DateTime.UtcNow
                 ' Unlike sendAvalaraRequest, this call is made once. Any failure goes straight to
