@@ -40,8 +40,8 @@ Namespace Support
             Dim now As DateTime = DateTime.UtcNow
             ' Both stamps come from one instant, so the credential-scope date always matches
             ' x-amz-date, even at midnight.
-            Dim amzDate As String = now.ToString("yyyyMMddTHHmmssZ")
-            Dim dateStamp As String = now.ToString("yyyyMMdd")
+            Dim amzDate As String = now.ToString("yyyyMMddTHHmmssZ", Globalization.CultureInfo.InvariantCulture)
+            Dim dateStamp As String = now.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
             Dim region As String = GetRegionFromHost(host, bucketName)
 
             extraRequestHeaders("x-amz-date") = amzDate
@@ -148,6 +148,7 @@ Namespace Support
                     Return True
                 End Using
             Catch ex As Exception
+                If TypeOf ex Is WebException AndAlso CType(ex, WebException).Response IsNot Nothing Then CType(ex, WebException).Response.Close()
                 errorMsg = ex.Message
                 Return False
             End Try
@@ -192,8 +193,8 @@ Namespace Support
         Private Shared Function GetRegionFromHost(host As String, bucketName As String) As String
             ' https://s3-us-west-1.amazonaws.com/bucket  or  bucket.s3-us-west-1.amazonaws.com
             Dim parts As String() = host.Split("."c)
-            For Each p As String In parts
-                If p.StartsWith("s3-") AndAlso p.Length > 3 Then Return p.Substring(3)
+            For j As Integer = If(host.StartsWith(bucketName & ".", StringComparison.Ordinal), 1, 0) To parts.Length - 1
+                If parts(j).StartsWith("s3-") AndAlso parts(j).Length > 3 Then Return parts(j).Substring(3)
             Next
             For i As Integer = 0 To parts.Length - 1
                 If parts(i) = "s3" AndAlso i + 1 < parts.Length AndAlso parts(i + 1) <> "amazonaws" Then
