@@ -346,17 +346,6 @@ Public Class BlockoutCache
                         eventSubject = ed.Item("Subject")
                         eventProjectKey = u.OverrideBlank(ed.Item("ProjectKey"), 0)
                         eventProjectTaskKey = u.OverrideBlank(ed.Item("TaskKey"), 0)
-                        ' Day count comes from the raw duration: floor(minutes / 1440) + 1. A
-                        ' 09:00 start ending 10:00 two days later is 2940 minutes, which gives 2 +
-                        ' 1 = 3 dated rows. A 23:00 to 01:00 event is 120 minutes, which gives 1
-                        ' row on the start date only. A stored all-day event from 12:00am to
-                        ' 11:59pm is 1439 minutes, which gives 1 row.
-                        numDaysOut = DateDiff(DateInterval.Minute, eventStart, eventEnd)  'calculate the number of minutes for this event
-                        numDaysOut = Math.Floor(numDaysOut / 1440) + 1 '1440 = minutes per day
-                        ' If the end is before the start, the count can reach 0 or below. For
-                        ' example, -60 minutes gives floor(-0.04) + 1 = 0. At least one row is
-                        ' still written for the start date.
-                        If numDaysOut <= 0 Then numDaysOut = 1
                         'for all day events adjust start and end if necessary
                         'Otherwise they show up on the wrong day
                         'The data stored in the database for all day events is set to start at 12:00am
@@ -371,12 +360,15 @@ Public Class BlockoutCache
                                 eventEnd = DateAdd(DateInterval.Day, -1, CType(ed("EventEnd"), Date))
                             End If
                         End If
+                        ' Day count is every date the event touches, taken after the all-day shifts
+                        ' above. A 23:00 to 01:00 event gives 2 rows; an end exactly at midnight does
+                        ' not count its date, and a stored all-day event from 12:00am to 11:59pm gives
+                        ' 1 row. An end before the start still gives 1 row for the start date.
+                        numDaysOut = DateDiff(DateInterval.Day, eventStart.Date, eventEnd.AddTicks(-1).Date) + 1
+                        If numDaysOut <= 0 Then numDaysOut = 1
                         ' This drops the time by converting the date to the current culture's
                         ' short date string and parsing it back.
                         eventStart = CDate(eventStart.ToShortDateString) 'this will help with the calcuation for multiple day entries.  Set time to 12:00am for start
-                        ' numDaysOut was taken from the unshifted times, so the all-day shifts
-                        ' above only move the first day. The number of days written does not
-                        ' change.
                         eventEnd = DateAdd(DateInterval.Day, numDaysOut - 1, eventStart) 'this helps with the calculation for multiple day entries.  Set to last day with 12:00am time
                         eventDate = eventStart
                         While eventDate <= eventEnd
@@ -619,6 +611,7 @@ Public Class BlockoutCache
                                         ' 1.5. An event from 22:00 to 02:00 the next day gives one
                                         ' row of 4.0 hours on the start date, because the loop
                                         ' ends once eventDate passes the end.
+                                        If eventStart < eventDate Then eventDate = New Date(eventDate.Year, eventDate.Month, eventDate.Day, 0, 0, 0)
                                         If eventDate.AddDays(1) > eventEnd Then 'add the partial day up to the end of the event
                                             If eventStart < eventDate Then
                                                 ' Resetting eventDate to midnight means the
@@ -654,6 +647,12 @@ Public Class BlockoutCache
 
         Catch ex As Exception
             LogMessage("Error building calendar rollup:" & ex.Message & ";" & ex.StackTrace)
+            Try
+                d.AutoCloseConnection = True
+                d.RemoveParameters()
+                d.ExecNonQuery(CommandType.Text, "IF OBJECT_ID('tempdb..#tCalendarRollup') IS NOT NULL DROP TABLE #tCalendarRollup")
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -783,7 +782,7 @@ Public Class BlockoutCache
                             userKey = u.OverrideBlank(blockout("UserKey"), 0)
                             blockoutOfficeKey = u.OverrideBlank(blockout("OfficeKey"), 0)
                             projectKey = u.OverrideBlank(blockout("ProjectKey"), 0)
-                            projectTaskKey = u.OverrideBlank(blockout("TaskKey"), 0)
+                            projectTaskKey = u.OverrideBlank(blockout("ProjectTaskKey"), 0)
                             ' Only office and company rows (UserKey <= 0) are returned. Per-user
                             ' rows in the cache are always skipped.
                             If userKey <= 0 Then
