@@ -13,9 +13,9 @@ Public Class BlockoutDays
     Public cacheStatus As BlockoutCacheStatus
     Public ReadOnly Property cacheExists As Boolean
         Get
-            ' Current and OutOfDate count as existing. NotExists and ErrorOccurred do not, so the
-            ' enum values' order matters.
-            Return cacheStatus >= BlockoutCacheStatus.OutOfDate
+            ' Current and OutOfDate count as existing. NotExists, ErrorOccurred and an unassigned
+            ' status do not.
+            Return cacheStatus = BlockoutCacheStatus.Current OrElse cacheStatus = BlockoutCacheStatus.OutOfDate
         End Get
     End Property
 
