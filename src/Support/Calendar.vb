@@ -538,6 +538,7 @@ Public Class Calendar
 
                             attendees.Clear()
                             resources.Clear()
+                            organizerTimeZoneIndex = 0
 
                             Select Case reminderType
                                 Case ReminderEntities.CalendarEvent
@@ -1018,12 +1019,12 @@ Public Class Calendar
 
                             If sendEmail Then
                                 asoReportDatNoData("HasErrors") = False
-                                .subject = .localizeSubject("|0|Scheduled Report No Data Found: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, CInt(rowReport("TimeZoneIndex")), tzIndex), s.Culture(lCompanyKey))
+                                .subject = .localizeSubject("|0|Scheduled Report No Data Found: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
 
                             Else
                                 asoReportDatNoData("HasErrors") = True
 
-                                .subject = .localizeSubject("|0|Scheduled Report Errors: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, CInt(rowReport("TimeZoneIndex")), tzIndex), s.Culture(lCompanyKey))
+                                .subject = .localizeSubject("|0|Scheduled Report Errors: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
                             End If
 
                             If .processEmailPage(EmailV2.EmailType.ScheduledReports, newlCalendarReportKey, , , asoReportDatNoData) > 0 Then
@@ -1131,7 +1132,7 @@ Public Class Calendar
                                 Next
 
                                 .sendIndividual = False
-                                .subject = .localizeSubject("|0|Scheduled Report Errors: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, CInt(rowReport("TimeZoneIndex")), tzIndex), s.Culture(lCompanyKey))
+                                .subject = .localizeSubject("|0|Scheduled Report Errors: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
 
                                 If .processEmailPage(EmailV2.EmailType.ScheduledReports, newlCalendarReportKey, , , asoReportDataHasError) > 0 Then
                                     LogError("Sending " & .subject & " " & d.Connection.ConnectionString)
@@ -1253,10 +1254,10 @@ Public Class Calendar
 
                         .sendIndividual = False
                         If sFirstSendEmail Then
-                            .subject = .localizeSubject("|0|Scheduled Report: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, CInt(rowReport("TimeZoneIndex")), tzIndex), s.Culture(lCompanyKey))
+                            .subject = .localizeSubject("|0|Scheduled Report: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
 
                         Else
-                            .subject = .localizeSubject("|0|Scheduled Report: No Data Found |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, CInt(rowReport("TimeZoneIndex")), tzIndex), s.Culture(lCompanyKey))
+                            .subject = .localizeSubject("|0|Scheduled Report: No Data Found |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
                         End If
                         If .processEmailPage(EmailV2.EmailType.ScheduledReports, newlCalendarReportKey, , True, asoReportData2) > 0 Then
                             LogError("Sending " & .subject & " " & d.Connection.ConnectionString)

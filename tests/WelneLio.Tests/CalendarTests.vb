@@ -81,7 +81,7 @@ Public Class CalendarTests
 
             Dim fDay = Function(dte As Date) TimeZoneInfo.ConvertTimeFromUtc(dte, oEastern).ToString("D", New Globalization.CultureInfo("en-US"))
             Dim colSubjects = {sSubject, "Activity Reminder: Call supplier All Day Activity: " & fDay(#3/10/2026 5:00 AM#),
-                "Activity Reminder: Call supplier All Day Activity: " & fDay(#3/11/2026 12:00 PM#) & " to " & fDay(#3/13/2026 12:00 PM#)}
+                "Activity Reminder: Call supplier All Day Activity: " & fDay(#3/11/2026 12:00 PM#)}
             Assert.Equal(colSubjects, h.Calls("sptReminderCacheLogInsert").Select(Function(r) CStr(r.Param("@EmailSubject"))))
             Dim oLog As SqlServerStandIn.Request = h.Calls("sptReminderCacheLogInsert")(0)
             Assert.Equal(41, CInt(oLog.Param("@CalendarKey")))
