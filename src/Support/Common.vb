@@ -138,6 +138,7 @@ Public Module Common
 		Catch ex As SqlClient.SqlException
 			Return False
 		Finally
+			connection.Dispose()
 			connection = Nothing
 		End Try
 		Return True
