@@ -149,6 +149,7 @@ Namespace Support
 						If d.Populated Then
 							If dvGLAU.Count = 1 Then
 								mlChargedByKey = u.OverrideNull(dvGLAU(0)("UserKey"), 0L)
+								mlGLCompanyKey = u.OverrideNull(dvGLAU(0)("GLCompanyKey"), 0L)
 							End If
 						End If
 						cc = New nsoftware.InEBank.Ccstatement
