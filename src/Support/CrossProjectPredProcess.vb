@@ -30,7 +30,7 @@ Public Class CrossProjectPredProcess
 
 		' Stops when the queue is empty, when an item throws, or once 50 items have been handled,
 		' so one run is bounded.
-		Do While processNextItem() And ProcessCount < 50
+		Do While ProcessCount < 50 AndAlso processNextItem()
 			ProcessCount += 1
 		Loop
 		If ProcessCount >= 50 Then
