@@ -60,7 +60,7 @@ Public Class DAL
                         mcolErrors.Add("The parameter value " & ParamName & " is not numeric")
                         Return False
                     End If
-                Case SqlDbType.DateTime, SqlDbType.SmallDateTime, SqlDbType.Timestamp
+                Case SqlDbType.DateTime, SqlDbType.SmallDateTime
                     If Not IsDate(Value) Then
                         mcolErrors.Add("The parameter value " & ParamName & " is not a valid date")
                         Return False
@@ -358,11 +358,14 @@ Public Class DAL
         Return mlReturnValue
     End Function
     Public Function ExecNonQuery(oCommandType As CommandType, sCommandText As String) As Long
-        PrepareCommand(oCommandType, sCommandText)
-        ' This returns the affected row count, not the procedure's RETURN_VALUE. It is -1 when the
-        ' procedure sets NOCOUNT on.
-        mlReturnValue = moCommand.ExecuteNonQuery
-        FinishCommand()
+        Try
+            PrepareCommand(oCommandType, sCommandText)
+            ' This returns the affected row count, not the procedure's RETURN_VALUE. It is -1 when the
+            ' procedure sets NOCOUNT on.
+            mlReturnValue = moCommand.ExecuteNonQuery
+        Finally
+            FinishCommand()
+        End Try
         Return mlReturnValue
     End Function
 
@@ -373,21 +376,24 @@ Public Class DAL
     Public Function ExecuteDataset(ByVal oCommandType As CommandType, ByVal sCommandText As String) As DataSet
         Dim ods As New DataSet
         Dim oDataApdapter As New SqlDataAdapter
-        Call PrepareCommand(oCommandType, sCommandText)
+        Try
+            Call PrepareCommand(oCommandType, sCommandText)
 
-        oDataApdapter.SelectCommand = moCommand
-        oDataApdapter.Fill(ods)
-        ' Populated changes only when a result set comes back. A command returning no tables keeps
-        ' the previous value.
-        If ods.Tables.Count > 0 Then
-            If ods.Tables(0).Rows.Count > 0 Then
-                mbPopulated = True
-            Else
-                mbPopulated = False
-                AddError("The requested information was not found")
+            oDataApdapter.SelectCommand = moCommand
+            oDataApdapter.Fill(ods)
+            ' Populated changes only when a result set comes back. A command returning no tables keeps
+            ' the previous value.
+            If ods.Tables.Count > 0 Then
+                If ods.Tables(0).Rows.Count > 0 Then
+                    mbPopulated = True
+                Else
+                    mbPopulated = False
+                    AddError("The requested information was not found")
+                End If
             End If
-        End If
-        Call FinishCommand()
+        Finally
+            Call FinishCommand()
+        End Try
         Return ods
     End Function
 
@@ -440,7 +446,7 @@ Public Class DAL
         Return ExecuteASObject(CommandType.StoredProcedure, sCommandText, "")
     End Function
     Public Function ExecuteASObject(sCommandText As String, fields As String) As ASObject
-        Return ExecuteASObject(sCommandText)
+        Return ExecuteASObject(CommandType.StoredProcedure, sCommandText, fields)
     End Function
 
     Public Function ExecuteArrayList(sCommandText As String) As ArrayList
@@ -488,9 +494,13 @@ Public Class DAL
         Return ExecScalar(CommandType.StoredProcedure, sCommandText)
     End Function
     Public Function ExecScalar(ByVal oCommandType As CommandType, ByVal sCommandText As String) As Object
-        Call PrepareCommand(oCommandType, sCommandText)
-        Dim sclr As Object = moCommand.ExecuteScalar
-        Call FinishCommand()
+        Dim sclr As Object = Nothing
+        Try
+            Call PrepareCommand(oCommandType, sCommandText)
+            sclr = moCommand.ExecuteScalar
+        Finally
+            Call FinishCommand()
+        End Try
         Return sclr
     End Function
 
@@ -499,10 +509,20 @@ Public Class DAL
     End Function
 
     Public Function ExecXMLReader(ByVal oCommandType As CommandType, ByVal sCommandText As String) As Xml.XmlReader
-        Call PrepareCommand(oCommandType, sCommandText)
-        Dim xmlr As System.Xml.XmlReader = moCommand.ExecuteXmlReader
-        Call FinishCommand()
-        Return xmlr
+        Dim sXml As New System.Text.StringBuilder
+        Try
+            Call PrepareCommand(oCommandType, sCommandText)
+            Dim xmlr As System.Xml.XmlReader = moCommand.ExecuteXmlReader
+            ' The results are buffered so the returned reader stays usable after the connection closes.
+            xmlr.Read()
+            Do While Not xmlr.EOF
+                sXml.Append(xmlr.ReadOuterXml())
+            Loop
+            xmlr.Close()
+        Finally
+            Call FinishCommand()
+        End Try
+        Return System.Xml.XmlReader.Create(New System.IO.StringReader(sXml.ToString()), New System.Xml.XmlReaderSettings With {.ConformanceLevel = System.Xml.ConformanceLevel.Fragment})
     End Function
 
     Public Function bulkCopyFromArray(sourceArray As System.Array, destinationTableName As String, Optional columnMappings As String = "") As Boolean
@@ -562,6 +582,7 @@ Public Class DAL
 
             bulkWriteToServer.DestinationTableName = destinationTableName
 
+            If Me.Connection.State <> ConnectionState.Open Then Me.Connection.Open()
             bulkWriteToServer.WriteToServer(dt, DataRowState.Added)
 
             bulkWriteToServer = Nothing
@@ -569,6 +590,8 @@ Public Class DAL
         Catch ex As Exception
             Me.AddError(ex.Message)
             Return False
+        Finally
+            Call FinishCommand()
         End Try
     End Function
 
