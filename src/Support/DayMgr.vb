@@ -194,12 +194,9 @@ Namespace Support
                             dtEventEnd = f.ToLocalTime(CDate(data("DBEventEnd")), iTimeZoneIndex, Me.tzs)
 
                             ' Get number of days
-                            lDays = DateDiff(DateInterval.Minute, dtEventStart, dtEventEnd)
-                            ' lDays is a Long, so this Double result is rounded half-to-even on
-                            ' assignment. 2160 minutes (36 hours) gives 1.5 and becomes 2 days,
-                            ' 720 minutes gives 0.5 and becomes 0, and 3600 minutes gives 2.5 and
-                            ' becomes 2.
-                            lDays = lDays / 1440    ' 1440 minutes in a day
+                            ' Count every calendar date the event touches. An end exactly at
+                            ' midnight does not count the date it ends on.
+                            lDays = DateDiff(DateInterval.Day, dtEventStart.Date, dtEventEnd.AddTicks(-1).Date) + 1
                             ' Zero-length or reversed events still block one day.
                             If lDays <= 0 Then
                                 lDays = 1
