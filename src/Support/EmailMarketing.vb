@@ -10,6 +10,7 @@ Public Class EmailMarketing
 	Private d As DAL
 	Private u As New Utilities, s As CompanySettings
     Private loggingActive As Boolean = False
+    Private syncStartUtc As DateTime
 
 	Public Sub New(sConn As String, ByRef oCompanySettings As CompanySettings, TMSettings As Config)
 		d = New DAL(sConn)
@@ -41,9 +42,10 @@ Public Class EmailMarketing
 							Processor = New WelneLio.Framework.EmailMarketing.EmmaJSON(d, dr("CompanyKey"), 0L, "EmailMarketing - TM")
 							Processor.startTime = Now
 						Case Else
-							Exit Sub
+							Continue For
 					End Select
 					LogMessage("start time initialized - " & Processor.startTime)
+					syncStartUtc = DateTime.UtcNow
                     ' Both flags are recomputed for each row, so nothing carries over between
                     ' companies.
                     If u.DBBool(dr("SyncUsers")) Then : isUserSyncActive = True : Else : isUserSyncActive = False : End If
@@ -126,10 +128,11 @@ Public Class EmailMarketing
 	Public Sub updateLastSync(ByVal dr As DataRow)
 		Dim compamyKey As Integer = dr("CompanyKey")
 		Dim sSQL As String = ""
-		' LastSync is stamped with the database's UTC time, not the time this company's sync
-		' started.
-		sSQL = "UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = " & compamyKey.ToString
+		' LastSync is stamped with the database's UTC time less the seconds this company's sync
+		' took, so it marks when the sync started.
+		sSQL = "UPDATE tMailingSetup SET LastSync = DATEADD(second, -@SyncSeconds, GETUTCDATE()) WHERE CompanyKey = " & compamyKey.ToString
 		d.RemoveParameters()
+		d.AddParameter("@SyncSeconds", CInt(Math.Ceiling(DateTime.UtcNow.Subtract(syncStartUtc).TotalSeconds)))
         d.ExecNonQuery(System.Data.CommandType.Text, sSQL)
     End Sub
 End Class

@@ -79,7 +79,8 @@ Public Class EmailMarketingTests
             Dim oLink As SqlServerStandIn.Request = Assert.Single(h.Calls("sptActivityLinkUpdate"))
             Assert.Equal(321, CInt(oLink.Param("@ActivityKey")))
             Assert.Equal(42, CInt(oLink.Param("@EntityKey")))
-            Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = 7"))
+            ' LastSync goes back to when the company's sync started
+            Assert.InRange(CInt(Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = DATEADD(second, -@SyncSeconds, GETUTCDATE()) WHERE CompanyKey = 7")).Param("@SyncSeconds")), 1, 60)
             ' the pass moved the schedule on by a day and saved it, so a restart does not send again
             Assert.True(h.Settings.EmailMarketingScheduleTime > Now)
             Dim oSaved As New Xml.XmlDocument
@@ -145,7 +146,7 @@ Public Class EmailMarketingTests
             Assert.Single(h.Calls("UPDATE tUser SET ExternalMarketingKey = 6501 WHERE UserKey = 650 AND OwnerCompanyKey = 65"))
             Assert.Equal(42, CInt(Assert.Single(h.Calls("sptUserDeleteContact")).Param("@UserKey")))
             For Each k In {61, 62, 65, 66}
-                Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = " & k))
+                Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = DATEADD(second, -@SyncSeconds, GETUTCDATE()) WHERE CompanyKey = " & k))
             Next
         End Using
     End Sub
@@ -227,7 +228,7 @@ Public Class EmailMarketingTests
             Assert.Equal({321, 601}, {CInt(oLink.Param("@ActivityKey")), CInt(oLink.Param("@EntityKey"))})
             Assert.Single(h.Calls("UPDATE tUser SET DoNotEmail = 1 WHERE OwnerCompanyKey = 60 AND UserKey = 601"))
             Assert.Single(h.Calls("UPDATE tMailingSetup SET Initialized = 1 WHERE CompanyKey = 60"))
-            Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = GETUTCDATE() WHERE CompanyKey = 60"))
+            Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = DATEADD(second, -@SyncSeconds, GETUTCDATE()) WHERE CompanyKey = 60"))
         End Using
     End Sub
 End Class
