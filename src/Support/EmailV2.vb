@@ -23,6 +23,7 @@ Public Class EmailV2
     Private _lastEmailURL As String = ""
     Private _lastEmailKey As Long
     Private trans As ASObject
+    Private transActionID As String = ""
 
     Public Enum EmailType
         CalendarReminders = 10
@@ -372,7 +373,7 @@ Public Class EmailV2
 
     Private Function translate(ByVal stringKey As Long, ByVal actionID As String) As String
 
-        If trans Is Nothing Then loadTrans(actionID)
+        If trans Is Nothing OrElse transActionID <> actionID Then loadTrans(actionID)
         Dim toReturn As String = ""
         If Not trans Is Nothing Then
             If stringKey > 0 Then
@@ -398,6 +399,7 @@ Public Class EmailV2
         Dim data As String = u.RenderPageFromDifferentDomain(transURL)
         Dim serializer As New WelneLio.Framework.Converters.WJsonSerializer
         trans = serializer.DeserializeObject(data)
+        transActionID = actionID
 
     End Function
 
