@@ -182,7 +182,7 @@ Public Class GoogleCalendarToken
             d.AddParameter("@GoogleAuthTokenExpireSeconds", authTokenExpireSeconds)
             d.AddParameter("@GoogleRefreshToken", SqlDbType.VarChar, 1000, refreshToken)
             d.ExecNonQuery("sptUserPreferenceUpdateGoogleAuth")
-            loadToken()
+            loadToken(True)
             If _authToken.Length > 0 And _refreshToken.Length > 0 Then
                 Return True
             End If
