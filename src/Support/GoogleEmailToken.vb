@@ -188,7 +188,7 @@ Public Class GoogleEmailToken
             d.AddParameter("@GoogleAuthTokenExpireSeconds", authTokenExpireSeconds)
             d.AddParameter("@GoogleRefreshToken", SqlDbType.VarChar, 1000, refreshToken)
             d.ExecNonQuery("sptPreferenceUpdateGoogleAuth")
-            loadToken(mlCompanyKey)
+            loadToken(mlCompanyKey, True)
             If _authToken.Length > 0 And _refreshToken.Length > 0 Then
                 Return True
             End If
@@ -256,7 +256,7 @@ Public Class GoogleEmailToken
         If errors.Length = 0 Then
             saveToken(tokenExpireSeconds)
             'Load the new token.
-            loadToken(-1, False)
+            loadToken(mlCompanyKey, True)
         End If
     End Sub
 
