@@ -170,7 +170,7 @@ Namespace Support
                 d.ExecNonQuery("sptPreferenceUpdateGoogleAuth")
                 ' Reloads from the database so the result reflects what was actually stored, not
                 ' only the values in memory.
-                Call loadToken(mlCompanyKey, False)
+                Call loadToken(mlCompanyKey, True)
                 If Me._authToken.Length > 0 And Me._refreshToken.Length > 0 Then
                     Return True
                 End If
@@ -241,7 +241,7 @@ Namespace Support
             ' error from any earlier call also stops the save.
             If Not hasErrors Then
                 Call saveToken(expires)
-                Call loadToken(-1, False)
+                Call loadToken(mlCompanyKey, True)
             End If
 
 
