@@ -78,6 +78,7 @@ Partial Public Class GoogleSync
             If strFileSettings.Exists Then
                 sr = New StreamReader(strPath)
                 strConfig = sr.ReadToEnd()
+                sr.Close()
                 If strConfig Is Nothing Then
                     'do nothing
                 Else
@@ -113,7 +114,6 @@ Partial Public Class GoogleSync
                         mbInstallSiteDebug = Convert.ToBoolean(settingsXML.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:GoogleInstallSiteDebug", nmsp).InnerText)
                     End If
                 End If
-                sr.Close()
             End If
 
             sr = Nothing
@@ -155,6 +155,7 @@ Partial Public Class GoogleSync
                     Dim srdebug As System.IO.StreamReader
                     srdebug = New System.IO.StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString & "requestUsers.xml")
                     Dim getUserstring As String = srdebug.ReadToEnd
+                    srdebug.Close()
                     initRequestXML()
                     responseXML.LoadXml(getUserstring)
                     msSystemEmail = u.XMLGetAttrValue(responseXML.SelectSingleNode("response/folders"), "systemEmail")
@@ -699,7 +700,7 @@ Partial Public Class GoogleSync
 
             myService.setUserCredentials(msGoogleUserID, msGooglePassword)
 
-            params = "accountType=HOSTED_OR_GOOGLE&Email=" & msGoogleUserID & "&Passwd=" & msGooglePassword & "&source=Evrebex-syncApp-1&service=cl"
+            params = "accountType=HOSTED_OR_GOOGLE&Email=" & Uri.EscapeDataString(msGoogleUserID) & "&Passwd=" & Uri.EscapeDataString(msGooglePassword) & "&source=Evrebex-syncApp-1&service=cl"
             response = u.MS_HTTPPost("www.google.com", params, "/accounts/ClientLogin", 443, True)
             If response = "" Then
                 Throw New Exception("Evrebex can't log into Google with the current credentials. Please verify your credentials")
@@ -761,8 +762,8 @@ Partial Public Class GoogleSync
             folderXML = "<folder>"
             folderXML &= "<details>"
             folderXML &= generateChildNode("applicationUserKey", responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & mlUserKey & "']/@applicationUserKey").InnerText, True)
-            folderXML &= generateChildNode("userId", responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & mlUserKey & "']/folder/@userID").InnerText, True)
-            folderXML &= generateChildNode("password", responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & mlUserKey & "']/folder/@password").InnerText, True)
+            folderXML &= generateChildNode("userId", folder.SelectSingleNode("@userID").InnerText, True)
+            folderXML &= generateChildNode("password", folder.SelectSingleNode("@password").InnerText, True)
             folderXML &= generateChildNode("folderType", dbFolderType(folder.SelectSingleNode("folderType").InnerText), True)
             folderXML &= generateChildNode("applicationCMFolderKey", folder.SelectSingleNode("applicationCMFolderKey").InnerText, True)
             folderXML &= generateChildNode("folderName", folder.SelectSingleNode("folderName").InnerText, True)
@@ -779,6 +780,7 @@ Partial Public Class GoogleSync
 
         Catch ex As Exception
             logMessage("********** ERROR EXCEPTION (appendExFolder): " & ex.Message, 0)
+            If Not folderXML.EndsWith("</details>") Then folderXML &= "</details>"
         End Try
 
     End Sub
@@ -794,7 +796,7 @@ Partial Public Class GoogleSync
             myService.Credentials = Nothing
             myService.setUserCredentials(msGoogleUserID, msGooglePassword)
 
-            params = "accountType=HOSTED_OR_GOOGLE&Email=" & msGoogleUserID & "&Passwd=" & msGooglePassword & "&source=Evrebex-syncApp-1&service=cl"
+            params = "accountType=HOSTED_OR_GOOGLE&Email=" & Uri.EscapeDataString(msGoogleUserID) & "&Passwd=" & Uri.EscapeDataString(msGooglePassword) & "&source=Evrebex-syncApp-1&service=cl"
             response = u.MS_HTTPPost("www.google.com", params, "/accounts/ClientLogin", 443, True)
             If response = "" Then
                 Throw New Exception("Evrebex can't log into Google with the current credentials. Please verify your credentials")
@@ -967,7 +969,7 @@ Partial Public Class GoogleSync
             End If
             returnValue &= generateChildNode("body", gEvent.Content.Content, True)
             returnValue &= generateChildNode("dateCreated", gEvent.Published.ToUniversalTime, True)
-            If exceptionList.lastModified > gEvent.Updated.ToUniversalTime Then
+            If exceptionList.exDates.ContainsKey(gEvent.Uid.Value) AndAlso exceptionList.lastModified > gEvent.Updated.ToUniversalTime Then
                 returnValue &= generateChildNode("lastModified", exceptionList.lastModified, True)
             Else
                 returnValue &= generateChildNode("lastModified", gEvent.Updated.ToUniversalTime, True)
@@ -1349,6 +1351,7 @@ Partial Public Class GoogleSync
             logMessage("    STARTING - updateEvents GS", 2)
 
             For Each eventElement As XmlElement In responseItemsXML.SelectNodes("response/folder/update/event")
+                Try
 
                 Dim calendarUri As New Uri(eventElement.SelectSingleNode("dataStoreItemID").InnerText)
                 Dim ev As EventEntry = myService.Get(calendarUri.ToString)
@@ -1517,6 +1520,11 @@ Partial Public Class GoogleSync
                     startTime = CDate(eventElement.SelectSingleNode("startDateTime").InnerText)
                     endTime = CDate(eventElement.SelectSingleNode("endDateTime").InnerText)
                     If CBool(eventElement.SelectSingleNode("allDayEvent").InnerText) Then
+                        startTime = u.ToLocalTime(startTime, mlTimeZoneIndex, tzs, -1, #1/1/1900#)
+                        endTime = u.ToLocalTime(endTime, mlTimeZoneIndex, tzs, -1, #1/1/1900#)
+                        If startTime.ToShortDateString <> endTime.ToShortDateString Then
+                            endTime = endTime.AddDays(1)
+                        End If
                         ev.Times.Clear()
                         ev.Times.Add(New [When](New Date(startTime.Year, startTime.Month, startTime.Day), New Date(endTime.Year, endTime.Month, endTime.Day), True))
                     Else
@@ -1551,6 +1559,7 @@ Partial Public Class GoogleSync
 
                 Dim reminder As New Reminder()
                 reminder.Minutes = CInt(eventElement.SelectSingleNode("reminder").InnerText)
+                ev.Reminders.Clear()
                 ev.Reminders.Add(reminder)
                 If u.DBBool(eventElement.SelectSingleNode("isPrivate").InnerText) Then
                     ev.EventVisibility.Value = "http://schemas.google.com/g/2005#event.private"
@@ -1563,6 +1572,9 @@ Partial Public Class GoogleSync
                     myService.setUserCredentials(msGoogleUserID, msGooglePassword)
                 End If
                 updatedEntry = myService.Update(ev)
+                Catch ex As Exception
+                    logMessage("********** ERROR EXCEPTION: (updateEvents GS) " & ex.Message, 0)
+                End Try
 
             Next
             logMessage("    COMPLETED - updateEvents GS" & vbCrLf, 2)
@@ -1595,6 +1607,7 @@ Partial Public Class GoogleSync
             Else
                 logMessage("    STARTING - deleteEvents GS", 2)
                 For Each eventElement As XmlElement In responseItemsXML.SelectNodes("response/folder/delete/event")
+                    Try
                     Dim ev As EventEntry
                     If myService.Credentials Is Nothing Then
                         myService.setUserCredentials(msGoogleUserID, msGooglePassword)
@@ -1627,6 +1640,9 @@ Partial Public Class GoogleSync
 
                     End If
 
+                    Catch ex As Exception
+                        logMessage("********** ERROR EXCEPTION: (deleteEvents GS item) " & ex.Message, 0)
+                    End Try
                 Next
                 logMessage("    COMPLETED - deleteEvents GS" & vbCrLf, 2)
             End If
@@ -1772,6 +1788,7 @@ Partial Public Class GoogleSync
             queryAll = New EventQuery(folder.SelectSingleNode("folderID").InnerText)
             queryAll.SingleEvents = False
             feed = myService.Query(queryAll)
+            Do
             logMessage("    Check for delete count (Add Recurring Events) = " & feed.Entries.Count, 1)
             For x As Integer = 0 To feed.Entries.Count - 1
                 logMessage("    " & x.ToString & " of " & feed.Entries.Count - 1, 2)
@@ -1787,6 +1804,9 @@ Partial Public Class GoogleSync
                 calendarItem = Nothing
 
             Next
+            If String.IsNullOrEmpty(feed.NextChunk) Then Exit Do
+            feed = myService.Query(New EventQuery(feed.NextChunk))
+            Loop
             queryAll = Nothing
             feed = Nothing
 
