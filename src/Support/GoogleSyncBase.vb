@@ -147,7 +147,9 @@ Namespace Support
     End Sub
 
     Private Sub writeToScreen(ByVal message As String)
-      txtWatch.Text = u.OverrideBlank(txtWatch.Text) & message & vbNewLine
+      If txtWatch IsNot Nothing Then
+        txtWatch.Text = u.OverrideBlank(txtWatch.Text) & message & vbNewLine
+      End If
     End Sub
 
   End Class
