@@ -121,6 +121,7 @@ Public Class GoogleSyncEngine
             If appConfig.Exists Then
                 sr = New System.IO.StreamReader(configFile)
                 msContents = sr.ReadToEnd()
+                sr.Close()
                 If Not msContents Is Nothing Then
                     settingsXML = New XmlDocument()
                     settingsXML.LoadXml(msContents)
@@ -249,6 +250,7 @@ Public Class GoogleSyncEngine
                         fr = New StreamReader(System.AppDomain.CurrentDomain.BaseDirectory.ToString() & "requestUsers.xml")
 
                         Dim requestUsersXML As String = fr.ReadToEnd
+                        fr.Close()
 
                         ' This must come before LoadXml because it creates responseXML when it is
                         ' still Nothing.
@@ -323,6 +325,7 @@ Public Class GoogleSyncEngine
                                                 End If
 
 
+                                                Try
                                                 ' Below 30 login attempts the folder is synced. At
                                                 ' exactly 30 the user is notified at most once per
                                                 ' calendar day. Above 30 nothing runs. The
@@ -348,6 +351,7 @@ Public Class GoogleSyncEngine
                                                         Call generateVersion()
 
                                                         appendExFolder(folder)
+                                                        If folderXML.Length = 0 Then Continue For
 
                                                         Call logMessage("   Current Folder Type CalDAV: " & u.XMLGetNodeValue(folder.SelectSingleNode("."), "folderType", "MISSING - folderType node"), 1)
 
@@ -443,8 +447,8 @@ Public Class GoogleSyncEngine
                                                             generateKeys(u.XMLGetAttrValue(user, "email"))
                                                             generateVersion()
                                                             ' The fragment is empty, so the email request
-                                                            ' carries only action, auth, keys and version, plus
-                                                            ' whatever events XML gSyncCalDAV still holds.
+                                                            ' carries only action, auth, keys and version.
+                                                            gSyncCalDAV = Nothing
                                                             Dim f As XmlDocumentFragment = responseXML.CreateDocumentFragment()
                                                             buildRequest(f.OuterXml)
 
@@ -460,11 +464,13 @@ Public Class GoogleSyncEngine
                                                     End If
                                                 End If
 
+                                                Finally
                                                 If updateIsProcessingFlag(u.XMLGetNodeValue(folder.SelectSingleNode("."), "syncFolderKey", Nothing), False) Then
                                                     Call logMessage("   IsProcessing flag disabled for: " & u.XMLGetNodeValue(folder.SelectSingleNode("."), "folderName", "======="), 1)
                                                 Else
                                                     Call logMessage("   Set IsProcessing flag FAILED for: " & u.XMLGetNodeValue(folder.SelectSingleNode("."), "folderName", "======="), 1)
                                                 End If
+                                                End Try
                                             Next
                                         Else
                                             Call logMessage(" --- NO FOLDERS MAPPED TO SYNC", 1)
@@ -479,8 +485,7 @@ Public Class GoogleSyncEngine
                                     ' These messages skip the rest of this user and the loop moves
                                     ' on to the next one. Any other exception is emailed when an
                                     ' error address is configured, then rethrown. The rethrow ends
-                                    ' the run for all remaining users, and the isProcessing flag
-                                    ' set for the current folder is not cleared on that path.
+                                    ' the run for all remaining users.
                                     If ex.Message = "The remote server returned an error: (401) Unauthorized." Or ex.Message = "Root element is missing." Or ex.Message = "Error Trying to getEventsDelete - process should skip current userkey" Or ex.Message.Contains("Execution resulted in a redirect from") Then
                                         Call logMessage("********** ERROR EXCEPTION: (GoogleSyncEngine.synchronize (1)) " + ex.Message, 0)
 
@@ -995,11 +1000,10 @@ SkipCompany:
             folderXML += "<details>"
 
             folderXML += generateChildNode("applicationUserKey", responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & mlUserKey & "']/@applicationUserKey").InnerText, True)
-            ' folder/@userID selects the first folder under this user, not necessarily the folder
-            ' being synced. The same applies to the password. The lookup only matches when
-            ' applicationUserKey equals the decrypted userKey in mlUserKey.
-            folderXML += generateChildNode("userId", responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & mlUserKey & "']/folder/@userID").InnerText, True)
-            folderXML += generateChildNode("password", responseXML.SelectSingleNode("response/folders[@applicationUserKey='" & mlUserKey & "']/folder/@password").InnerText, True)
+            ' userID and password are taken from the folder being synced. The applicationUserKey
+            ' lookup only matches when applicationUserKey equals the decrypted userKey in mlUserKey.
+            folderXML += generateChildNode("userId", folder.SelectSingleNode("@userID").InnerText, True)
+            folderXML += generateChildNode("password", folder.SelectSingleNode("@password").InnerText, True)
             ' The folder type text is mapped through dbFolderType. Unknown types are sent as 0.
             folderXML += generateChildNode("folderType", dbFolderType(folder.SelectSingleNode("folderType").InnerText), True)
             folderXML += generateChildNode("applicationCMFolderKey", folder.SelectSingleNode("applicationCMFolderKey").InnerText, True)
@@ -1019,9 +1023,10 @@ SkipCompany:
 
         Catch ex As Exception
 
-            ' Any exception here is only logged. folderXML keeps whatever was appended so far, and
-            ' the sync goes on to send it.
+            ' Any exception here is logged and folderXML emptied, so the folder is skipped and a
+            ' partial folderXML is not sent.
             Call logMessage("********** ERROR EXCEPTION (appendExFolder): " + ex.Message, 0)
+            folderXML = ""
 
         End Try
     End Sub
@@ -1135,6 +1140,7 @@ SkipCompany:
     End Sub
 
     Private Sub writeToScreen(ByVal message As String)
+        If txtWatch Is Nothing Then Exit Sub
         txtWatch.Text = u.OverrideBlank(txtWatch.Text) & message & vbCrLf
         Call this.DoEvents()
     End Sub
