@@ -217,12 +217,14 @@ Partial Public Class Import
                 ' A key of 0 makes every later line of this invoice skip the detail insert,
                 ' because the header step does not run again until the vendor or invoice changes.
                 lVoucherKey = 0
+                TranErrors = True
               Else
                 lVoucherKey = d.ReturnValue
 
               End If
             Catch ex As Exception
               lVoucherKey = 0
+              TranErrors = True
               AppendError(dr, msSystemError & ex.Message)
             End Try
 
@@ -258,8 +260,8 @@ Partial Public Class Import
             Try
               d.ExecNonQuery("spImportVoucherDetail")
 
-              ' A negative return value is an error code from spImportVoucherDetail. Only the
-              ' row's error text is set here.
+              ' A negative return value is an error code from spImportVoucherDetail. The row's
+              ' error text is set and the invoice is marked to roll back.
               If d.ReturnValue < 0 Then
                 Select Case d.ReturnValue
                   Case -1
@@ -281,10 +283,12 @@ Partial Public Class Import
                   Case -9
                     AppendError(dr, "The Expense Office ID was not valid")
                 End Select
+                TranErrors = True
 
               End If
 
             Catch ex As Exception
+              TranErrors = True
               AppendError(dr, msSystemError & ex.Message)
 
             End Try
@@ -315,6 +319,7 @@ Partial Public Class Import
       ProjectRollup(4)
 
     Catch ex As Exception
+      d.RollbackTransaction()
       LogMessage("ImportVouchers: " & ex.Message)
     End Try
 
