@@ -155,6 +155,7 @@ Partial Public Class Import
 			End If
 
 		Catch ex As Exception
+			d.RollbackTransaction()
 			LogMessage("ImportVendorPayments: " & ex.Message)
 		End Try
 	End Sub
@@ -460,6 +461,15 @@ Partial Public Class Import
 
 			Next
 
+			' The last invoice is recalculated before the final commit or rollback, like the
+			' earlier invoices.
+			If lInvoiceKey > 0 Then
+				'  Now update the totals
+				d.RemoveParameters()
+				d.AddParameter("@InvoiceKey", lInvoiceKey, 0, 0)
+				d.ExecNonQuery("sptInvoiceRecalcAmounts")
+			End If
+
 			' This closes the last invoice group, which has no following key change to trigger it.
 			If TranRows.Count > 0 And Not TranErrors Then
 				ToDelete.AddRange(TranRows)
@@ -468,19 +478,11 @@ Partial Public Class Import
 				d.RollbackTransaction()
 			End If
 
-			' The last invoice is recalculated after the final commit or rollback, unlike the
-			' earlier invoices, whose recalculation runs before theirs.
-			If lInvoiceKey > 0 Then
-				'  Now update the totals
-				d.RemoveParameters()
-				d.AddParameter("@InvoiceKey", lInvoiceKey, 0, 0)
-				d.ExecNonQuery("sptInvoiceRecalcAmounts")
-			End If
-
 
 			dr = Nothing
 
 		Catch ex As Exception
+			d.RollbackTransaction()
 			LogMessage("ImportInvoices: " & ex.Message)
 		End Try
 
