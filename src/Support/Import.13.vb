@@ -63,7 +63,6 @@ Partial Public Class Import
                 ValidLength(row, lLineNum, "InvoiceNumber", 35)
                 ValidLength(row, lLineNum, "SalesAccountNumber", 100)
                 ValidLength(row, lLineNum, "SalesClassID", 50)
-                ValidLength(row, lLineNum, "Description", 500)
             Next
             If LineErrorCount > 0 Then
                 Return False
@@ -217,6 +216,7 @@ Partial Public Class Import
             End If
             row = Nothing
         Catch ex As Exception
+            d.RollbackTransaction()
             LogMessage("ImportClientPayments: " & ex.Message)
         End Try
     End Sub
@@ -418,6 +418,7 @@ Partial Public Class Import
             ' back. ProjectRollupInit runs before the first row.
             ProjectRollup(1)
         Catch ex As Exception
+            d.RollbackTransaction()
             LogMessage("ImportTimeSheets: " & ex.Message)
         End Try
     End Sub
