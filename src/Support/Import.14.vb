@@ -211,6 +211,7 @@ Partial Public Class Import
             ' The rollup runs once, after every report has been committed or rolled back.
             ProjectRollup(3)
         Catch ex As Exception
+            d.RollbackTransaction()
             LogMessage("ImportExpenseReports: " & ex.Message)
         End Try
     End Sub
@@ -514,24 +515,29 @@ Partial Public Class Import
                     d.AddParameter("@OfficeID", u.DBValue(GetField(oRow, "OfficeID")), 0, 0)
                     d.AddParameter("@DepartmentName", u.DBValue(GetField(oRow, "DepartmentName")), 0, 0)
 
-                    d.ExecNonQuery("spImportJournalEntryDetail")
+                    Try
 
-                    If d.ReturnValue < 0 Then
-                        Select Case d.ReturnValue
-                            Case -1
-                                AppendError(oRow, "The GL Account specified was not valid ")
-                            Case -2
-                                AppendError(oRow, "The Class ID specified is not valid ")
-                            Case -3
-                                AppendError(oRow, "The Client ID specified is not valid ")
-                            Case -4
-                                AppendError(oRow, "The Project Number specified is not valid ")
-                            Case -5
-                                AppendError(oRow, "The Office ID specified is not valid ")
-                            Case -6
-                                AppendError(oRow, "The Department specified is not valid ")
-                        End Select
-                    End If
+                        d.ExecNonQuery("spImportJournalEntryDetail")
+
+                        If d.ReturnValue < 0 Then
+                            Select Case d.ReturnValue
+                                Case -1
+                                    AppendError(oRow, "The GL Account specified was not valid ")
+                                Case -2
+                                    AppendError(oRow, "The Class ID specified is not valid ")
+                                Case -3
+                                    AppendError(oRow, "The Client ID specified is not valid ")
+                                Case -4
+                                    AppendError(oRow, "The Project Number specified is not valid ")
+                                Case -5
+                                    AppendError(oRow, "The Office ID specified is not valid ")
+                                Case -6
+                                    AppendError(oRow, "The Department specified is not valid ")
+                            End Select
+                        End If
+                    Catch ex As Exception
+                        AppendError(oRow, msSystemError & ex.Message)
+                    End Try
 
                 End If
 
@@ -551,6 +557,7 @@ Partial Public Class Import
             End If
 
         Catch ex As Exception
+            d.RollbackTransaction()
             LogMessage("ImportJournalEntries: " & ex.Message)
         End Try
     End Sub
