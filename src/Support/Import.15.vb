@@ -72,6 +72,10 @@ Namespace Support
 						If Len(GetField(o, "EndTime")) > 0 Then
 							ValidateDate(o, GetField(o, "EventDate") + " " + GetField(o, "EndTime"), " The Ending Time is not a valid date format")
 						End If
+
+						If Len(GetField(o, "StartTime")) = 0 And Len(GetField(o, "EndTime")) = 0 Then
+							ValidateDate(o, GetField(o, "EventDate") + " 12:00 AM", " The Event Date is not a valid date format")
+						End If
 					Else
 
 						If Len(GetField(o, "StartTime")) > 0 Then
@@ -156,6 +160,16 @@ Namespace Support
 						sStartTime = GetField(o, "StartTime")
 						sEndTime = GetField(o, "EndTime")
 					End If
+
+					' A row whose dates cannot be converted records its error and the loop moves
+					' on to the next row.
+					Try
+						Dim dCheckStart As Date = CDate(sStartTime)
+						Dim dCheckEnd As Date = CDate(sEndTime)
+					Catch ex As Exception
+						AppendError(o, msSystemError & ex.Message)
+						Continue For
+					End Try
 
 
 					d.RemoveParameters()
