@@ -131,22 +131,22 @@ Partial Public Class Import
 
             If Len(GetStrippedField(row, "HourlyRate")) > 0 Then
                 sSQLCols &= "HourlyRate ,"
-                sSQLVals &= GetStrippedField(row, "HourlyRate") & " ,"
+                sSQLVals &= SqlNumber(GetStrippedField(row, "HourlyRate")) & " ,"
             End If
 
             If Len(GetStrippedField(row, "TermsPercent")) > 0 Then
                 sSQLCols &= "TermsPercent ,"
-                sSQLVals &= GetStrippedField(row, "TermsPercent") & " ,"
+                sSQLVals &= SqlNumber(GetStrippedField(row, "TermsPercent")) & " ,"
             End If
 
             If Len(GetStrippedField(row, "TermsDays")) > 0 Then
                 sSQLCols &= "TermsDays ,"
-                sSQLVals &= GetStrippedField(row, "TermsDays") & " ,"
+                sSQLVals &= SqlNumber(GetStrippedField(row, "TermsDays")) & " ,"
             End If
 
             If Len(GetStrippedField(row, "TermsNet")) > 0 Then
                 sSQLCols &= "TermsNet ,"
-                sSQLVals &= GetStrippedField(row, "TermsNet") & " ,"
+                sSQLVals &= SqlNumber(GetStrippedField(row, "TermsNet")) & " ,"
             End If
 
             If Len(GetStrippedField(row, "WebSite")) > 0 Then
@@ -228,7 +228,7 @@ Partial Public Class Import
             sSQLVals &= mlCFHKey & " ,"
 
             sSQLCols &= "Active, OwnerCompanyKey, ContactOwnerKey, DateAdded, DateUpdated"
-            sSQLVals &= "1 ," & mlCompanyKey & ", " & mlUserKey & ", '" & Now.AddMinutes(-10) & "', '" & Now.AddMinutes(-10) & "'"
+            sSQLVals &= "1 ," & mlCompanyKey & ", " & mlUserKey & ", '" & Now.AddMinutes(-10).ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now.AddMinutes(-10).ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
 
             sSQL = "Insert Into tCompany (" & sSQLCols & ") Values (" & sSQLVals & ")" & vbcrlf & " Select @@Identity as CompanyKey"
