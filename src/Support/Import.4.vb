@@ -131,15 +131,15 @@ Partial Public Class Import
       End If
 
       If Len(GetStrippedField(row, "TermsPercent")) > 0 Then
-        sSQL &= "TermsPercent = " & GetStrippedField(row, "TermsPercent") & " ,"
+        sSQL &= "TermsPercent = " & SqlNumber(GetStrippedField(row, "TermsPercent")) & " ,"
       End If
 
       If Len(GetStrippedField(row, "TermsDays")) > 0 Then
-        sSQL &= "TermsDays = " & GetStrippedField(row, "TermsDays") & " ,"
+        sSQL &= "TermsDays = " & SqlNumber(GetStrippedField(row, "TermsDays")) & " ,"
       End If
 
       If Len(GetStrippedField(row, "TermsNet")) > 0 Then
-        sSQL &= "TermsNet = " & GetStrippedField(row, "TermsNet") & " ,"
+        sSQL &= "TermsNet = " & SqlNumber(GetStrippedField(row, "TermsNet")) & " ,"
       End If
 
       If Len(GetStrippedField(row, "WebSite")) > 0 Then
@@ -200,17 +200,18 @@ Partial Public Class Import
         sSQL &= "Comments = '" & GetStrippedField(row, "Comments") & "' ,"
       End If
 
-      If Len(sSQL) = 0 Then Exit Sub
-      If mlCFHKey > 0 Then
-        sSQL &= "CustomFieldKey = " & mlCFHKey & " ,"
+      If Len(sSQL) > 0 Then
+        If mlCFHKey > 0 Then
+          sSQL &= "CustomFieldKey = " & mlCFHKey & " ,"
+        End If
+        sSQL &= "DateUpdated = '" & Now.AddMinutes(-10).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+
+        sSQL = "Update tCompany " &
+               "Set " & sSQL &
+               " Where CompanyKey = " & CompanyKey
+
+        d.ExecNonQuery(CommandType.Text, sSQL)
       End If
-      sSQL &= "DateUpdated = '" & Now.AddMinutes(-10) & "'"
-
-      sSQL = "Update tCompany " &
-             "Set " & sSQL &
-             " Where CompanyKey = " & CompanyKey
-
-      d.ExecNonQuery(CommandType.Text, sSQL)
 
       '' Handle Primary (Shipping) information
       If Len(GetStrippedField(row, "Address1")) > 0 Then
@@ -349,6 +350,7 @@ Partial Public Class Import
       sAddressNames &= "Active"
       sFields &= "1"
 
+      If Len(sSQL) = 0 And Not bHasShipping And Not bHasBilling Then Exit Sub
       Dim dr As DataRow
       Dim drNew As DataRow
       dr = d.ExecuteDataRow(CommandType.Text, "Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = " & CompanyKey)
@@ -387,6 +389,7 @@ Partial Public Class Import
 
     Catch ex As Exception
       LogMessage("UpdateCompany: " & ex.Message)
+      AppendError(row, "UpdateCompany: " & ex.Message)
     End Try
 
   End Sub
@@ -497,12 +500,12 @@ Partial Public Class Import
 
       If Len(GetStrippedField(row, "Contact_HourlyRate")) > 0 Then
         sFields &= "HourlyRate ,"
-        sValues &= GetStrippedField(row, "Contact_HourlyRate") & " ,"
+        sValues &= SqlNumber(GetStrippedField(row, "Contact_HourlyRate")) & " ,"
       End If
 
       If Len(GetStrippedField(row, "Contact_HourlyCost")) > 0 Then
         sFields &= "HourlyCost ,"
-        sValues &= GetStrippedField(row, "Contact_HourlyCost") & " ,"
+        sValues &= SqlNumber(GetStrippedField(row, "Contact_HourlyCost")) & " ,"
       End If
 
       If Len(GetStrippedField(row, "Contact_UserDefined1")) > 0 Then
@@ -559,7 +562,7 @@ Partial Public Class Import
       sValues &= mlCFDKey & " ,"
 
       sFields &= "CompanyKey, Active, ShowHints, OwnerCompanyKey, DateAdded, DateUpdated"
-      sValues &= CompanyKey & ", 1, 1 ," & mlCompanyKey & ", '" & Now.AddMinutes(-10) & "', '" & Now.AddMinutes(-10) & "'"
+      sValues &= CompanyKey & ", 1, 1 ," & mlCompanyKey & ", '" & Now.AddMinutes(-10).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now.AddMinutes(-10).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
       sSQL = "Insert Into tUser (" & sFields & ") Values (" & sValues & ")" & vbNewLine &
              " Select @@Identity as UserKey"

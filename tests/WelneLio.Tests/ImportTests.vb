@@ -122,6 +122,12 @@ Public Class ImportTests
                         <row CompanyKey="70" Address1=""/>
                     </result>
                 </reply>
+                <reply sql="Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = 70">
+                    <result>
+                        <col name="DefaultAddressKey" type="int"/><col name="BillingAddressKey" type="int"/>
+                        <row DefaultAddressKey="90"/>
+                    </result>
+                </reply>
                 <reply sql="from tUser (NOLOCK) Where CompanyKey = 70">
                     <result>
                         <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
