@@ -39,7 +39,7 @@ Partial Public Class Import
                     ' A negative return is the procedure's signal that the row was rejected; no
                     ' exception is thrown for it.
                     If d.ReturnValue < 0 Then
-                        AppendError(drImport, "The ProjectKey " & GetField(drImport, "ProjectKey") & " is invalid.")
+                        AppendError(drImport, "The Project Number " & GetField(drImport, "ProjectNumber") & " is invalid.")
                     End If
                 Catch ex As Exception
                     AppendError(drImport, msSystemError & ex.Message)
@@ -199,11 +199,10 @@ Partial Public Class Import
                     d.AddParameter("@oIdentity", SqlDbType.Int, ParameterDirection.Output)
                     d.AddParameter("@ProjectKey", SqlDbType.Int, ParameterDirection.Output)
 
-                    ' This call sits outside the inner Try. If it throws, the outer handler ends
-                    ' the whole import and the open transaction is neither committed nor rolled
-                    ' back here.
-                    d.ExecNonQuery("spImportEstimate")
+                    ' If this call throws, the inner handler records the error on the row and the
+                    ' open transaction is closed at the next group boundary or after the loop.
                     Try
+                        d.ExecNonQuery("spImportEstimate")
                         If d.ReturnValue < 0 Then
                             ' Return codes -1, -2 and -3 map to project, SalesTaxID and
                             ' SalesTax2ID errors. Any other negative value adds no row error but
@@ -269,9 +268,9 @@ Partial Public Class Import
                     TranRows.Add(drImport)
                 End If
 
-                ' The rollup runs when the project key differs from the previous row's key.
-                ' lProjectKeyPrior starts at 0, so the first row that succeeds always triggers it.
-                If lEstimateKey > 0 And lProjectKey <> lProjectKeyPrior Then
+                ' The rollup runs after every row whose group header succeeded, so the totals
+                ' include every task line added so far.
+                If lEstimateKey > 0 Then
                     d.RemoveParameters()
                     d.AddParameter("@ProjectKey", lProjectKey)
                     d.ExecNonQuery("sptEstimateRollupDetail")
@@ -296,6 +295,7 @@ Partial Public Class Import
                 d.RollbackTransaction()
             End If
         Catch ex As Exception
+            d.RollbackTransaction()
             LogMessage("ImportProjectEstimates: " & ex.Message)
         End Try
 
