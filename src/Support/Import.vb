@@ -298,7 +298,7 @@ Partial Public Class Import
                 sField = ""
               End If
             Else
-              If Not Data.Columns.Contains(sField) Then
+              If Not Data.Columns.Contains(sField.Trim) Then
                 Data.Columns.Add(sField.ToUpper.Trim, System.Type.GetType("System.String"))
               Else
                 u.ErrorAdd("There are duplicate columns specified")
@@ -320,7 +320,7 @@ Partial Public Class Import
                 ' No delimiter follows the last field, so it is closed here on the final
                 ' character.
                 If lPos = Len(sLine) - 1 Then
-                  If Not Data.Columns.Contains(sField) Then
+                  If Not Data.Columns.Contains(sField.Trim) Then
                     Data.Columns.Add(sField.ToUpper.Trim, System.Type.GetType("System.String"))
                   Else
                     u.ErrorAdd("There are duplicate columns specified")
@@ -338,7 +338,7 @@ Partial Public Class Import
                 sField &= sChar
               End If
               If lPos = Len(sLine) - 1 Then
-                If Not Data.Columns.Contains(sField) Then
+                If Not Data.Columns.Contains(sField.Trim) Then
                   Data.Columns.Add(sField.ToUpper.Trim, System.Type.GetType("System.String"))
                 Else
                   u.ErrorAdd("There are duplicate columns specified")
@@ -645,7 +645,7 @@ Partial Public Class Import
 
         If Len(u.OverrideNull(GetField(drRow, "1099Form"))) > 0 Then
           ' The form is compared in lower case, so MISC and misc both count.
-          If InStr("  none|misc|int", GetField(drRow, "1099Form").ToLower) < 1 Then
+          If Array.IndexOf(New String() {"none", "misc", "int"}, GetField(drRow, "1099Form").ToLower) < 0 Then
             AppendError(drRow, "The 1099 Designation is not a valid value")
           End If
 
@@ -656,13 +656,13 @@ Partial Public Class Import
 
           ' The box is checked against a list only for misc and int.
           If GetField(drRow, "1099Form").ToLower = "misc" Then
-            If InStr("  01,02,03,05,06,07,08,09,13,14", GetField(drRow, "1099Box").ToLower) < 1 Then
+            If Array.IndexOf(New String() {"01", "02", "03", "05", "06", "07", "08", "09", "13", "14"}, GetField(drRow, "1099Box").ToLower) < 0 Then
               AppendError(drRow, "The 1099 Box is not a valid value for the form")
             End If
           End If
 
           If GetField(drRow, "1099Form").ToLower = "int" Then
-            If InStr("  01,02,03,05,06", GetField(drRow, "1099Box").ToLower) < 1 Then
+            If Array.IndexOf(New String() {"01", "02", "03", "05", "06"}, GetField(drRow, "1099Box").ToLower) < 0 Then
               AppendError(drRow, "The 1099 Box is not a valid value for the form")
             End If
           End If
