@@ -74,6 +74,7 @@ Partial Public Class Import
             End With
         Catch ex As Exception
             LogMessage("UpdateUser: " & ex.Message)
+            AppendError(row, msSystemError & ex.Message)
         End Try
 
     End Sub
