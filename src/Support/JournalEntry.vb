@@ -25,16 +25,16 @@ Namespace Support
                         Dim revDate As Date = re("PostingDate")
                         revDate = revDate.AddMonths(1)
                         ' Example: posted 1/15/2024 becomes 2/15/2024, then 2/1/2024. December
-                        ' rolls over to January of the next year. The string is converted back to
-                        ' a Date, so the month must parse first.
-                        revDate = revDate.Month & "/1/" & revDate.Year
+                        ' rolls over to January of the next year. The Date is built from its parts,
+                        ' so the result does not depend on the culture.
+                        revDate = New Date(revDate.Year, revDate.Month, 1)
                         ' revDate is midnight, so an entry is reversed from the first of the month
                         ' onward.
                         If revDate < Now Then
                             ' Clears the previous row's parameters before the next call.
                             d.RemoveParameters()
                             d.AddParameter("@JournalEntryKey", re("JournalEntryKey"))
-                            d.AddParameter("@ReversingDate", revDate.ToShortDateString)
+                            d.AddParameter("@ReversingDate", revDate.ToString("M/d/yyyy", Globalization.CultureInfo.InvariantCulture))
                             d.ExecNonQuery("sptJournalEntryReverse")
                             Dim enNumber As String = re("JournalNumber") + "-REV"
                             f.LogEvent(u.OverrideBlank(re("PostedByKey"), re("EnteredBy")), "Journal Entry", re("JournalEntryKey"), "Posted", 0, "Journal Number " & enNumber & " was automatically posted", CStr(re("JournalEntryKey")))
