@@ -245,6 +245,7 @@ Public Class MobileCalendarManager
 		' open here so the tables below survive from one statement to the next. Auto-close is
 		' switched back on after the folder loop.
 		d.AutoCloseConnection = False
+		Try
 		d.RemoveParameters()
 		' These tables are created once per call and emptied with DELETE for each folder that has
 		' recurring series, so they are reused rather than recreated.
@@ -290,7 +291,7 @@ Public Class MobileCalendarManager
 						d.bulkCopyFromArray(arr, "#CacheLookup", "")
 						d.RemoveParameters()
 						d.ExecNonQuery(CommandType.Text, "DELETE #CalendarCache")
-						d.ExecNonQuery(CommandType.Text, "INSERT #CalendarCache SELECT * FROM tCalendarCache (nolock) WHERE CalendarKey IN (SELECT CalendarKey FROM #CacheLookup) AND EventStart >= '" & startDate & "' AND EventEnd <= '" & endDate & "'")
+						d.ExecNonQuery(CommandType.Text, "INSERT #CalendarCache SELECT * FROM tCalendarCache (nolock) WHERE CalendarKey IN (SELECT CalendarKey FROM #CacheLookup) AND EventStart >= '" & startDate.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "' AND EventEnd <= '" & endDate.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture) & "'")
 						' This filter replaces the master filter and picks modified occurrences,
 						' meaning children that record the start they replaced. Those dates are
 						' removed from the cache below, so the child row is shown instead of the
@@ -508,7 +509,9 @@ Public Class MobileCalendarManager
 				accumCalArray.Add(dtoData)
 			End If
 		Next
+		Finally
 		d.AutoCloseConnection = True
+		End Try
 		Return accumCalArray.ToArray
 	End Function
 	''' <summary>
