@@ -112,7 +112,7 @@ Partial Public Class Notification
             d.ExecNonQuery(CommandType.Text, sSQL)
             SendArtReviewReminder(iCompanyKey)
             'Check to see if any more companies where send time has passed
-            sSQL = " SELECT * FROM tPreference (NOLOCK) inner join tCompany (NOLOCK) on tPreference.CompanyKey = tCompany.CompanyKey WHERE tCompany.Locked = 0 and ArtReviewReminder <= '" & Format(dUTCNow, "MM/dd/yyyy h:mm tt") & "'"
+            sSQL = " SELECT * FROM tPreference (NOLOCK) inner join tCompany (NOLOCK) on tPreference.CompanyKey = tCompany.CompanyKey WHERE tCompany.Locked = 0 and ISNULL(tPreference.ArtReviewReminder, ' " & Format(dUTCNow, "MM/dd/yyyy h:mm tt") & "') <= '" & Format(dUTCNow, "MM/dd/yyyy h:mm tt") & "'"
             d.RemoveParameters()
             dResults = d.ExecuteDataView(CommandType.Text, sSQL)
             If d.Populated Then
@@ -365,7 +365,7 @@ Partial Public Class Notification
 
         ' The column name comes from the day name. On a system with Sunday first and English
         ' names, a Monday gives Weekday 2 and the column "HoursMonday".
-        sDayOfWeekColumn = "Hours" & WeekdayName(Weekday(dteDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.System)
+        sDayOfWeekColumn = "Hours" & WeekdayName(Weekday(dteDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday)
         Dim em As New EmailV2(Me.connectionString, Me.s, Me.TMSettings, lCompanyKey, 0)
         For Each drvResults In dvResults
             ' A missing DateAdded becomes dteDate, which fails the check below, so that user is
