@@ -51,6 +51,7 @@ Partial Public Class Notification
         ' The #TimePeriods temp table lives only as long as this connection, so it must stay open
         ' from the CREATE through every TRUNCATE and spLoadTimePeriods call below.
         d.AutoCloseConnection = False
+        Try
 
         'Clean up - Drop this local temp table if it exists
         sSQL = "DROP TABLE #TimePeriods"
@@ -137,7 +138,7 @@ Partial Public Class Notification
                                     If companyTimeOption = 1 Then
                                         sCheckJust = u.DBDateValue(sCheckJust).ToString
                                         'Check daily time hours defined for the week day
-                                        sJustification = "Hours" & WeekdayName(Weekday(sCheckJust), False, vbUseSystemDayOfWeek)
+                                        sJustification = "Hours" & WeekdayName(Weekday(sCheckJust), False, FirstDayOfWeek.Sunday)
 
                                         If u.OverrideNull(dvr(sJustification), 0.0, 2) = 0 Then
                                             LogMessage("Daily Submission: 0 hours are defined in the Employee setup for '" & sCheckJust & "' .  Timesheet submission for approval not required.", False)
@@ -219,7 +220,7 @@ Partial Public Class Notification
                                 ' the weekday of the checked period start.
                                 If bDaily Then
                                     'Check daily time hours defined for the week day
-                                    sJustification = "Hours" & WeekdayName(Weekday(sToDate), False, vbUseSystemDayOfWeek)
+                                    sJustification = "Hours" & WeekdayName(Weekday(sToDate), False, FirstDayOfWeek.Sunday)
 
                                     If u.OverrideNull(dvr(sJustification), 0.0, 2) = 0 Then
                                         LogMessage("Daily Submission: 0 hours are defined in the Employee setup for the previous day.  Timesheet submission for approval not required.", False)
@@ -245,8 +246,10 @@ Partial Public Class Notification
             Next
         End If
 
+        Finally
         ' Restores auto-close once the temp table work is done.
         d.AutoCloseConnection = True
+        End Try
         oSMTP = Nothing
     End Sub
 
