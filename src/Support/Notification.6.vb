@@ -155,6 +155,10 @@ Partial Public Class Notification
             sMainBody = sMainBody & EmailBase.spacing(3)
         Next
 
+        If bWriting = True Then
+            sMainBody = sMainBody & EmailBase.endSection()
+        End If
+
         ' The digest is returned as section markup only, without the html and body wrapper that
         ' the reminder adds.
         Return sMainBody
