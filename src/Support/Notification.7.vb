@@ -92,7 +92,7 @@ Namespace Support
             d.AddParameter("@Deliverable", u.OverrideBlank(ItemSetting.Item("NotiDeliverables"), 1, ""), 0, 0)
             ' @Forecast is always sent as 0 here, and no user setting is read for it.
             d.AddParameter("@Forecast", 0, 0, 0)
-            d.AddParameter("@ChangeRequest", u.OverrideBlank(ItemSetting.Item("NotiChanges"), 0, ""), 0, 0)
+            d.AddParameter("@ChangeRequest", u.OverrideBlank(ItemSetting.Item("NotiChanges"), 1, ""), 0, 0)
             ' @CountOnly is sent as 0 on every call from this method.
             d.AddParameter("@CountOnly", 0, 0, 0)
             ' Populated reflects only the most recent Execute call on d, so this check must stay
