@@ -123,10 +123,13 @@ Namespace Support
 
                     ' do the user stuff here
                     assignedUsersDv.RowFilter = "TaskKey = " & u.OverrideNull(dr("TaskKey"), 0)
+                    sUserAssigned = ""
+                    lUserAssigned = -1
+                    sUserAssignedNames = HttpUtility.HtmlEncode(currentUserName) & " is not assigned to this task."
                     ' Only a change of UserKey from the previous row adds a name, so repeated keys
                     ' on adjacent rows are listed once. After the loop, the text is whatever the
-                    ' last row set. A last row with no positive UserKey, or with a repeated key,
-                    ' leaves the "not assigned" message.
+                    ' last row set. No rows, or a last row with no positive UserKey or with a
+                    ' repeated key, leaves the "not assigned" message.
                     For Each drUser As DataRowView In assignedUsersDv
                         If u.OverrideNull(drUser("UserKey"), 0) > 0 And lUserAssigned <> u.OverrideNull(drUser("UserKey"), 0) Then
                             lUserAssigned = u.OverrideNull(drUser("UserKey"), 0)
@@ -163,6 +166,7 @@ Namespace Support
                     sContent = sContent & EmailBase.labelAndValue("Open To Do Items", htmlString, False, EmailBase.EmailTextColor.Muted, EmailBase.EmailTextColor.Normal, 3, EmailBase.EmailTextSize.Normal)
 
                 Next
+                If isBeginSectionCompleted Then sContent = sContent & EmailBase.endSection()
 
                 Return sContent
             End If
@@ -243,6 +247,7 @@ Namespace Support
                         sContent = sContent & EmailBase.valueOnly("<a href=""" & sToDoLink & """>" & HttpUtility.HtmlEncode(u.OverrideNull(dr("Subject"))) & "</a>", EmailBase.EmailTextColor.Normal, 3, EmailBase.EmailTextSize.Normal)
                     End If
                 Next
+                If isBeginSectionCompleted Then sContent = sContent & EmailBase.endSection()
                 Return sContent
             End If
 
