@@ -27,7 +27,7 @@ Partial Public Class Notification
         Dim bProjects As Boolean = False
         For Each drowUser As DataRowView In dvUser
             If lCurrentProject <> drowUser("ProjectKey") Then
-                ' A project's section is closed only when the next project starts. bProjects keeps
+                ' A project's section is closed when the next project starts or after the last row. bProjects keeps
                 ' the first project from closing a section that was never opened.
                 If bProjects Then OVERWORKEDALLOCATED += EmailBase.endSection()
                 OVERWORKEDALLOCATED += EmailBase.beginSection(drowUser("ProjectNumber") & " " & drowUser("ProjectName"), "", 0, EmailBase.EmailTextSize.Medium, True)
@@ -57,6 +57,7 @@ Partial Public Class Notification
             ' 12.50 give -2.50, so a negative figure means more hours were worked than allocated.
             OVERWORKEDALLOCATED += EmailBase.labelAndValue("Difference", u.FormatNumber((u.OverrideNull(drowUser("AllocatedHours"), 0.0, 2)) - (u.OverrideNull(drowUser("ActualHours"), 0.0, 2)), s.Culture(CompanyKey), 2), False, EmailBase.EmailTextColor.Muted, EmailBase.EmailTextColor.Normal, 3, EmailBase.EmailTextSize.Normal, False, HorizontalAlign.Left)
         Next
+        If bProjects Then OVERWORKEDALLOCATED += EmailBase.endSection()
     End Function
     ''' <summary>
     ''' Emails one address about a recurring transaction. A remindOption of "Automatically Create"
