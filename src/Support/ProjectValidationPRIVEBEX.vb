@@ -113,15 +113,15 @@ Namespace Support
             Dim serializer As New WJsonSerializer()
             Dim oJsonRoot As ASObject
 
-            Dim sQuery As String = "projectNumber=" & sProjectNumber
-            sQuery += "&taskNumber=" & sTaskNumber
-            sQuery += "&taskId=" & sTaskID
-            sQuery += "&workOrderNumber=" & sWoNo
-            sQuery += "&expenditureType=" & sExpenditureType
-            ' The MMM month abbreviation follows the current culture.
-            sQuery += "&expenditureItemDate=" & ExpenditureItemDate.ToString("dd-MMM-yyyy")
-            sQuery += "&personNumber=" & sPersonNumber
-            sQuery += "&nonLaborResource=" & sNonLaborResource
+            Dim sQuery As String = "projectNumber=" & System.Web.HttpUtility.UrlEncode(sProjectNumber)
+            sQuery += "&taskNumber=" & System.Web.HttpUtility.UrlEncode(sTaskNumber)
+            sQuery += "&taskId=" & System.Web.HttpUtility.UrlEncode(sTaskID)
+            sQuery += "&workOrderNumber=" & System.Web.HttpUtility.UrlEncode(sWoNo)
+            sQuery += "&expenditureType=" & System.Web.HttpUtility.UrlEncode(sExpenditureType)
+            ' The MMM month abbreviation uses the invariant culture.
+            sQuery += "&expenditureItemDate=" & ExpenditureItemDate.ToString("dd-MMM-yyyy", System.Globalization.CultureInfo.InvariantCulture)
+            sQuery += "&personNumber=" & System.Web.HttpUtility.UrlEncode(sPersonNumber)
+            sQuery += "&nonLaborResource=" & System.Web.HttpUtility.UrlEncode(sNonLaborResource)
             sQuery += "&infoNeeded=Y"
 
 
