@@ -350,6 +350,8 @@ Namespace Support
                         ' A blank company port falls back to 25. SSL 1 is implicit SSL, 2 is
                         ' STARTTLS, and any other value adds neither.
                         objSMTP.SmtpPort = CInt(u.OverrideNull(rPref("SMTPPort"), 25))
+                        objSMTP.SmtpSsl = False
+                        objSMTP.StartTLS = False
                         If u.OverrideNull(rPref("SMTPSSL"), 0) = 1 Then
                             objSMTP.SmtpSsl = True
                         ElseIf u.OverrideNull(rPref("SMTPSSL"), 0) = 2 Then
@@ -387,12 +389,14 @@ Namespace Support
                 End If
 
                 If Me.SendIndividual = True Then 'send each email individually
+                    Dim sOriginalBody As String = moEmail.Body
                     While myEnumerator.MoveNext
                         ' Recipients keys are addresses and values are display names. Chilkat
                         ' AddTo takes the friendly name first, then the address.
                         moEmail.AddTo(myEnumerator.Value, myEnumerator.Key) 'Add the email recipient to the address list
                         ' In per-recipient mode the SSO rewrite is decided per user, using the
                         ' address being sent to.
+                        If moEmail.Body <> sOriginalBody Then moEmail.SetHtmlBody(sOriginalBody)
                         UpdateSSOLinks(lCompanyKey, myEnumerator.Key)
 
                         If EmailPermissionSend = 1 Then 'Send Email
@@ -435,6 +439,7 @@ Namespace Support
                             End Try
                         Else
                             u.logEmailToDB(transID, lCompanyKey, 0, Me.FromAddress.ToString(), moEmail.GetToAddr(0).ToString(), moEmail.Subject.ToString(), moEmail.Body.ToString(), "TM-" & source, "Notification sent", d, objSMTP.SmtpHost, "", Me.miEmailFlag, EmailPermissionSend, EmailPermissionStore, urlKey)
+                            moEmail.ClearTo()
                         End If
                     End While
 
@@ -472,6 +477,7 @@ Namespace Support
 
             Catch ex As Exception
                 LogError("SMTP.SendMail(5): " & ex.Message & vbCrLf & ex.StackTrace.ToString, lCompanyKey)
+                Return False
 
             Finally
                 ' The urlKey set through SetHTMLBody applies to this one call only. It is cleared
@@ -505,6 +511,7 @@ Namespace Support
 
                 End If
             End If
+            Return True
 
         End Function
 
@@ -519,6 +526,7 @@ Namespace Support
             Addresses = Emails.Split(";")
             For Counter = 0 To Addresses.Length - 1
                 If u.ValidateEMail(Addresses(Counter), "") Then
+                    AddMultipleTo = True
                     If Recipients.Contains(Addresses(Counter)) = False Then
                         Recipients.Add(Addresses(Counter), Addresses(Counter))
                     End If
