@@ -71,7 +71,7 @@ Partial Public Class ScheduleMgr
 
                 officeSQL = "Select COUNT(*) As OfficeCount" & _
                                 " From tOffice o (nolock) where o.CompanyKey  =  " & CurrentProcessCompanyKey.ToString & " And o.RescheduleProjects Is Not NULL"
-                Dim Row As DataRow
+                Dim Row As DataRow = Nothing
                 Try
                     dal.RemoveParameters()
                     Row = dal.ExecuteDataRow(CommandType.Text, officeSQL)
@@ -79,7 +79,7 @@ Partial Public Class ScheduleMgr
                     LogMessage("2: " & ex.Message, True)
                 End Try
 
-                If u.OverrideBlank(Row("OfficeCount"), 0L, "") > 0L Then
+                If Not Row Is Nothing AndAlso u.OverrideBlank(Row("OfficeCount"), 0L, "") > 0L Then
 
                     'Offices have their own automatic scheduling times.
 
