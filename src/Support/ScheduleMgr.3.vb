@@ -105,6 +105,7 @@ Partial Public Class ScheduleMgr
 
 				End If
 				' Company Reschedule projects
+				If Not IsDBNull(company("CompanyRescheduleProjects")) Then
 				Dim CompanydtRescheduleProjectsSchedDt As DateTime = company("CompanyRescheduleProjects")
 				Dim CompanyRescheduleTime As New DateTime(StartTime.Year, StartTime.Month, StartTime.Day, CompanydtRescheduleProjectsSchedDt.Hour, CompanydtRescheduleProjectsSchedDt.Minute, CompanydtRescheduleProjectsSchedDt.Second)
 				CompanyRescheduleTime = CompanyRescheduleTime.AddDays(1)
@@ -126,6 +127,7 @@ Partial Public Class ScheduleMgr
 
 				LoopD.ExecNonQuery(CommandType.Text, updateCompnaySQL)
 				LogMessage("Updating Company RescheduleProjects time complete. CompanyKey=" & company("CompanyKey"), False)
+				End If
 			Else
 				If Not IsDBNull(company("RescheduleProjects")) Then
 					' Reschedule Projects Reschedule time is set
