@@ -153,6 +153,17 @@ Namespace Support
                     Next j
                 End If
 
+                If Len(ErrorString) > 0 Then
+                    LogMessage("Error during scheduling project: " & lProjectKey & ". " & ErrorString, False)
+                    d.RemoveParameters()
+                    d.AddParameter("@ScheduleProcessKey", SqlDbType.UniqueIdentifier, scheduleProcessKey)
+                    d.AddParameter("@ErrorText", ErrorString)
+                    d.AddParameter("@CircTaskKey", CircTaskKey)
+                    d.ExecNonQuery("sptScheduleProcessLogUpdateError")
+                    Me.CircTaskKey = 0
+                    Return False
+                End If
+
                 UISetBudgetTaskKeys()
 
                 'set all the BLANK task dates for predecessor tasks to the planCompleted date of their successor
