@@ -599,12 +599,14 @@ Namespace Support
 			Next
 
 			'Update tTask from #tTask.
+			Dim exUpdate As Exception = Nothing
 			Try
 				d.AddParameter("@ProjectKey", lProjectKey, 0, 0)
 				' spScheduleUpdateTasks reads #tTask, so it must run on the same open connection
 				' before the drop.
 				d.ExecNonQuery("spScheduleUpdateTasks")
-			Catch
+			Catch ex As Exception
+				exUpdate = ex
 			End Try
 
 			Try
@@ -623,6 +625,9 @@ Namespace Support
 
 			'Reopen the database connection.
 			d.AutoCloseConnection = True
+			If exUpdate IsNot Nothing Then
+				Throw exUpdate
+			End If
 			d.RemoveParameters()
 			d.AddParameter("@ProjectKey", lProjectKey, 0, 0)
 			d.ExecNonQuery("spScheduleValidateRecurring")
