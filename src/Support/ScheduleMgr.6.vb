@@ -1017,7 +1017,7 @@ Partial Public Class ScheduleMgr
             ' in either count.
             If oTask2.recurringParentKey > 0 And oTask2.lTaskKey <> oTask2.recurringParentKey Then
                 Dim oRecurringParent As TaskMgr
-                oRecurringParent = mhTasks.Item(oTask2.recurringParentKey)
+                oRecurringParent = mhTasks.Item(CStr(oTask2.recurringParentKey))
                 oTask2.iTaskLevel = oRecurringParent.iTaskLevel
                 oTask2.dDisplayOrder = oRecurringParent.dDisplayOrder
                 oTask2.iProjectOrder = oRecurringParent.iProjectOrder
