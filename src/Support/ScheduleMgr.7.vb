@@ -369,6 +369,7 @@ Namespace Support
                 If row Is Nothing Then Return False
             Catch ex As Exception
                 LogMessage("9: " + ex.Message, True)
+                Return False
             End Try
 
             msProjectStartDate = u.OverrideNull(row("StartDate"), "")
