@@ -333,11 +333,11 @@ Public Class CustomFields
                     .RemoveParameters()
                     .AddParameter("@FieldSetKey", SqlDbType.Int, 16, u.DBValue(mlFieldSetKey), 0, 0)
                     mdvFields = d.ExecuteDataView("spCF_GetFieldSetFields")
-                    'Adding FieldValue column
-                    mdvFields.Table.Columns.Add("FieldValue", Type.GetType("System.String"))
                     If mdvFields Is Nothing Then
                         u.ErrorAdd("The data requested cannot be found")
                     Else
+                        'Adding FieldValue column
+                        mdvFields.Table.Columns.Add("FieldValue", Type.GetType("System.String"))
                         mbIsPopulated = True
                     End If
                 End With
@@ -503,11 +503,11 @@ Public Class CustomFields
                                 End If
                             Case STCFDisplayType.DropDown, STCFDisplayType.RadioButton
                                 ' Pipes are added at both ends of the list, e.g. "Red|Blue"
-                                ' becomes "|Red|Blue|". InStr returns 1 for an empty search
-                                ' string, so an empty choice passes here and only Required can
+                                ' becomes "|Red|Blue|". An empty choice is not looked up, so
+                                ' it passes here and only Required can
                                 ' reject it.
                                 sValueList = "|" & row.Item("ValueList") & "|"
-                                If InStr(1, sValueList, sNewValue) = 0 Then
+                                If sNewValue.Length > 0 And InStr(1, sValueList, "|" & sNewValue & "|") = 0 Then
                                     u.ErrorAdd("The field '" & row.Item("Caption") & "' is not one of the possible options")
                                     mbValidated = False
                                 End If
@@ -608,7 +608,7 @@ Public Class CustomFields
                         sTDText += ">" & row.Item("Caption")
                     Else
                         'Always add class even if not adding table tags (it helps identify the region)
-                        If msEditClass.Length > 0 Then
+                        If msLabelClass.Length > 0 Then
                             sTDText = sTDText & " class=""" & msLabelClass & """"
                         End If
                         'Only add width if addtabletags = true
@@ -627,8 +627,9 @@ Public Class CustomFields
                     ' Stacked mode ends the label row here and opens the input row.
                     If miDisplayMode = STControlsDisplayMode.DisplayStacked Then sTDText &= "</tr><tr>"
                     If row.Item("DisplayType") <> STCFDisplayType.Separator Then
+                        sTDText = sTDText & "<td"
                         If msEditClass.Length > 0 Then
-                            sTDText = sTDText & "<td class=""" & msEditClass & """"
+                            sTDText = sTDText & " class=""" & msEditClass & """"
                         End If
                         'Only add width if addtabletags = true
                         If mbAddTableTags Then
@@ -658,7 +659,7 @@ Public Class CustomFields
                                                 ' "1,234.50" and -5 as "-5.00".
                                                 sTDText = sTDText & ">" & FormatNumber(sText, 2, TriState.True, TriState.False, TriState.True)
                                             Else
-                                                sTDText = sTDText & ">" & HttpUtility.HtmlEncode(sText) & "&nbsp;</td></tr>"
+                                                sTDText = sTDText & ">" & HttpUtility.HtmlEncode(sText) & "&nbsp;"
                                             End If
                                         Case STCFDisplayType.Currency
                                             'only display currency values if they are numeric
@@ -668,7 +669,7 @@ Public Class CustomFields
                                                 ' -5 shows as "($5.00)".
                                                 sTDText = sTDText & ">" & FormatCurrency(sText, 2, TriState.True, TriState.True, TriState.True)
                                             Else
-                                                sTDText = sTDText & ">" & HttpUtility.HtmlEncode(sText) & "&nbsp;</td></tr>"
+                                                sTDText = sTDText & ">" & HttpUtility.HtmlEncode(sText) & "&nbsp;"
                                             End If
                                         Case STCFDisplayType.DateFormat
                                             'only display date values if they are dates
@@ -676,7 +677,7 @@ Public Class CustomFields
                                             If IsDate(sText) Then
                                                 sTDText = sTDText & ">" & FormatDateTime(CDate(sText), DateFormat.GeneralDate)
                                             Else
-                                                sTDText = sTDText & ">" & HttpUtility.HtmlEncode(sText) & "&nbsp;</td></tr>"
+                                                sTDText = sTDText & ">" & HttpUtility.HtmlEncode(sText) & "&nbsp;"
                                             End If
                                         Case Else
                                             'For all other fields, get value and replace new line w/ BR and convert quotes
@@ -695,7 +696,7 @@ Public Class CustomFields
                     ' The hint appears as the tooltip of an info icon placed after the input.
                     sOtherStuff = u.OverrideNull(row.Item("Hint"))
                     If sOtherStuff.Length > 0 Then
-                        sTDText += " <img src=""../images/icon_info.gif"" alt=""" & row.Item("Hint") & """>&nbsp;"
+                        sTDText += " <img src=""../images/icon_info.gif"" alt=""" & HttpUtility.HtmlAttributeEncode(sOtherStuff) & """>&nbsp;"
                     End If
                     sTDText += "</td></tr>"
                     sReturn.Append(sTDText)
@@ -741,8 +742,9 @@ Public Class CustomFields
                     If row.Item("DisplayType") = 8 Then
                         sTDText = sTDText & "</tr>"
                     Else
+                        sTDText = sTDText & "<td"
                         If msEditClass.Length > 0 Then
-                            sTDText = sTDText & "<td class=""" & msEditClass & """"
+                            sTDText = sTDText & " class=""" & msEditClass & """"
                         End If
                         If mbAddTableTags Then
                             sTDText = sTDText & " width=""" & miInputWidth & """"
