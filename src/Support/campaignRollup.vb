@@ -25,7 +25,7 @@ Namespace Support
             While processNextItem(startTime, counter)
                 counter += 1
             End While
-            If Now >= startTime.AddMinutes(5) Then LogMessage("Process took longer than 5 minutes, loop exited")
+            If Now > startTime.AddMinutes(2) Then LogMessage("Process took longer than 2 minutes, loop exited")
             If counter >= 5000 Then LogMessage("Counter >= 5000, loop exited")
             LogMessage("Campaign Rollup queue completed")
         End Sub
