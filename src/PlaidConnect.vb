@@ -392,9 +392,9 @@ Public Class PlaidConnect
         Catch e2 As PlaidException
             Return New PlaidResponse(e2.status)
         End Try
-        ' Zero when the GL account does not have exactly one assigned user.
-        Dim chargeByKey As Long = getChargeByUser(glAccountKey)
         Dim glCompanyKey As Long
+        ' Zero when the GL account does not have exactly one assigned user.
+        Dim chargeByKey As Long = getChargeByUser(glAccountKey, glCompanyKey)
         Try
 
             'get the Plaid account's name
@@ -566,7 +566,7 @@ Public Class PlaidConnect
             For Each drv As DataRowView In dvcc
                 plaidAccountID = u.OverrideNull(drv("PlaidAccountID"))
                 glAccountKey = CType(u.OverrideNull(drv("GLAccountKey")), Long)
-                chargeByKey = getChargeByUser(glAccountKey)
+                chargeByKey = getChargeByUser(glAccountKey, glCompanyKey)
                 For Each transaction As ASObject In transactions
                     If plaidAccountID = transaction("account_id") Then
                         Dim dv As DataView = dt.DefaultView
@@ -635,8 +635,9 @@ Public Class PlaidConnect
         Return New PlaidResponse(args)
     End Function
 
-    Private Function getChargeByUser(glAccountKey As Long) As Long
+    Private Function getChargeByUser(glAccountKey As Long, ByRef glCompanyKey As Long) As Long
         Dim ret As Long = 0
+        glCompanyKey = 0
         Dim sql As String = "SELECT glau.*, u.GLCompanyKey FROM tGLAccountUser glau (nolock) INNER JOIN tUser u (nolock) ON glau.UserKey = u.UserKey WHERE glau.GLAccountKey = " & glAccountKey.ToString()
         d.RemoveParameters()
         Dim dv As DataView = d.ExecuteDataView(CommandType.Text, sql)
@@ -644,6 +645,7 @@ Public Class PlaidConnect
             ' A GL account with several assigned users gets no charged-by user.
             If dv.Count = 1 Then
                 ret = CType(u.OverrideNull(dv(0)("UserKey"), 0L), Long)
+                glCompanyKey = CType(u.OverrideNull(dv(0)("GLCompanyKey"), 0L), Long)
             End If
         End If
         Return ret
