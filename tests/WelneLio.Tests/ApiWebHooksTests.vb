@@ -78,10 +78,11 @@ Public Class ApiWebHooksTests
     Public Sub DeliveredRowAfterAFailedCallIsArchived()
         Dim sSql As String = Queue(
             "<row Action='D' Attempts='0' Entity='tProject' EntityKey='77' Url='http://localhost:8088/hooks/refuse' CompanyKey='7' ApiHookKey='31'/>" &
+            "<row Action='I' Attempts='0' Entity='tBrainLog' EntityKey='601' Url='http://localhost:8088/hooks/ok' CompanyKey='7' ApiHookKey='35'/>" &
             "<row Action='U' Attempts='0' Entity='tTodo' EntityKey='602' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='32'/>" &
             "<row Action='U' Attempts='0' Entity='tDiary' EntityKey='603' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='33'/>" &
             "<row Action='U' Attempts='0' Entity='tTodo' EntityKey='604' Url='http://localhost:8088/hooks/ok' APIAccessToken='tok' UserToken='ut' CompanyKey='7' ApiHookKey='34'/>")
-        ' the todos answer; the conversation fetch gets no script entry (404)
+        ' the todos answer; the conversation fetch gets no script entry (404); brain log 601 has been deleted (no row)
         Dim sHttp As String = <script>
                                   <reply method="GET" path="/api/beta1/todos"><body>{"data":{}}</body></reply>
                                   <reply method="POST" path="/hooks/refuse" status="500"><body>no</body></reply>
@@ -90,7 +91,7 @@ Public Class ApiWebHooksTests
         Using h As New JobHarness(sSql, sHttp)
             h.Run(Support.Process.enService.ApiWebHooks)
 
-            Assert.Equal({602, 603, 604}, h.Calls("sptApiQueueArchive").Select(Function(r) CInt(r.Param("@EntityKey"))))
+            Assert.Equal({601, 602, 603, 604}, h.Calls("sptApiQueueArchive").Select(Function(r) CInt(r.Param("@EntityKey"))))
             Assert.Equal(77, CInt(Assert.Single(h.Calls("sptApiQueueUpdateAttempts")).Param("@EntityKey")))
         End Using
     End Sub
