@@ -74,7 +74,7 @@ Public Class DailyTasksTests
 
     <Fact>
     Public Sub ImportsPlaidCardTransactionsIntoLinkedGLAccount()
-        ' One Plaid item of company 7 whose card account acc-1 is linked to GL account 300 (one card user, 42).
+        ' One Plaid item of company 7 whose card account acc-1 is linked to GL account 300 (one card user, 42, of GL company 12).
         Dim sToken As String = New Utilities().Encrypt("access-prod-77", True, False)
         Dim sScript As String =
             <script>
@@ -94,7 +94,7 @@ Public Class DailyTasksTests
                     </result>
                 </reply>
                 <reply sql="FROM tGLAccountUser glau (nolock) INNER JOIN tUser u (nolock) ON glau.UserKey = u.UserKey WHERE glau.GLAccountKey = 300">
-                    <result><col name="UserKey" type="int"/><col name="GLCompanyKey" type="int"/><row UserKey="42"/></result>
+                    <result><col name="UserKey" type="int"/><col name="GLCompanyKey" type="int"/><row UserKey="42" GLCompanyKey="12"/></result>
                 </reply>
             </script>.ToString()
         ' Plaid answers one page: a booked charge on acc-1 and a pending one, which is left for a later night.
@@ -117,6 +117,7 @@ Public Class DailyTasksTests
             Assert.Equal(7, CInt(oEntry.Param("@CompanyKey")))
             Assert.Equal(300, CInt(oEntry.Param("@GLAccountKey")))
             Assert.Equal(42, CInt(oEntry.Param("@ChargedByKey")))
+            Assert.Equal(12, CInt(oEntry.Param("@GLCompanyKey")))
             Assert.Equal(42.5, CDbl(oEntry.Param("@Amount")))
             Assert.Equal("tx-1", oEntry.Param("@FITID"))
             Assert.Equal("Coffee Shop", oEntry.Param("@PayeeName"))
