@@ -96,14 +96,15 @@ Public Class EmailMarketingTests
     End Function
 
     ''' <summary>
-    ''' Companies in one pass: 61 handles each mailing's own bounces, 62 (not initialized) is marked initialized,
-    ''' 65 takes the member ID of "Email already exists", 66 deletes a bounced contact through its own connection;
-    ''' each gets its last sync.
+    ''' Companies in one pass: 63 uses an email system the job does not handle and is passed over, 61 handles each
+    ''' mailing's own bounces, 62 (not initialized) is marked initialized, 65 takes the member ID of "Email already
+    ''' exists", 66 deletes a bounced contact through its own connection; each of the last four gets its last sync.
     ''' </summary>
     <Fact>
     Public Sub EachCompanyAndMailingSyncedOnItsOwn()
         Dim sSql As String = <script>
-            <%= Companies(<row CompanyKey="61" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="1" BBDelete="0" initialized="1"/>,
+            <%= Companies(<row CompanyKey="63" EmailSystem="MAILCHIMP" SyncUsers="1" AddActivityForBB="1" BBDelete="0" initialized="1"/>,
+                          <row CompanyKey="61" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="1" BBDelete="0" initialized="1"/>,
                           <row CompanyKey="62" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="0"/>,
                           <row CompanyKey="65" EmailSystem="EMMAJSON" SyncUsers="1" AddActivityForBB="0" BBDelete="0" initialized="1"/>,
                           <row CompanyKey="66" EmailSystem="EMMAJSON" SyncUsers="0" AddActivityForBB="0" BBDelete="1" initialized="1"/>) %>
@@ -145,6 +146,7 @@ Public Class EmailMarketingTests
             Assert.Equal(62, CInt(Assert.Single(h.Calls("UPDATE tMailingSetup SET Initialized = 1")).Param("@CompanyKey")))
             Assert.Single(h.Calls("UPDATE tUser SET ExternalMarketingKey = 6501 WHERE UserKey = 650 AND OwnerCompanyKey = 65"))
             Assert.Equal(42, CInt(Assert.Single(h.Calls("sptUserDeleteContact")).Param("@UserKey")))
+            Assert.Empty(h.Calls("WHERE CompanyKey = 63"))
             For Each k In {61, 62, 65, 66}
                 Assert.Single(h.Calls("UPDATE tMailingSetup SET LastSync = DATEADD(second, -@SyncSeconds, GETUTCDATE()) WHERE CompanyKey = " & k))
             Next
