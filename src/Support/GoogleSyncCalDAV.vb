@@ -223,7 +223,7 @@ Public Class GoogleSyncCalDAV
         calEventXML &= result
       Else
         If cDAV.UID.ToString > "" _
-        And hasExceptionBeenProcessed(cDAV.Recurrence.RecurrenceId) = False Then
+        And hasExceptionBeenProcessed(cDAV.UID & "|" & cDAV.Recurrence.RecurrenceId) = False Then
           ' Only events changed strictly after sLastSyncDate are kept. Both strings must match
           ' "yyyyMMddTHHmmssZ" exactly. A value that does not parse throws into the catch below,
           ' and that event is only logged.
@@ -310,7 +310,7 @@ Public Class GoogleSyncCalDAV
         Else
           result &= generateChildNode("recurrenceID", DateTime.ParseExact(cDAV.Recurrence.RecurrenceId.Replace("Z", ""), "yyyyMMddTHHmmss", provider).ToUniversalTime(), True)
         End If
-        exceptionsArray.Add(cDAV.Recurrence.RecurrenceId)
+        exceptionsArray.Add(cDAV.UID & "|" & cDAV.Recurrence.RecurrenceId)
       Else
         result &= generateChildNode("instanceType", 1, True)
         result &= generateChildNode("recurrenceID", "", False)
@@ -413,6 +413,7 @@ Public Class GoogleSyncCalDAV
       result &= "</event>"
       calEventXML &= result
     Catch ex As Exception
+      exceptionRaised = True
       logMessage("********** ERROR EXCEPTION (appendEvent CalDAV):  " & result & " -- " & ex.Message, loggingLevel.errors)
       GoTo ExitThisFunction
     End Try
@@ -460,6 +461,8 @@ Public Class GoogleSyncCalDAV
               ' UID.
               If ex.Message.Contains("HTTP protocol error. 404") Then
                 modifiedException = True
+              Else
+                Throw
               End If
             End Try
 
