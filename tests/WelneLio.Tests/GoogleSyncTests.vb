@@ -137,8 +137,8 @@ Public Class GoogleSyncTests
     ''' <summary>
     ''' A folder at 30 login attempts with no reminder sent yet gets the reminder e-mail, and the next user syncs: a weekly
     ''' series at 09:00 with two EXDATEs, a DISPLAY alarm of -PT15M before an EMAIL one and a cancelled moved occurrence
-    ''' reaches the site; the site deletes one occurrence, moves another with a 45-minute reminder and adds a
-    ''' Tuesday/Thursday series starting 09:30, ending by date.
+    ''' reaches the site, as does another series' occurrence moved from that same instant; the site deletes one occurrence,
+    ''' moves another with a 45-minute reminder and adds a Tuesday/Thursday series starting 09:30, ending by date.
     ''' </summary>
     <Fact>
     Public Sub SeriesExceptionsAlarmsAndEarlyTimesGoBothWays()
@@ -151,6 +151,11 @@ Public Class GoogleSyncTests
             "BEGIN:VALARM", "ACTION:EMAIL", "TRIGGER:-PT30M", "DESCRIPTION:Standup", "SUMMARY:Standup", "END:VALARM", "END:VEVENT",
             "BEGIN:VEVENT", "UID:google-series", "RECURRENCE-ID:20270106T090000Z", "DTSTART:20270106T110000Z",
             "DTEND:20270106T120000Z", "SUMMARY:Standup", "STATUS:CANCELLED", "END:VEVENT")
+        Dim sStamp As String = DateTime.UtcNow.AddHours(-1).ToString("yyyyMMdd\THHmmss\Z")
+        Send("PUT", sCalendar & "google-review.ics", String.Join(vbCrLf, "BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN",
+            "BEGIN:VEVENT", "UID:google-review", "DTSTART:20261216T090000Z", "DTEND:20261216T093000Z", "RRULE:FREQ=WEEKLY", "SUMMARY:Review", "END:VEVENT",
+            "BEGIN:VEVENT", "UID:google-review", "RECURRENCE-ID:20270106T090000Z", "DTSTART:20270106T150000Z", "DTEND:20270106T153000Z",
+            "SUMMARY:Review moved", "END:VEVENT", "END:VCALENDAR", "").Replace("BEGIN:VEVENT", String.Join(vbCrLf, "BEGIN:VEVENT", "DTSTAMP:" & sStamp, "CREATED:" & sStamp, "LAST-MODIFIED:" & sStamp)))
 
         Dim oUsers = <response>
                          <folders applicationUserKey="6" userKey=<%= u.Encrypt("6", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
@@ -212,6 +217,7 @@ Public Class GoogleSyncTests
                 Assert.Contains("<deletedExceptions><![CDATA[" & CStr(#12/23/2026 9:00:00 AM#) & "|" & CStr(#12/30/2026 9:00:00 AM#) & "]]>", sSync)
                 Assert.Contains("<reminderOffset><![CDATA[15]]></reminderOffset>", sSync)
                 Assert.Contains("<attendeeStatus><![CDATA[3]]></attendeeStatus>", sSync)
+                Assert.Contains("<subject><![CDATA[Review moved]]></subject>", sSync)
                 ' The series keeps its earlier moved occurrence, and the one moved now carries the site's reminder on its EMAIL alarm.
                 Dim sSeries As String = Send("GET", sCalendar & "google-series.ics")
                 Assert.Contains("20270120T090000Z", sSeries)
