@@ -213,14 +213,6 @@ Public Class TaskUserHour
                             fromDate = d1("EventStart")
                             toDate = d1("EventEnd")
                             subj = d1("Subject")
-                            ' Whole days spanned plus one. For example, an event from 09:00 on a
-                            ' Monday to 17:00 on Wednesday spans 3360 minutes, floor(2.33) + 1 = 3
-                            ' days, Monday to Wednesday.
-                            dayCount = DateDiff(DateInterval.Minute, fromDate, toDate)
-                            dayCount = Math.Floor(dayCount / 1440) + 1
-                            If dayCount <= 0 Then
-                                dayCount = 1
-                            End If
                             If u.OverrideBlank(d1("AllDayEvent"), 0, "") = 1 Then
                                 If Hour(d1("EventStart")) > 12 Then
                                     'event start is at the very end of the day
@@ -230,6 +222,13 @@ Public Class TaskUserHour
                                     'event end is on the very beginning of the day
                                     toDate = DateAdd(DateInterval.Day, -1, d1("EventEnd"))
                                 End If
+                            End If
+                            ' Every date the event touches, taken after the all-day shifts above. For
+                            ' example, 09:00 Monday to 17:00 Wednesday is 3 days, 23:00 to 01:00 is 2, and
+                            ' an end exactly at midnight does not count its date.
+                            dayCount = DateDiff(DateInterval.Day, fromDate.Date, toDate.AddTicks(-1).Date) + 1
+                            If dayCount <= 0 Then
+                                dayCount = 1
                             End If
                             ' The round trip through a short date string drops the time of day, so
                             ' dw steps at midnight.
