@@ -84,6 +84,7 @@ Public Class RecurrenceTests
         Dim oEastern As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById("America/New_York")
         Dim dteDay As Date = TimeZoneInfo.ConvertTimeFromUtc(Date.UtcNow, oEastern).Date.AddDays(1)
         Dim adteUtc As Date() = Enumerable.Range(0, 3).Select(Function(i) TimeZoneInfo.ConvertTimeToUtc(dteDay.AddDays(i).AddHours(9), oEastern)).ToArray()
+        Dim dteNight As Date = TimeZoneInfo.ConvertTimeToUtc(dteDay.AddDays(4).AddHours(22), oEastern)
         Dim sSql As String = <script>
                 <reply proc="sptBlockoutCacheGetNextQueueItem" times="1" return="1">
                     <result><col name="CompanyKey" type="int"/><col name="CompanyOnly" type="int"/><row CompanyKey="7" CompanyOnly="1"/></result>
@@ -110,6 +111,9 @@ Public Class RecurrenceTests
                             TimeZoneIndex="35" AllDayEvent="0" Recurring="1" Freq="DAILY" Interval="1"
                             RecurringEndType=<%= Support.MobileCalendarManager.END_TYPE_OCCURRENCE %> RecurringCount="3"
                             AttendeeStatus="0" Deleted="0" CanView="1" CanEdit="0" OrganizerKey="3" Private="0" IsAttendee="0"/>
+                        <row CalendarKey="12" Subject="Night shift" EventStart=<%= Sql(dteNight) %> EventEnd=<%= Sql(dteNight.AddHours(4)) %>
+                            TimeZoneIndex="35" AllDayEvent="0" Recurring="0"
+                            AttendeeStatus="0" Deleted="0" CanView="1" CanEdit="0" OrganizerKey="3" Private="0" IsAttendee="0"/>
                     </result>
                 </reply>
             </script>.ToString()
@@ -127,7 +131,7 @@ Public Class RecurrenceTests
             Assert.True(h.Sql.Log.IndexOf(oBounds) > h.Sql.Log.IndexOf(colInserts.Last()))
 
             Dim sBlockout As String = CStr(Assert.Single(h.Calls("sptBlockoutCacheUpdate")).Param("@BlockoutData"))
-            Assert.Equal({0, 1, 2}.Select(Function(i) dteDay.AddDays(i).ToString("yyyyMMdd")),
+            Assert.Equal({0, 1, 2, 4, 5}.Select(Function(i) dteDay.AddDays(i).ToString("yyyyMMdd")),
                          Text.RegularExpressions.Regex.Matches(sBlockout, """CalendarDate"":""(\d+)""").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value))
         End Using
     End Sub
