@@ -40,6 +40,7 @@ Partial Public Class Notification
 		' The connection is kept open across the following calls because a #temp table lives only
 		' as long as its SQL Server session. Closing between commands would discard #TimePeriods.
 		d.AutoCloseConnection = False
+		Try
 		' The drop fails when the table does not exist yet, so its error is swallowed. Together
 		' with the create and truncate below, this leaves an empty #TimePeriods whatever state the
 		' session was in.
@@ -146,6 +147,9 @@ Partial Public Class Notification
 		Else
 			Return ""
 		End If
+		Finally
+			d.AutoCloseConnection = True
+		End Try
 
 
 	End Function
