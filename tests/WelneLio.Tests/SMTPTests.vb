@@ -32,8 +32,10 @@ Public Class SMTPTests
             </script>.ToString()
         Try
             Using h As New JobHarness(sSql)
-                ' The site's own server would refuse too: only the company's settings reach the SMTP server.
+                ' The site's own server would refuse too, and asks for STARTTLS, which the SMTP server does not offer:
+                ' only the company's settings, encryption included, reach the SMTP server.
                 h.Settings.SMTPPort = "1"
+                h.Settings.SMTPSSL = 2
                 h.Settings.SMTPPath = Path.Combine(h.Folder, "SMTPQueue")
                 Dim colEml As New List(Of String)
                 For Each lCompany In {7, 8}
