@@ -453,7 +453,7 @@ Namespace Support
 
             ' The view must carry one expected-hours column per day, named "Hours" followed by the
             ' weekday name.
-            sColumn = "Hours" & WeekdayName(Weekday(dteDisplayDate), False, vbUseSystemDayOfWeek)
+            sColumn = "Hours" & WeekdayName(Weekday(dteDisplayDate), False, FirstDayOfWeek.Sunday)
             sMissingNames = ""
 
             For Each drv In dv
