@@ -76,12 +76,13 @@ Partial Public Class Import
             If mlCFDKey > 0 Then sSQLUpdate &= "CustomFieldKey = " & CStr(mlCFDKey) & " ,"
 
             If Len(sSQLUpdate) = 0 Then Exit Sub
-            sSQLUpdate &= "DateUpdated = '" & Now.AddMinutes(-10) & "'"
+            sSQLUpdate &= "DateUpdated = '" & Now.AddMinutes(-10).ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sSQL = "Update tUser Set " & sSQLUpdate & " Where UserKey = " & UserKey
             d.ExecNonQuery(CommandType.Text, sSQL)
 
         Catch ex As Exception
             LogMessage("UpdateContact: " & ex.Message)
+            AppendError(row, "UpdateContact: " & ex.Message)
         End Try
     End Sub
 
