@@ -524,6 +524,7 @@ Partial Public Class Import
 			Me.ProjectRollup(5)
 
 		Catch ex As Exception
+			d.RollbackTransaction()
 			LogMessage("ImportPurchaseOrders: " & ex.Message)
 		End Try
 
