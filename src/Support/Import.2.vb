@@ -55,9 +55,8 @@ Partial Public Class Import
                 End If
             End If
             If Len(u.OverrideNull(GetField(row, "1099Form"))) > 0 Then
-                ' InStr returns 0 when the lowered value does not occur in the list, so only
-                ' values found in it pass.
-                If InStr("  none|misc|int", GetField(row, "1099Form").ToLower) < 1 Then
+                ' Only a lowered value equal to one of the list's values passes.
+                If Array.IndexOf(New String() {"none", "misc", "int"}, GetField(row, "1099Form").ToLower) < 0 Then
                     AppendError(row, "The 1099 Designation is not a valid value")
                 End If
                 ' A box is required for any non-empty form value, including "none".
@@ -66,12 +65,12 @@ Partial Public Class Import
                 End If
                 If GetField(row, "1099Form").ToLower = "misc" Then
                     ' For example, misc with box 07 passes, while misc with box 04 or 10 fails.
-                    If InStr("  01,02,03,05,06,07,08,09,13,14", GetField(row, "1099Box").ToLower) < 1 Then
+                    If Array.IndexOf(New String() {"01", "02", "03", "05", "06", "07", "08", "09", "13", "14"}, GetField(row, "1099Box").ToLower) < 0 Then
                         AppendError(row, "The 1099 Box is not a valid value for the form")
                     End If
                 End If
                 If GetField(row, "1099Form").ToLower = "int" Then
-                    If InStr("  01,02,03,05,06", GetField(row, "1099Box").ToLower) < 1 Then
+                    If Array.IndexOf(New String() {"01", "02", "03", "05", "06"}, GetField(row, "1099Box").ToLower) < 0 Then
                         AppendError(row, "The 1099 Box is not a valid value for the form")
                     End If
                 End If
@@ -315,6 +314,7 @@ Partial Public Class Import
             If Not IsNothing(dv) Then dv.Dispose()
 
         Catch ex As Exception
+            d.RollbackTransaction()
             LogMessage("ImportContact: " & ex.Message)
         End Try
     End Sub
