@@ -217,6 +217,27 @@ Public Class ImportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub EstimatesOfEachProjectAreRolledUpAfterAllTheirTaskLines()
+        Dim xExtra =
+            <x>
+                <reply proc="spImportEstimate"><when name="@ProjectNumber" value="P1"/><out name="@oIdentity" value="61"/><out name="@ProjectKey" value="101"/></reply>
+                <reply proc="spImportEstimate"><when name="@ProjectNumber" value="P2"/><out name="@oIdentity" value="62"/><out name="@ProjectKey" value="102"/></reply>
+            </x>
+        Using h As New JobHarness(Script(xExtra, (16, "")))
+            RunImport(h, "ProjectNumber,EstimateName,TaskID,Hours" & vbCrLf &
+                         "P1,E1,T1,2" & vbCrLf & "P1,E1,T2,3" & vbCrLf & "P2,E1,T1,4" & vbCrLf & "P2,E1,T2,5" & vbCrLf)
+
+            ' Each project's last rollup comes after its last task line, so its totals hold every line.
+            Dim colLog = h.Sql.Log.Where(Function(r) r.Text = "spImportEstimateTaskDetail" OrElse r.Text = "sptEstimateRollupDetail").ToList()
+            For Each lKey As Integer In {101, 102}
+                Assert.True(colLog.FindLastIndex(Function(r) r.Text = "sptEstimateRollupDetail" AndAlso CInt(r.Param("@ProjectKey")) = lKey) >
+                            colLog.FindLastIndex(Function(r) r.Text = "spImportEstimateTaskDetail" AndAlso CInt(r.Param("@ProjectKey")) = lKey))
+            Next
+            Assert.Equal(3, CInt(h.Calls("sptImportUpdate").Last().Param("@Status")))
+        End Using
+    End Sub
+
     Private Shared ReadOnly HTTP_PAGE As String = JobHarness.LaunchPage("<html><body>Import</body></html>")
 
     ''' <summary>The CSV attached to the one mail that arrived for sTo, after checking its subject and name; the mail is removed.</summary>
