@@ -99,6 +99,39 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub ContactsRefuseA1099BoxNotInTheListAndSaveTheAddressOfACompanyGivenByKey()
+        Dim sTo As String = "import-" & Guid.NewGuid.ToString("N") & "@example.com"
+        Dim xExtra =
+            <x>
+                <%= JobHarness.MailReplies() %>
+                <reply sql="Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = 70">
+                    <result>
+                        <col name="DefaultAddressKey" type="int"/><col name="BillingAddressKey" type="int"/>
+                        <row DefaultAddressKey="90"/>
+                    </result>
+                </reply>
+                <reply sql="from tUser (NOLOCK) Where CompanyKey = 70">
+                    <result>
+                        <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
+                        <row UserKey="601" Phone1="555-9999"/>
+                    </result>
+                </reply>
+            </x>
+        Using h As New JobHarness(Script(xExtra, (1, sTo), (1, "")), HTTP_PAGE)
+            RunImport(h, "CompanyName,1099Form,1099Box" & vbCrLf & "Acme,misc,1" & vbCrLf,
+                         "CompanyKey,Contact_FirstName,Contact_LastName,Address1,City" & vbCrLf & "70,Bob,Stone,12 Elm St,Springfield" & vbCrLf)
+
+            ' Box 1 is not one of the boxes of the misc form (01, 02, ...).
+            Assert.Equal(2, CInt(h.Calls("sptImportUpdate").Last(Function(r) CInt(r.Param("@ImportKey")) = 31).Param("@Status")))
+            Assert.Equal("""COMPANYNAME"",""1099FORM"",""1099BOX"",""SystemErrors""" & vbCrLf &
+                         """Acme"",""misc"",""1"",""The 1099 Box is not a valid value for the form """ & vbCrLf, MailedCsv(sTo))
+            ' A row with the company's key and only its address updates the company's address.
+            Assert.Equal("Update tAddress Set Address1 = '12 Elm St' ,City = 'Springfield' ,Active = 1 Where AddressKey = 90", Assert.Single(h.Calls("Update tAddress")).Text)
+            Assert.Equal(3, CInt(h.Calls("sptImportUpdate").Last(Function(r) CInt(r.Param("@ImportKey")) = 32).Param("@Status")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ProjectsBillingStatusesContactHistoryPaymentsAndContactsSaveWhatTheFileGives()
         Dim xExtra =
             <x>
