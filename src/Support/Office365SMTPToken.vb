@@ -125,7 +125,7 @@ Partial Public Class Office365SMTPToken
             d.AddParameter("@Office365RefreshToken", SqlDbType.VarChar, 5000, refreshToken, 0, 0)
             d.ExecNonQuery("sptPreferenceUpdateOffice365Auth")
 
-            loadToken()
+            loadToken(True)
             If _authToken.Length > 0 And _refreshToken.Length > 0 Then Return True
         End If
 
