@@ -265,6 +265,7 @@ Public Class DailyFTP
             Dim xmlString As String
             Dim reader As New StreamReader(configXMLFile)
             xmlString = reader.ReadToEnd()
+            reader.Close()
 
             If xmlString IsNot Nothing Then
                 configXML = New XmlDocument
