@@ -65,15 +65,15 @@ Public Class GoogleSyncTests
                 <reply host="apidata.googleusercontent.com" path="/caldav/*" forward=<%= RADICALE %>/>}
     End Function
 
-    ''' <summary>The user's Google tokens: sToken, expiring at sExpires, and refresh token rt-1 (lTimes: answered that often, 0: always).</summary>
-    Private Shared Function GoogleAuth(sToken As String, sExpires As String, Optional lTimes As Integer = 0) As XElement
+    ''' <summary>The user's Google tokens: sToken, expiring at sExpires, and refresh token rt-1 expiring at sRefreshExpires (Nothing: none stored) (lTimes: answered that often, 0: always).</summary>
+    Private Shared Function GoogleAuth(sToken As String, sExpires As String, Optional lTimes As Integer = 0, Optional sRefreshExpires As String = "2099-01-01 00:00:00") As XElement
         Return <reply proc="sptUserPreferenceGetGoogleAuth" times=<%= If(lTimes > 0, CStr(lTimes), Nothing) %>>
                    <result>
                        <col name="GoogleCalendarAuthToken" type="varchar(100)"/><col name="GoogleCalendarAuthTokenExpires" type="datetime"/>
                        <col name="GoogleCalendarRefreshToken" type="varchar(100)"/><col name="GoogleCalendarRefreshTokenExpires" type="datetime"/>
                        <col name="ServerDate" type="datetime"/>
                        <row GoogleCalendarAuthToken=<%= sToken %> GoogleCalendarAuthTokenExpires=<%= sExpires %> GoogleCalendarRefreshToken="rt-1"
-                           GoogleCalendarRefreshTokenExpires="2099-01-01 00:00:00" ServerDate=<%= Now.ToString("yyyy-MM-dd HH:mm:ss") %>/>
+                           GoogleCalendarRefreshTokenExpires=<%= sRefreshExpires %> ServerDate=<%= Now.ToString("yyyy-MM-dd HH:mm:ss") %>/>
                    </result>
                </reply>
     End Function
@@ -128,6 +128,58 @@ Public Class GoogleSyncTests
                 Assert.Contains("DTSTART:20261222T090000Z", sIcs)
                 Assert.Contains("<googleUID>dorlemex-evt-77</googleUID>", oLog.Single(Function(r) r.Body.Contains("<action>Commit</action>")).Body)
                 Assert.Equal({"1", "0"}, h.Calls("sptSyncFolderIsProcessing").Select(Function(r) CStr(r.Param("@IsProcessing"))).ToArray())
+            End Using
+        Finally
+            Send("DELETE", RADICALE & "/caldav/")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' With no refresh-token expiry stored, each of the folder's two token loads (credentials, then events) refreshes
+    ''' once and starts no further refresh; the reminder e-mail for the next user's folder at 30 login attempts carries
+    ''' none of the synced folder's events.
+    ''' </summary>
+    <Fact>
+    Public Sub TokenRefreshedOnceAndReminderCarriesNoEventsOfEarlierFolder()
+        Dim u As New Utilities
+        Dim sFolderID As String = "cal-" & Guid.NewGuid.ToString("N")
+        NewCalendar(sFolderID, "google-evt-2.ics", "BEGIN:VEVENT", "UID:google-evt-2",
+            "DTSTART:" & DateTime.UtcNow.AddDays(3).ToString("yyyyMMdd") & "T120000Z", "DTEND:" & DateTime.UtcNow.AddDays(3).ToString("yyyyMMdd") & "T130000Z",
+            "SUMMARY:Team lunch", "STATUS:CONFIRMED", "END:VEVENT")
+
+        Dim oUsers = <response>
+                         <%= Work(sFolderID) %>
+                         <folders applicationUserKey="6" userKey=<%= u.Encrypt("6", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
+                             systemEmail="system@example.com" dorlemexID="u6" timeZoneIndex="35" email="u6@example.com">
+                             <folder userID="u6@example.com" password="" loginAttempts="30">
+                                 <applicationCMFolderKey>9</applicationCMFolderKey><syncFolderKey>42</syncFolderKey><folderName>Home</folderName>
+                             </folder>
+                         </folders>
+                     </response>
+        Dim oHttp = <script>
+                        <%= Site(oUsers, <response><folder><%= Details(sFolderID) %></folder></response>) %>
+                        <reply method="POST" host="localhost"><body>&lt;response/&gt;</body></reply>
+                        <reply method="POST" host="accounts.google.com" path="/o/oauth2/token" times="2">
+                            <header name="Content-Type">application/json</header><body>{"access_token": "at-new", "expires_in": 3599}</body>
+                        </reply>
+                    </script>
+        Dim oSql = <script>
+                       <%= GoogleAuth("at-old", "2020-01-01 00:00:00", 1, Nothing) %>
+                       <%= GoogleAuth("at-new", "2099-01-01 00:00:00", 0, Nothing) %>
+                       <reply proc="sptSyncFolderIsProcessing" return="1"/>
+                   </script>
+        Try
+            Using h As New JobHarness(oSql.ToString, oHttp.ToString, bHttps:=True)
+                h.Settings.GoogleCalendarOAuthClientID = "client-1"
+                h.Settings.GoogleCalendarOAuthClientSecret = "secret-1"
+                h.Run(Support.Process.enService.GoogleSync)
+
+                Dim oLog = h.Http.Log
+                Assert.Equal(2, oLog.Where(Function(r) r.Host = "accounts.google.com").Count())
+                Assert.Contains("<uid><![CDATA[google-evt-2]]></uid>", oLog.Single(Function(r) r.Body.Contains("<action>Sync</action>")).Body)
+                Dim sEmail As String = oLog.Single(Function(r) r.Body.Contains("<action>email</action>")).Body
+                Assert.Contains("<loginAttempts>30</loginAttempts>", sEmail)
+                Assert.DoesNotContain("google-evt-2", sEmail)
             End Using
         Finally
             Send("DELETE", RADICALE & "/caldav/")
