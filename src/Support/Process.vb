@@ -34,7 +34,7 @@ Public Class Process
 
     Dim iTickCount As Short = 0
 
-    Dim bProcessing As Boolean = False 'Pr31642
+    Dim bProcessing As Boolean = False
     Private msConn As String
     Private moThread As Threading.Thread
     Private msCurrentTask As String
@@ -124,9 +124,9 @@ Public Class Process
     Private mbUpdateSchedules As Boolean
     Private mbCheckForReleases As Boolean
     Private mbSendReminders As Boolean
-    Private mbReverseEntries As Boolean ' Pr26272 #1
+    Private mbReverseEntries As Boolean
 
-    Private mbAutoRollActivities As Boolean ' Pr26427 #1
+    Private mbAutoRollActivities As Boolean
 
     Private mbGoogleSync As Boolean
 
@@ -354,7 +354,7 @@ Public Class Process
                             End Try
                         Case enService.ScheduleUpdate
 
-                            ' pr28033 - added logging here to track what's happening during this process, as many users upgrades this weekend to v13 
+                            ' added logging here to track what's happening during this process, as many users upgrades this weekend to v13
                             '           had performance issue after initial spike in usage, scheduling seems to have been kicked off and thread not cleared before exit
 
                             UpdateStatusWindow("Now: " & Now)
@@ -521,7 +521,7 @@ Public Class Process
                                 UpdateStatusWindow("Error Processing Bucket Recalc", ForceWrite:=True)
                             End Try
 
-                        Case enService.DailyTasks 'Pr20230 #22
+                        Case enService.DailyTasks
                             ' This uses the same one-day advance as email marketing. A stored time
                             ' several days old makes the daily tasks run on consecutive passes
                             ' until the time is in the future.
@@ -530,7 +530,6 @@ Public Class Process
                                 UpdateStatusWindow("Running Daily Tasks")
                                 Try
 
-                                    ' Pr24974 
                                     If mbCompPerfOnly Then
                                         ' 26981
                                         '  capture .net framework version
@@ -538,7 +537,6 @@ Public Class Process
                                             GetDotNetFrameworkVersions()
 
                                             Try
-                                                ' pr27366 added here
                                                 calculateCompanyMetrics()
                                             Catch ex As Exception
                                                 UpdateStatusWindow("Error during calculate Company Metrics: " & ex.Message, ForceWrite:=True)
@@ -605,7 +603,7 @@ Public Class Process
                                                                    ForceWrite:=True)
                                             End Try
 
-                                            ' pr 26543 - check and send any reports that haven't been sent
+                                            ' check and send any reports that haven't been sent
                                             Try
                                                 sendNotSentScheduledReports()
                                             Catch ex As Exception
@@ -614,7 +612,7 @@ Public Class Process
                                             End Try
 
 
-                                            ' pr 27366 - run company metrics calc - SALES PHASE 1
+                                            ' run company metrics calc
                                             Try
                                                 calculateCompanyMetrics()
                                             Catch ex As Exception
@@ -622,7 +620,7 @@ Public Class Process
                                                                    ForceWrite:=True)
                                             End Try
 
-                                            ' pr 27393 - validate LL project tasks at system level - if LL
+                                            ' validate LL project tasks at system level - if LL
                                             Try
                                                 ValidateLLProjects(msConn, objSettings.loggingActive)
                                             Catch ex As Exception
@@ -736,7 +734,7 @@ Public Class Process
                                                 UpdateStatusWindow("Error during Usage Update: " & ex.Message, ForceWrite:=True)
                                             End Try
 
-                                            'Pr23100 placed process for updating planned time projects and their date columns
+                                            ' placed process for updating planned time projects and their date columns
                                             Try
                                                 ProcessProjectValidationPRIVEBEX()
                                             Catch ex As Exception
@@ -772,7 +770,7 @@ Public Class Process
                             End Try
                         Case enService.ApiWebHooks
 
-                            ' Pr27580:  Team request at end since flagging.
+                            ' Team request at end since flagging.
                             Try
                                 ' The Finally below clears every step flag, so an exception in one
                                 ' step cannot leave later passes blocked. The steps from
@@ -799,11 +797,10 @@ Public Class Process
                                     UpdateStatusWindow("BlockoutCache Complete")
                                 End If
 
-                                'Pr 27973
                                 If mbReminderCache = False Then
 
 
-                                    'pr 28578 - changed to always buidl for login, not for next day
+                                    ' changed to always buidl for login, not for next day
 
                                     mbReminderCache = True
                                     UpdateStatusWindow("ReminderCache")
@@ -820,7 +817,7 @@ Public Class Process
                                     UpdateStatusWindow("PullCalendars Complete")
                                 End If
 
-                                ' Pr27964 added periodic pull check for cross-project
+                                ' added periodic pull check for cross-project
                                 If mbCrossProjectPreds = False Then
                                     mbCrossProjectPreds = True
                                     UpdateStatusWindow("CrossProjectPreds")
@@ -829,7 +826,7 @@ Public Class Process
                                 End If
 
 
-                                ' pr28204 - added here because activated as a separate service, stoperator has been cancelled since 12/2021, API rollups not necessary.
+                                ' added here because activated as a separate service, stoperator has been cancelled since 12/2021, API rollups not necessary.
                                 UpdateStatusWindow("Rollup Open To Dos")
                                 Try
                                     Dim oDAL As New DAL(msConn)
@@ -1035,7 +1032,6 @@ Public Class Process
 
     End Sub
 
-    ' Pr 27366 - Function for PROC SALES PHASE 1 
     Public Sub calculateCompanyMetrics()
         Dim DAL As New DAL(msConn)
         DAL.CommandTimeOut = 1800
@@ -1097,7 +1093,6 @@ Public Class Process
             url &= "&" & op.Key & "=" & op.Value
         Next
 
-        'Pr27503
         Return u.OverrideBlank(HTTPService.Send(url, "", HTTPService.HTTPMethod.HTTP_GET, "", "", False, "", "", False, True, True, True))
     End Function
 
@@ -1282,7 +1277,7 @@ Public Class Process
                     Common.CleanupFiles(u.EndsWith(objSettings.CommonFilePath, "\") & "report_files\", Common.enCleanUpTimeFrame.DefaultTimeframe, True)
                     Common.CleanupFiles(u.EndsWith(objSettings.CommonFilePath, "\") & "platinum\report_files\", Common.enCleanUpTimeFrame.DefaultTimeframe, True)
 
-                    'pr28077 - removed wide reporting files
+                    ' removed wide reporting files
                     Common.CleanupFiles(u.EndsWith(objSettings.CommonFilePath, "\") & "pdf_thumbnails\", Common.enCleanUpTimeFrame.OneWeek, True)
                     Common.CleanupFiles(u.EndsWith(objSettings.CommonFilePath, "\") & "platinum\pdf_thumbnails\", Common.enCleanUpTimeFrame.OneWeek, True)
                 End If
@@ -1291,7 +1286,7 @@ Public Class Process
                     Common.CleanupFiles(u.EndsWith(objSettings.WebPath, "\") & "report_files\", Common.enCleanUpTimeFrame.DefaultTimeframe, True)
                     Common.CleanupFiles(u.EndsWith(objSettings.WebPath, "\") & "platinum\report_files\", Common.enCleanUpTimeFrame.DefaultTimeframe, True)
 
-                    'pr28077 - removed wide reporting files
+                    ' removed wide reporting files
                     Common.CleanupFiles(u.EndsWith(objSettings.WebPath, "\") & "pdf_thumbnails\", Common.enCleanUpTimeFrame.OneWeek, True)
                     Common.CleanupFiles(u.EndsWith(objSettings.WebPath, "\") & "platinum\pdf_thumbnails\", Common.enCleanUpTimeFrame.OneWeek, True)
                 End If
@@ -1314,7 +1309,7 @@ Public Class Process
 
             If u.OverrideNull(objSettings.WebPath).Length > 0 Then Common.ConvertABCUpload(u.EndsWith(objSettings.WebPath, "\"))
 
-            ' Implement clean up to dumps IIS logs, and metrics folders - pr #23688 09/2021 - revised 24079
+            ' Implement clean up to dumps IIS logs, and metrics folders
             ' This clean up task will cascade to subfolders
             Common.CleanupFilesOlderThan("E:\dumps\", 30, True)
             Common.CleanupFilesOlderThan("E:\IISLogs\", 30, True)
@@ -1332,7 +1327,7 @@ Public Class Process
             mbCleanupWebFiles = False
         End Try
 
-        ' pr 26298 -  Add to Daily Tasks scheduled task at midnight 
+        ' Add to Daily Tasks scheduled task at midnight
 
         If Not mbAutoRollActivities Then
             ' Runs the activity roll at most once per calendar day per process.
@@ -1484,7 +1479,7 @@ Public Class Process
             Case ImportType.BillingItems
                 ImportFileTypeName = "Billing Items"
             Case ImportType.Calendar
-                ImportFileTypeName = "Calendar Events" 'Pr26208
+                ImportFileTypeName = "Calendar Events"
             Case ImportType.Classes
                 ImportFileTypeName = "Classes"
             Case ImportType.ClientPayments
@@ -1504,7 +1499,7 @@ Public Class Process
             Case ImportType.GLAccounts
                 ImportFileTypeName = "GL Accounts"
             Case ImportType.Invoices
-                ImportFileTypeName = "Client Invoices" ' Pr24893 #9
+                ImportFileTypeName = "Client Invoices"
             Case ImportType.JournalEntries
                 ImportFileTypeName = "Journal Entries"
             Case ImportType.MiscProjectCosts
@@ -1512,7 +1507,7 @@ Public Class Process
             Case ImportType.PaymentTerms
                 ImportFileTypeName = "Payment Terms"
             Case ImportType.ProjectBillingStatus
-                ImportFileTypeName = "Project Billing Status Codes" ' Pr24560
+                ImportFileTypeName = "Project Billing Status Codes"
             Case ImportType.ProjectChangeOrders
                 ImportFileTypeName = "Project Change Orders"
             Case ImportType.ProjectCreativeBriefs
@@ -1522,17 +1517,17 @@ Public Class Process
             Case ImportType.Projects
                 ImportFileTypeName = "Projects"
             Case ImportType.ProjectStatus
-                ImportFileTypeName = "Project Status Codes" ' Pr24560
+                ImportFileTypeName = "Project Status Codes"
             Case ImportType.ProjectTasks
                 ImportFileTypeName = "Project Tasks"
             Case ImportType.ProjectTypes
-                ImportFileTypeName = "Project Types" ' Pr24560
+                ImportFileTypeName = "Project Types"
             Case ImportType.PurchaseItems
                 ImportFileTypeName = "Purchase Items"
             Case ImportType.PurchaseOrders
                 ImportFileTypeName = "Purchase Orders"
             Case ImportType.SalesTax
-                ImportFileTypeName = "Sales Tax Codes" ' Pr24560
+                ImportFileTypeName = "Sales Tax Codes"
             Case ImportType.Services
                 ImportFileTypeName = "Services"
             Case ImportType.TimeSheets
@@ -1540,7 +1535,7 @@ Public Class Process
             Case ImportType.VendorPayments
                 ImportFileTypeName = "Vendor Payments"
             Case ImportType.Vouchers
-                ImportFileTypeName = "Vendor Invoices" ' Pr26440 #11
+                ImportFileTypeName = "Vendor Invoices"
         End Select
     End Function
     ''' <summary>

@@ -566,7 +566,7 @@ Public Class TaskUserHour
                         totalHours += .hours
                         ' Actual_ columns are set only for past weeks with nonzero actuals.
                         If .prevWeek And Not .actualHours = 0 Then
-                            'TFS#258 Corrupt actuals in the list
+                            'Corrupt actuals in the list
                             arow.taskUserRow("Actual_" & .offset.ToString) = .actualHours
                         End If
                     End With

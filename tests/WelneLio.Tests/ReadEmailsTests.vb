@@ -67,7 +67,7 @@ Public Class ReadEmailsTests
     End Sub
 
     ''' <summary>
-    ''' Issue 24, one pass of two companies. Company 1 reads over IMAP a reply to To-Do TD-77 with two attachments: the
+    ''' One pass of two companies. Company 1 reads over IMAP a reply to To-Do TD-77 with two attachments: the
     ''' reply goes out with the To-Do's number before its subject, and each attachment is recorded with its size, the
     ''' first stored on a Mac server (WebDAV Type 3), the second on Box (Type 1). Company 2 reads over IMAP with PopPort
     ''' 0: the IMAP port 993 is tried (a listener here takes and drops the call), and the failed check is logged with

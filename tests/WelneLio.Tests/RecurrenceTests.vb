@@ -1,5 +1,5 @@
 ''' <summary>
-''' Recurring calendar events (issue 13) as the reminder cache expands them: the ApiWebHooks job, on a site that sends
+''' Recurring calendar events as the reminder cache expands them: the ApiWebHooks job, on a site that sends
 ''' calendar reminders, queues one reminder per attendee for each occurrence whose reminder falls in the next two days.
 ''' </summary>
 Public Class RecurrenceTests

@@ -6,7 +6,7 @@
 Public Class SendNotificationsTests
     ''' <summary>
     ''' A company at index 35 (Eastern) whose send time, 08:00 local, was stored on the other side of a daylight-saving
-    ''' change from tomorrow (issue 8): the next time is tomorrow 08:00 Eastern in UTC, not the stored UTC hour. The
+    ''' change from tomorrow: the next time is tomorrow 08:00 Eastern in UTC, not the stored UTC hour. The
     ''' user short of hours gets the notification, which is logged as sent.
     ''' </summary>
     <Fact>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The zones by Windows index (issue 8) as the jobs convert through them with Utilities.ToUTCTime/ToLocalTime: the
+''' The zones by Windows index as the jobs convert through them with Utilities.ToUTCTime/ToLocalTime: the
 ''' daylight-saving changes of a northern and a southern zone, and a zone without daylight time.
 ''' </summary>
 Public Class TimeZoneTests
