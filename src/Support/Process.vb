@@ -48,7 +48,6 @@ Public Class Process
     Private msRelease As Data
     Private bStopped As Boolean
 
-    '26656
     Public predCompanyKey As Long
 
     Public msError As String
@@ -270,7 +269,6 @@ Public Class Process
         End If
     End Sub
 
-    '26310
     Private mbCompPerfOnly As Boolean = False
     ''' <summary>
     ''' Runs one pass at once, bypassing the timer: miNumTicks = 1 makes the counter's first step,
@@ -531,7 +529,6 @@ Public Class Process
                                 Try
 
                                     If mbCompPerfOnly Then
-                                        ' 26981
                                         '  capture .net framework version
                                         Try
                                             GetDotNetFrameworkVersions()
@@ -552,7 +549,7 @@ Public Class Process
                                         If mbDailyTasks = False Then
                                             mbDailyTasks = True
 
-                                            ' 21410: Sync cc credit card statement
+                                            ' Sync cc credit card statement
                                             Try
                                                 SyncCCStatements()
                                             Catch ex As Exception
@@ -627,7 +624,6 @@ Public Class Process
                                                 UpdateStatusWindow("Error during LL Project Validation: " & ex.Message, ForceWrite:=True)
                                             End Try
 
-                                            ' 26981
                                             '  capture .net framework version
                                             Try
                                                 GetDotNetFrameworkVersions()
@@ -935,7 +931,7 @@ Public Class Process
 
     End Sub
 
-    '21410: Sync cc credit card statement 
+    ' Sync cc credit card statement
     Public Sub SyncCCStatements()
         Dim oCC As New CreditCard(msConn, moCompanySettings, objSettings)
         oCC.SMTPServer = u.OverrideNull(objSettings.SMTPServer)
@@ -955,7 +951,6 @@ Public Class Process
 
     End Sub
 
-    '26981
     Public Sub GetDotNetFrameworkVersions()
         Try
             Dim frameworkVersions As New DotNetFrameworkVersion()
@@ -1040,7 +1035,7 @@ Public Class Process
         DAL = Nothing
     End Sub
 
-    '27393 - daily task to check and process LL validations if client is LL 
+    ' daily task to check and process LL validations if client is LL
     Public Sub ValidateLLProjects(conn As String, loggingActive As Boolean)
         Dim oValidationLL As New ProjectValidationPRIVEBEX(conn, loggingActive)
         oValidationLL.ValidateProjectTasks()
@@ -1691,7 +1686,7 @@ Public Class Process
         End Try
     End Sub
 
-    ' #18631 s (Recurring Splits)
+    ' Recurring Splits
     Public Sub GenerateRecurringTransactions()
         Dim oNotify As New Notification(msConn, moCompanySettings, objSettings, tzs)
         oNotify.SMTPServer = u.OverrideNull(objSettings.SMTPServer)
@@ -1973,7 +1968,6 @@ Public Class Process
     Private Sub ProcessCampaignRollupQueue()
         Dim oCampaignRollup As New campaignRollup(msConn, objSettings.loggingActive)
         oCampaignRollup.processQueue()
-        '26654
     End Sub
 
     Private Sub ProcessBlockoutCache()

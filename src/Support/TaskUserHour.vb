@@ -1258,7 +1258,6 @@ Public Class TaskUserHour
             ' culture, e.g. 12.5 is written as "12.5" and never "12,5".
             d.ExecNonQuery(CommandType.Text, "UPDATE tTaskUser SET Hours = " & newHoursValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE TaskUserKey = " & taskUserKey)
 
-            '25458
             'the actuals are in the new hour total, now erase any buckets that start after the plan complete date
             d.RemoveParameters()
             ' Runs after the total is updated, so buckets past the plan completion are gone while
