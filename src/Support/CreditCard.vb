@@ -77,7 +77,7 @@ Namespace Support
 			End Try
 		End Function
 		Public Sub GetCCStatementsPlaid()
-			'V11-1540 Get ONLINE VIEW credit card transactions and add to queue
+			'Get ONLINE VIEW credit card transactions and add to queue
 			Dim sSQLcc As String = "SELECT pi.Institution + ' (Plaid Item ' + Convert(VARCHAR(20),pi.PlaidItemKey) +')' AS Institution, pi.PlaidItemKey, pi.AccessToken, c.CompanyKey "
 			sSQLcc &= "FROM tCompany c (NOLOCK) "
 			sSQLcc &= "JOIN tPlaidItem pi (NOLOCK) ON pi.CompanyKey = c.CompanyKey "
@@ -121,7 +121,7 @@ Namespace Support
 			Dim sSQLcc As String = "  SELECT gla.* FROM tCompany c (nolock) "
 			sSQLcc &= " JOIN tGLAccount gla (nolock) on gla.CompanyKey = c.CompanyKey "
 			sSQLcc &= " WHERE(c.Locked = 0) AND gla.AccountType = 23 "
-			'this should grab all cards that want delivery option of ONLINE VIEW where transactions come thru the CC Queue tied to a GL Account (V11-1540)
+			'this should grab all cards that want delivery option of ONLINE VIEW where transactions come thru the CC Queue tied to a GL Account
 			sSQLcc &= " AND gla.CreditCardLogin IS NOT NULL AND gla.CreditCardPassword IS NOT NULL AND gla.CreditCardNumber IS NOT NULL"
 			sSQLcc &= " AND gla.FIName IS NOT NULL AND gla.FIID IS NOT NULL AND gla.FIOrg IS NOT NULL AND gla.FIUrl IS NOT NULL"
 			sSQLcc &= " AND gla.Active = 1"
