@@ -126,11 +126,11 @@ Public Class EmailMarketing
 		End Try
 	End Sub
 	Public Sub updateLastSync(ByVal dr As DataRow)
-		Dim compamyKey As Integer = dr("CompanyKey")
+		Dim companyKey As Integer = dr("CompanyKey")
 		Dim sSQL As String = ""
 		' LastSync is stamped with the database's UTC time less the seconds this company's sync
 		' took, so it marks when the sync started.
-		sSQL = "UPDATE tMailingSetup SET LastSync = DATEADD(second, -@SyncSeconds, GETUTCDATE()) WHERE CompanyKey = " & compamyKey.ToString
+		sSQL = "UPDATE tMailingSetup SET LastSync = DATEADD(second, -@SyncSeconds, GETUTCDATE()) WHERE CompanyKey = " & companyKey.ToString
 		d.RemoveParameters()
 		d.AddParameter("@SyncSeconds", CInt(Math.Ceiling(DateTime.UtcNow.Subtract(syncStartUtc).TotalSeconds)))
         d.ExecNonQuery(System.Data.CommandType.Text, sSQL)
