@@ -217,17 +217,17 @@ Public Class ApiWebHooks
             ' The key is encrypted, then URL-token encoded (base64 with URL-safe characters and a
             ' padding-count digit) so it fits in the query string.
             Dim bytes As Byte() = Encoding.UTF8.GetBytes(u.Encrypt(CStr(dr("EntityKey")), True, True))
-            Dim apikey As String
-            Dim jsonrsca As New JObject
-            Dim jrscb As New JObject
+            Dim sResponse As String
+            Dim jsonResponse As New JObject
+            Dim jsonData As New JObject
 
             If isStatusUpdate = True Then
                 ' If the fetch, the parse or the merge fails, the exception is logged and Nothing
                 ' is returned, so the row is retried.
                 Try
-                    apikey = u.httpPostXML(eventType & HttpServerUtility.UrlTokenEncode(bytes), "", 180000, "GET", "application/json", oHead)
-                    jsonrsca = JObject.Parse(apikey)
-                    jrscb = CType(jsonrsca("data"), JObject)
+                    sResponse = u.httpPostXML(eventType & HttpServerUtility.UrlTokenEncode(bytes), "", 180000, "GET", "application/json", oHead)
+                    jsonResponse = JObject.Parse(sResponse)
+                    jsonData = CType(jsonResponse("data"), JObject)
 
 
                     If Len(u.OverrideBlank(dr("AdditionalJson"))) > 0 Then
@@ -236,7 +236,7 @@ Public Class ApiWebHooks
 
                         For Each prop As JProperty In jsonAdditional.Properties()
                             ' An AdditionalJson key that repeats a key in data replaces that value.
-                            jrscb(prop.Name) = prop.Value
+                            jsonData(prop.Name) = prop.Value
                         Next
 
                     End If
@@ -247,7 +247,7 @@ Public Class ApiWebHooks
                     Return Nothing
                 End Try
 
-                Return jsonrsca.ToString()
+                Return jsonResponse.ToString()
 
             Else
                 Return u.httpPostXML(eventType & HttpServerUtility.UrlTokenEncode(bytes), "", 180000, "GET", "application/json", oHead)
