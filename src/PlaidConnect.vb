@@ -786,12 +786,12 @@ Public Class PlaidConnect
         If accountOwner.Length = 0 Then
             Return accountOwner
         End If
-        Dim borken() As String = accountOwner.Split(" ")
-        If borken.Length > 0 Then
-            If IsNumeric(borken(borken.Length - 1)) Then
-                Array.Resize(borken, borken.Length - 1)
+        Dim parts() As String = accountOwner.Split(" ")
+        If parts.Length > 0 Then
+            If IsNumeric(parts(parts.Length - 1)) Then
+                Array.Resize(parts, parts.Length - 1)
             End If
-            accountOwner = Join(borken, " ")
+            accountOwner = Join(parts, " ")
         End If
         Return Trim(accountOwner)
     End Function
@@ -804,10 +804,10 @@ Public Class PlaidConnect
         If accountOwner.Length = 0 Then
             Return "0000"
         End If
-        Dim borken() As String = accountOwner.Split(" ")
-        If borken.Length > 0 Then
-            If IsNumeric(borken(borken.Length - 1)) Then
-                Return Trim(borken(borken.Length - 1))
+        Dim parts() As String = accountOwner.Split(" ")
+        If parts.Length > 0 Then
+            If IsNumeric(parts(parts.Length - 1)) Then
+                Return Trim(parts(parts.Length - 1))
             End If
         End If
         Return "0000"
