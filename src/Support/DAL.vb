@@ -375,12 +375,12 @@ Public Class DAL
 
     Public Function ExecuteDataset(ByVal oCommandType As CommandType, ByVal sCommandText As String) As DataSet
         Dim ods As New DataSet
-        Dim oDataApdapter As New SqlDataAdapter
+        Dim oDataAdapter As New SqlDataAdapter
         Try
             Call PrepareCommand(oCommandType, sCommandText)
 
-            oDataApdapter.SelectCommand = moCommand
-            oDataApdapter.Fill(ods)
+            oDataAdapter.SelectCommand = moCommand
+            oDataAdapter.Fill(ods)
             ' Populated changes only when a result set comes back. A command returning no tables keeps
             ' the previous value.
             If ods.Tables.Count > 0 Then
@@ -477,7 +477,7 @@ Public Class DAL
     End Function
     Public Function ExecuteReader(ByVal oCommandType As CommandType, ByVal sCommandText As String) As SqlDataReader
         Dim oDataReader As SqlDataReader
-        Dim oDataApdapter As New SqlDataAdapter
+        Dim oDataAdapter As New SqlDataAdapter
         Call PrepareCommand(oCommandType, sCommandText)
         ' A caller-supplied connection is left open after the reader closes. An internal one
         ' closes with the reader. FinishCommand is not called, so the caller must close the
