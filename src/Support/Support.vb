@@ -587,7 +587,7 @@ Public Class CustomFields
         Dim sTDText As String
         Dim row As DataRow
         Dim width As Int16
-        Dim sOtherStuff As String
+        Dim sHint As String
         If mbIsPopulated Then
             ' Kept in a field so CreateInput, which is also called by RenderControl, knows whether
             ' to add the SetDirty() handler.
@@ -694,9 +694,9 @@ Public Class CustomFields
                         End If
                     End If
                     ' The hint appears as the tooltip of an info icon placed after the input.
-                    sOtherStuff = u.OverrideNull(row.Item("Hint"))
-                    If sOtherStuff.Length > 0 Then
-                        sTDText += " <img src=""../images/icon_info.gif"" alt=""" & HttpUtility.HtmlAttributeEncode(sOtherStuff) & """>&nbsp;"
+                    sHint = u.OverrideNull(row.Item("Hint"))
+                    If sHint.Length > 0 Then
+                        sTDText += " <img src=""../images/icon_info.gif"" alt=""" & HttpUtility.HtmlAttributeEncode(sHint) & """>&nbsp;"
                     End If
                     sTDText += "</td></tr>"
                     sReturn.Append(sTDText)
