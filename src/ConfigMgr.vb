@@ -787,7 +787,7 @@ Public Class ConfigMgr
 
     Private Function GetEmailMarketingScheduleTime() As Date
         Dim dtTime As Date
-        Dim ErrN As Int16
+        Dim i As Int16
 
         dtTime = Now
         If Not IsNothing(mXMLEmailMarketingSchedule) Then
@@ -820,15 +820,15 @@ Public Class ConfigMgr
         Dim dtTime As Date
         Dim xRoot As Xml.XmlElement
         Dim xNode As Xml.XmlNode
-        Dim ErrN As Int16
+        Dim i As Int16
 
         dtTime = Now
         If Not IsNothing(mXMLScheduleUpdate) Then
             Try
                 xRoot = mXMLScheduleUpdate.DocumentElement
                 If Not xRoot Is Nothing Then
-                    For ErrN = 0 To xRoot.ChildNodes.Count - 1
-                        xNode = xRoot.ChildNodes(ErrN)
+                    For i = 0 To xRoot.ChildNodes.Count - 1
+                        xNode = xRoot.ChildNodes(i)
                         If Not IsNothing(xNode) Then
                             If u.XMLGetAttrValue(xNode, "id") = SiteID Then
                                 dtTime = u.OverrideBlank(u.XMLGetNodeValue(xNode, "AutoScheduleTime", Nothing), Now, "")
@@ -853,15 +853,15 @@ Public Class ConfigMgr
         Dim dtTime As Date
         Dim xRoot As Xml.XmlElement
         Dim xNode As Xml.XmlNode
-        Dim ErrN As Int16
+        Dim i As Int16
 
         dtTime = Now
         If Not IsNothing(mXMLDailyTasks) Then
             Try
                 xRoot = mXMLDailyTasks.DocumentElement
                 If Not xRoot Is Nothing Then
-                    For ErrN = 0 To xRoot.ChildNodes.Count - 1
-                        xNode = xRoot.ChildNodes(ErrN)
+                    For i = 0 To xRoot.ChildNodes.Count - 1
+                        xNode = xRoot.ChildNodes(i)
                         If Not IsNothing(xNode) Then
                             If u.XMLGetAttrValue(xNode, "id") = SiteID Then
                                 dtTime = u.OverrideBlank(u.XMLGetNodeValue(xNode, "AutoScheduleTime", Nothing), Now, "")
