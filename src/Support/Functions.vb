@@ -1494,7 +1494,7 @@ Partial Public Class Functions
             Dim today As Date = Now()
             today = today.ToUniversalTime
             today = today.AddDays(365)
-            Return today.ToString().ToString
+            Return today.ToString()
         End If
     End Function
 

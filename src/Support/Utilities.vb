@@ -2556,7 +2556,7 @@ Partial Public Class Utilities
     'overload function so we can pass in an actual expiration time if needed such as when generating URl at the 
     Public Function getEncryptedAuthToken(ByVal userKey As Long, ByVal companyKey As Long, ByVal expireTime As String, Optional ByVal lastPositionText As String = "") As String
         If lastPositionText.Length > 0 Then lastPositionText = "|" & lastPositionText
-        If expireTime = "" Then expireTime = Date.Now.ToUniversalTime.AddDays(5).ToString.ToString
+        If expireTime = "" Then expireTime = Date.Now.ToUniversalTime.AddDays(5).ToString
         Return Encrypt(CInt(Int((100 * Rnd()) + 1)) & "|" & OverrideBlank(userKey, 0, "") & "|" & OverrideBlank(companyKey, 0, "") & "|" & expireTime & lastPositionText)
     End Function
 
