@@ -44,7 +44,7 @@ Namespace Support
                     ' A null key is sent as 0.
                     Dim proKeyNum = u.OverrideNull(dr.Item("ProjectKey"), 0L)
                     d.RemoveParameters()
-                    d.AddParameter("@ProjectKey", CType(proKeyNum, Long))
+                    d.AddParameter("@ProjectKey", proKeyNum)
                     d.ExecNonQuery("sptTimeRollupUpdate")
                     Return True
                 Else

@@ -44,7 +44,7 @@ Namespace Support
                     ' A null key is sent as 0.
                     Dim camKeyNum = u.OverrideNull(dr.Item("CampaignKey"), 0L)
                     d.RemoveParameters()
-                    d.AddParameter("@CampaignKey", CType(camKeyNum, Long))
+                    d.AddParameter("@CampaignKey", camKeyNum)
                     d.ExecNonQuery("sptCampaignRollupUpdate")
                     Return True
                 Else
