@@ -297,7 +297,7 @@ Public Class ArcManager
 
                                 d.RemoveParameters()
                                 d.AddParameter("@CheckKey", SqlDbType.Int, 16, 0)
-                                d.AddParameter("@CheckAmount", SqlDbType.Money, 16, u.OverrideBlank(hashHeader("Amount"), 0, "", 2))
+                                d.AddParameter("@CheckAmount", SqlDbType.Money, 16, u.OverrideBlank(hashHeader("Amount"), 0, "", DataType.Number))
                                 d.AddParameter("@CheckDate", SqlDbType.SmallDateTime, 16, u.DBDateValue(dtDateReceived))
                                 d.AddParameter("@PostingDate", SqlDbType.SmallDateTime, 16, u.DBDateValue(dtDateReceived))
                                 d.AddParameter("@ReferenceNumber", SqlDbType.VarChar, 100, u.DBValue(hashHeader("Reference")))
@@ -328,7 +328,7 @@ Public Class ArcManager
                                 d.AddParameter("@DepartmentKey", SqlDbType.Int, 16, 0)
                                 d.AddParameter("@ClassKey", SqlDbType.Int, 16, u.DBValue(drInvoice("ClassKey"), 0))
                                 d.AddParameter("@Description", SqlDbType.VarChar, 500, "")
-                                d.AddParameter("@Amount", SqlDbType.Money, 16, u.OverrideBlank(lineArray(4), 0, "", 2))
+                                d.AddParameter("@Amount", SqlDbType.Money, 16, u.OverrideBlank(lineArray(4), 0, "", DataType.Number))
                                 d.AddParameter("@Prepay", SqlDbType.TinyInt, 1, 0)
                                 d.AddParameter("@SalesTaxKey", SqlDbType.Int, 16, 0)
                                 d.AddParameter("@NoOverApplyCheck", SqlDbType.TinyInt, 0)
