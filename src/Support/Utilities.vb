@@ -2435,9 +2435,9 @@ Partial Public Class Utilities
             httpWebRequest.Timeout = timeout
 
             If Not headers Is Nothing Then
-                Dim enum2 As System.Collections.IDictionaryEnumerator = headers.GetEnumerator()
-                While enum2.MoveNext()
-                    httpWebRequest.Headers.Add(enum2.Current.Key, enum2.Current.Value)
+                Dim headerEnum As System.Collections.IDictionaryEnumerator = headers.GetEnumerator()
+                While headerEnum.MoveNext()
+                    httpWebRequest.Headers.Add(headerEnum.Current.Key, headerEnum.Current.Value)
                 End While
             End If
             If postType.ToUpper = "POST" Then
