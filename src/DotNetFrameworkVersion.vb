@@ -182,8 +182,7 @@ Public Class DotNetFrameworkVersion
         d.RemoveParameters()
         ' @@Version returns the full server description text, not only the version number.
         Dim dr As DataRow = d.ExecuteDataRow(CommandType.Text, "SELECT @@Version AS Version")
-        Dim version As String = WelneLio.Support.Common.u.OverrideBlank(dr("Version"))
-        Return version
+        Return WelneLio.Support.Common.u.OverrideBlank(dr("Version"))
     End Function
 
     Public Function GetDllVersions(path As String) As String

@@ -288,8 +288,7 @@ Namespace Support
             Catch ex As Exception
                 Try
                     'Service object sometimes throws exception returning error when it is set on
-                    Dim avResp1 As AvaTaxResponse = New AvaTaxResponse(jsonSer.DeserializeObject(ex.Message))
-                    Return avResp1
+                    Return New AvaTaxResponse(jsonSer.DeserializeObject(ex.Message))
                 Catch ex2 As Exception
                     err.Add("error", "UNKNOWN_AVATAX_ERROR(getAccountConfiguration)")
                     err.Add("error_message", ex2.Message)

@@ -1081,8 +1081,7 @@ Partial Public Class Functions
     Public Function GetCampaignRow(ByVal CampaignKey As Long) As DataRow
         d.RemoveParameters()
         d.AddParameter("@CampaignKey", SqlDbType.Int, CampaignKey)
-        Dim drCampaign As DataRow = d.ExecuteDataRow("sptCampaignGet")
-        Return drCampaign
+        Return d.ExecuteDataRow("sptCampaignGet")
 
     End Function
     ''' <summary>
