@@ -150,7 +150,6 @@ Partial Public Class Import
             Dim sRevision As String = ""
             Dim lEstimateKey As Long = 0
             Dim lProjectKey As Long = 0
-            Dim lProjectKeyPrior As Long
             Dim lLine As Long = 1
             For Each drImport In Me.Data.Rows
                 RaiseEvent MoveLine("Project Estimates", Me.Data.Rows.Count, lLine)
@@ -275,7 +274,6 @@ Partial Public Class Import
                     d.AddParameter("@ProjectKey", lProjectKey)
                     d.ExecNonQuery("sptEstimateRollupDetail")
                 End If
-                lProjectKeyPrior = lProjectKey
             Next
 
             ' One last rollup for the key still held after the loop, as long as the last group's
