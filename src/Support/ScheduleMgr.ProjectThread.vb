@@ -121,11 +121,11 @@ Partial Public Class ScheduleMgr
 				End If
 
 				LogMessage("Updating Company RescheduleProjects time. CompanyKey=" & company("CompanyKey").ToString & ", NewRescheduleDate=" & CompanyRescheduleTime.ToString, False)
-				Dim updateCompnaySQL As String = "Update tPreference Set " _
+				Dim updateCompanySQL As String = "Update tPreference Set " _
 				   & " RescheduleProjects = '" & CompanyRescheduleTime.ToString & "'" _
 				   & " Where  CompanyKey = " & company("CompanyKey").ToString
 
-				LoopD.ExecNonQuery(CommandType.Text, updateCompnaySQL)
+				LoopD.ExecNonQuery(CommandType.Text, updateCompanySQL)
 				LogMessage("Updating Company RescheduleProjects time complete. CompanyKey=" & company("CompanyKey"), False)
 				End If
 			Else
@@ -145,11 +145,11 @@ Partial Public Class ScheduleMgr
 					End If
 
 					LogMessage("Updating Company RescheduleProjects time. CompanyKey=" & company("CompanyKey").ToString & ", NewRescheduleDate=" & RescheduleTime.ToString, False)
-					Dim updateCompnaySQL As String = "Update tPreference Set " _
+					Dim updateCompanySQL As String = "Update tPreference Set " _
 					   & " RescheduleProjects = '" & RescheduleTime.ToString & "'" _
 					   & " Where  CompanyKey = " & company("CompanyKey").ToString
 
-					LoopD.ExecNonQuery(CommandType.Text, updateCompnaySQL)
+					LoopD.ExecNonQuery(CommandType.Text, updateCompanySQL)
 					LogMessage("Updating Company RescheduleProjects time complete. CompanyKey=" & company("CompanyKey"), False)
 				End If
 			End If
