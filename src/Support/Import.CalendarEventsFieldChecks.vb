@@ -567,7 +567,7 @@ Namespace Support
 				Dim sProjectNumber As String
 				Dim e As IDictionaryEnumerator = mhProjectNumbers.GetEnumerator
 				Dim sProjects As String = ""
-				Dim To_ As DataRow
+				Dim drProject As DataRow
 
 				Do While e.MoveNext
 
@@ -578,13 +578,13 @@ Namespace Support
 					d.AddParameter("@CompanyKey", mlCompanyKey, 0, 0)
 					d.AddParameter("@UserKey", 0, 0, 0)
 					d.AddParameter("@ProjectNumber", sProjectNumber, 0, 0)
-					To_ = d.ExecuteDataRow("sptProjectGetByNumber")
-					If Not IsNothing(To_) Then
-						If Len(u.OverrideNull(To_("ProjectKey"), "")) > 0 Then
+					drProject = d.ExecuteDataRow("sptProjectGetByNumber")
+					If Not IsNothing(drProject) Then
+						If Len(u.OverrideNull(drProject("ProjectKey"), "")) > 0 Then
 							If Len(sProjects) = 0 Then
-								sProjects = u.OverrideNull(To_("ProjectKey"), "")
+								sProjects = u.OverrideNull(drProject("ProjectKey"), "")
 							Else
-								sProjects &= "|" & u.OverrideNull(To_("ProjectKey"), "")
+								sProjects &= "|" & u.OverrideNull(drProject("ProjectKey"), "")
 							End If
 						End If
 					End If
