@@ -163,7 +163,7 @@ Public Class BlockoutCache
         ' month, for example thirteen months back and twelve ahead.
         Dim startAdj As Integer = -2
         Dim endAdj As Integer = 2
-        Dim tmsYear As DataRow
+        Dim drUserCount As DataRow
         Dim startYear As Date
         Dim endYear As Date
         Dim saveStartYear As Date
@@ -216,9 +216,9 @@ Public Class BlockoutCache
         'Two years isn't going to provide us that much better benefit of having a larger cache than the usual user wants
         'but does have a big performance hit to the live server
         d.RemoveParameters()
-        tmsYear = d.ExecuteDataRow(CommandType.Text, "SELECT COUNT(*) AS UserCount FROM tUser (nolock)  WHERE CompanyKey = " & companyKey.ToString & " AND Active = 1 AND UserID IS NOT NULL")
-        If Not tmsYear Is Nothing Then
-            If u.OverrideNull(tmsYear("UserCount"), 0) > 100 Then
+        drUserCount = d.ExecuteDataRow(CommandType.Text, "SELECT COUNT(*) AS UserCount FROM tUser (nolock)  WHERE CompanyKey = " & companyKey.ToString & " AND Active = 1 AND UserID IS NOT NULL")
+        If Not drUserCount Is Nothing Then
+            If u.OverrideNull(drUserCount("UserCount"), 0) > 100 Then
                 startAdj = -1
                 endAdj = 1
             End If
@@ -302,12 +302,12 @@ Public Class BlockoutCache
         Dim outerKeyVal As String = ""
         If Not dvOfficeUsers Is Nothing Then
             For Each drv As DataRowView In dvOfficeUsers
-                Dim OV As Long = u.OverrideNull(drv("CMFolderKey"), 0)
+                Dim cmFolderKey As Long = u.OverrideNull(drv("CMFolderKey"), 0)
                 ' Grouping assumes sptCMFolderOfficeGetOfficeUsers returns rows grouped by
                 ' CMFolderKey. If a key appears again after a different key, its user list and
                 ' office set are recreated, and the earlier entries for that key are lost.
-                If OV.ToString <> outerKeyVal Then
-                    outerKeyVal = OV.ToString
+                If cmFolderKey.ToString <> outerKeyVal Then
+                    outerKeyVal = cmFolderKey.ToString
                     outerKey.Item(outerKeyVal) = New ArrayList()
                     systemOffices.Item(outerKeyVal) = New ASObject
                 End If
