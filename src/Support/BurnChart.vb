@@ -38,20 +38,20 @@ Public Class BurnChart
         If d.ReturnValue > 0 Then
             If dr IsNot Nothing Then
                 ' A missing Entity is treated as a project, and a missing key as 0.
-                Dim se As String = u.OverrideNull(dr.Item("Entity"), "tProject").ToLower
-                Dim sek As Long = u.OverrideNull(dr.Item("EntityKey"), 0L)
-                Dim sekp As String = ""
-                Select Case se
+                Dim sEntity As String = u.OverrideNull(dr.Item("Entity"), "tProject").ToLower
+                Dim lEntityKey As Long = u.OverrideNull(dr.Item("EntityKey"), 0L)
+                Dim sKeyParameter As String = ""
+                Select Case sEntity
                     Case "tproject"
-                        sekp = "@ProjectKey"
+                        sKeyParameter = "@ProjectKey"
                     Case "tretainer"
-                        sekp = "@RetainerKey"
+                        sKeyParameter = "@RetainerKey"
                     Case "tcampaign"
-                        sekp = "@CampaignKey"
+                        sKeyParameter = "@CampaignKey"
                 End Select
                 ' Clear the fetch's return-value parameter before adding spBurnChart's arguments.
                 d.RemoveParameters()
-                d.AddParameter(sekp, sek, 0, 0)
+                d.AddParameter(sKeyParameter, lEntityKey, 0, 0)
                 d.AddParameter("@FromQueue", 1, 0, 0)
                 d.AddParameter("@RollupOption", 1, 0, 0)
                 d.ExecNonQuery("spBurnChart")
