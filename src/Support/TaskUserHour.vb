@@ -813,7 +813,7 @@ Public Class TaskUserHour
                         Next
                     Next
                 Else 'manual adjustment not set
-                    Dim totHours16 As Double = 0
+                    Dim totHoursAssigned As Double = 0
                     Dim defaultBucketHours As Double = IIf(((bucketPerWeek) And (buckets.Length > 0)), totHours / buckets.Length, 0)
                     Dim bucketHours As Double
                     ' At 100 percent or more no hours are assigned, and every bucket keeps its
@@ -823,7 +823,7 @@ Public Class TaskUserHour
                             bkt = buckets(bix)
                             If bix = buckets.Length - 1 Then
                                 'last bucket, set bucket hours to difference between total hours and total hours used for previous buckets
-                                bucketHours = totHours - totHours16
+                                bucketHours = totHours - totHoursAssigned
                                 bkt.bucketDays = calcBucketDays(calcStart, calcComplete, bkt.startDate, bkt.endDate)
                             Else
                                 'any bucket except the last one
@@ -847,17 +847,17 @@ Public Class TaskUserHour
                                     End If
                                 End If
                                 ' Caps each bucket so the running total never exceeds totHours.
-                                If totHours16 + bucketHours > totHours Then
-                                    bucketHours = totHours - totHours16
+                                If totHoursAssigned + bucketHours > totHours Then
+                                    bucketHours = totHours - totHoursAssigned
                                 End If
-                                totHours16 += bucketHours
+                                totHoursAssigned += bucketHours
                             End If
                             bkt.hours = bucketHours
                         Next
                     End If
                 End If
 
-                Dim totHours14 As Double
+                Dim totHoursUsed As Double
                 Dim totActHours As Double
                 Dim ahMatchesBucket As Boolean
                 Dim wh As Double
@@ -868,7 +868,7 @@ Public Class TaskUserHour
                 If actualHoursPresent And Not bucketPerWeek Then
                     totActHours = 0
                     Dim locTotDays As Long = 0
-                    totHours14 = 0
+                    totHoursUsed = 0
                     If manualAdjustment Then
                         For bix As Long = 0 To buckets.Length - 1
                             bkt = buckets(bix)
@@ -908,7 +908,7 @@ Public Class TaskUserHour
                                             ' If no past week took actuals, this first future week
                                             ' also absorbs all earlier actuals.
                                             ah = getActualHoursForWeek(.startDate, Not wasActual)
-                                            totHours14 += ah
+                                            totHoursUsed += ah
                                             totActHours += ah
                                             remainingHours = totHours - totActHours
                                             conversionDone = True
@@ -942,8 +942,8 @@ Public Class TaskUserHour
                                 If bix < buckets.Length - 1 Or percComp > 0 Then
                                     If Not .prevWeek Then
                                         'do not let a bucket go over the hours that are left
-                                        If .hours > totHours - totHours14 Then
-                                            .hours = Math.Round(totHours - totHours14, 2)
+                                        If .hours > totHours - totHoursUsed Then
+                                            .hours = Math.Round(totHours - totHoursUsed, 2)
                                             ahMatchesBucket = True
                                             needToUpdateTUH = True
                                         End If
@@ -952,9 +952,9 @@ Public Class TaskUserHour
                                     ' the running total used to cap later buckets.
                                     If percComp = 0 Or Not .prevWeek Then
                                         If ahMatchesBucket Then
-                                            totHours14 += bkt.hours
+                                            totHoursUsed += bkt.hours
                                         Else
-                                            totHours14 += wh
+                                            totHoursUsed += wh
                                         End If
                                     End If
                                 Else
@@ -963,7 +963,7 @@ Public Class TaskUserHour
                                         ' The last bucket gets the remainder so bucket hours sum
                                         ' to totHours. A negative remainder is stored as 0 by the
                                         ' hours setter.
-                                        .hours = Math.Round(totHours - totHours14, 2)
+                                        .hours = Math.Round(totHours - totHoursUsed, 2)
                                         ahMatchesBucket = True
                                         needToUpdateTUH = True
                                     End If
@@ -1199,11 +1199,11 @@ Public Class TaskUserHour
     Public Sub save(Optional keyMap As Array = Nothing)
         Dim keyIx As Long
         Dim arrBuckets As Array
-        Dim keyMap16 As Hashtable
+        Dim keyMapTable As Hashtable
         If keyMap IsNot Nothing Then
-            keyMap16 = New Hashtable
+            keyMapTable = New Hashtable
             For Each itm As ASObject In keyMap
-                keyMap16.Add(itm("OldKey").ToString, itm("NewKey"))
+                keyMapTable.Add(itm("OldKey").ToString, itm("NewKey"))
             Next
         End If
         For Each kvp As DictionaryEntry In list
@@ -1211,8 +1211,8 @@ Public Class TaskUserHour
             'new rows have negative keys, map them to the saved keys
             If keyIx < 0 Then
                 ' Negative keys without a mapping are saved as they are.
-                If keyMap16 IsNot Nothing AndAlso keyMap16.Contains(keyIx.ToString) Then
-                    keyIx = keyMap16(keyIx.ToString)
+                If keyMapTable IsNot Nothing AndAlso keyMapTable.Contains(keyIx.ToString) Then
+                    keyIx = keyMapTable(keyIx.ToString)
                 End If
             End If
             ' Each list value must be an ArrayList of Bucket. Saves go through the full rewrite
