@@ -287,14 +287,14 @@ Namespace Support
                 If dt.Rows.Count > 0 Then
                     Dim ar As Array
                     ar = u.getArrayFromDataTable(dt)
-                    For Each hasho As Object In ar
+                    For Each assignment As Object In ar
                         Try
                             ' A failure on one assignment is logged with its TaskUserKey, and the
                             ' next row continues.
-                            TaskUserHour.loadForAssignment(hasho, True, True, msConn & ";Max Pool Size=1000;", Date.MinValue, Nothing, Nothing, CDate(localToday))
-                            tuh.recalcBucketRow(hasho, CDate(hasho("PlanStart")), CDate(hasho("PlanComplete")), u.OverrideBlank(hasho("PlanDuration"), 0, ""), False)
+                            TaskUserHour.loadForAssignment(assignment, True, True, msConn & ";Max Pool Size=1000;", Date.MinValue, Nothing, Nothing, CDate(localToday))
+                            tuh.recalcBucketRow(assignment, CDate(assignment("PlanStart")), CDate(assignment("PlanComplete")), u.OverrideBlank(assignment("PlanDuration"), 0, ""), False)
                         Catch ex As Exception
-                            LogMessage("Error recalculating bucket row. TaskUserKey: " & u.OverrideBlank(hasho("TaskUserKey"), 0, "").ToString & ". Error: " & ex.Message & vbCrLf & "Call Stack: " & ex.StackTrace, False)
+                            LogMessage("Error recalculating bucket row. TaskUserKey: " & u.OverrideBlank(assignment("TaskUserKey"), 0, "").ToString & ". Error: " & ex.Message & vbCrLf & "Call Stack: " & ex.StackTrace, False)
                         End Try
                     Next
                 End If
