@@ -241,7 +241,7 @@ Public Class BlockoutCache
         If companyTZI = 0 Then companyTZI = 35 'Mountain Time
 
         Dim mgr As MobileCalendarManager
-        mgr = New MobileCalendarManager(companyKey, calendarTZI, "TM_BlockoutCache", tzs, CType(companyTZI, Long), 1033, False, "", "")
+        mgr = New MobileCalendarManager(companyKey, calendarTZI, "TM_BlockoutCache", tzs, companyTZI, 1033, False, "", "")
         mgr.setD(d, TMSettings)
 
         'get enabled calendars and build tempCalList for use in getEvents

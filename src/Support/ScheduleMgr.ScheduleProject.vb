@@ -291,7 +291,7 @@ Namespace Support
                         Try
                             ' A failure on one assignment is logged with its TaskUserKey, and the
                             ' next row continues.
-                            TaskUserHour.loadForAssignment(assignment, True, True, msConn & ";Max Pool Size=1000;", Date.MinValue, Nothing, Nothing, CDate(localToday))
+                            TaskUserHour.loadForAssignment(assignment, True, True, msConn & ";Max Pool Size=1000;", Date.MinValue, Nothing, Nothing, localToday)
                             tuh.recalcBucketRow(assignment, CDate(assignment("PlanStart")), CDate(assignment("PlanComplete")), u.OverrideBlank(assignment("PlanDuration"), 0, ""), False)
                         Catch ex As Exception
                             LogMessage("Error recalculating bucket row. TaskUserKey: " & u.OverrideBlank(assignment("TaskUserKey"), 0, "").ToString & ". Error: " & ex.Message & vbCrLf & "Call Stack: " & ex.StackTrace, False)
@@ -667,7 +667,7 @@ Namespace Support
                             predDate = Me.moDayMgr.MoveDate(predDate, 1, 1, oTask.bWorkAnyDay, False, False)
                         End If
 
-                        If CDate(predDate) > CDate(sPlanDate) Then
+                        If predDate > CDate(sPlanDate) Then
                             sPlanDate = predDate
                         End If
                     Next
@@ -707,7 +707,7 @@ Namespace Support
                                 predDate = Me.moDayMgr.MoveDate(predDate, 1, 1, oTask.bWorkAnyDay, False, False)
                             End If
 
-                            If CDate(predDate) > CDate(sPlanDate) Then
+                            If predDate > CDate(sPlanDate) Then
                                 sPlanDate = predDate
                             End If
                         Next
