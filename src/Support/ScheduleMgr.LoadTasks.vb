@@ -268,7 +268,7 @@ Namespace Support
                     ' With direction 1, the link is added as stored. With any other direction, the
                     ' link is reversed: the successor becomes a predecessor of the predecessor
                     ' task, so scheduling walks back from the complete date.
-                    If iScheduleDirection = 1 Then
+                    If iScheduleDirection = kFROM_PROJECT_START Then
                         If SchedulingIsValidTask(sPredTaskKey) Then
                             t.AddPredecessor(sPredTaskKey, u.OverrideNull(drv("Lag"), 0), u.OverrideNull(drv("InWeeks"), 0), False, -1)
                         End If
@@ -414,8 +414,8 @@ Namespace Support
             End If
 
             ' The date that anchors the schedule direction defaults to today when it is empty.
-            If miScheduleDirection = 1 And Len(msProjectStartDate) = 0 Then msProjectStartDate = Now.ToShortDateString
-            If miScheduleDirection = 2 And Len(msProjectCompleteDate) = 0 Then msProjectCompleteDate = Now.ToShortDateString
+            If miScheduleDirection = kFROM_PROJECT_START And Len(msProjectStartDate) = 0 Then msProjectStartDate = Now.ToShortDateString
+            If miScheduleDirection = kFROM_PROJECT_END And Len(msProjectCompleteDate) = 0 Then msProjectCompleteDate = Now.ToShortDateString
 
             ' mlProjectKey is set only after the project row has been read.
             mlProjectKey = lProjectKey
@@ -518,7 +518,7 @@ Namespace Support
                 Case 0
                     ' Code 0 is named by the schedule direction: As Soon As Possible when
                     ' scheduling from the start, As Late As Possible otherwise.
-                    If miScheduleDirection = 1 Then Return "As Soon As Possible" Else Return "As Late As Possible"
+                    If miScheduleDirection = kFROM_PROJECT_START Then Return "As Soon As Possible" Else Return "As Late As Possible"
                 Case 1
                     Return "Must Start On"
                 Case 2

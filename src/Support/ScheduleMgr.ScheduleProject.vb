@@ -423,7 +423,7 @@ Namespace Support
 
             ' Direction 1 schedules forward from the project start. Any other value schedules
             ' backward from the project complete date.
-            If Me.miScheduleDirection = 1 Then
+            If Me.miScheduleDirection = kFROM_PROJECT_START Then
                 sPlanDate = Me.msProjectStartDate
                 'if the planComp is blank let's set it to projectDate
                 sPush = u.OverrideBlank(oTask.sPlanComplete, sProjectDate.ToShortDateString)
@@ -581,7 +581,7 @@ Namespace Support
                                 priorityConstraint = True
                                 If constrainedPred = False Then constrainedPred = True
                             End If
-                            If Me.miScheduleDirection = 1 Then
+                            If Me.miScheduleDirection = kFROM_PROJECT_START Then
                                 'calc the end date of the pred and shift ours out if ours is less by the number of days between
 
                                 Dim lPriorCalendarConstraintDay As Integer
@@ -676,7 +676,7 @@ Namespace Support
                     ' A preserved plan start replaces the computed date only when scheduling
                     ' forward with no cross-project predecessors, and only when it is later. When
                     ' none was preserved it is Date.MinValue, so this never applies.
-                    If Me.miScheduleDirection = 1 And oTask.alCrossProjectPreds.Count = 0 Then
+                    If Me.miScheduleDirection = kFROM_PROJECT_START And oTask.alCrossProjectPreds.Count = 0 Then
                         If tPreservedPlanStart > CDate(sPlanDate) And Not constrainedLag Then
                             sPlanDate = tPreservedPlanStart  'keep the plan start of a task that has already started
                         End If

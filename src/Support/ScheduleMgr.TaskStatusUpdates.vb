@@ -142,7 +142,7 @@ Namespace Support
 														' completion with this task's planned start. Any
 														' other direction compares this task's planned
 														' completion with that entry's planned start.
-														If miScheduleDirection = 1 Then
+														If miScheduleDirection = kFROM_PROJECT_START Then
 															If CDate(oPredTask.sPlanComplete) > CDate(oTask.sPlanStart) Then
 																oTask.iTaskStatus = 2
 																oTask.sScheduleNote = "One or more predecessors of this task will not be complete before this task must start in order for this task to be complete by the constraint date."

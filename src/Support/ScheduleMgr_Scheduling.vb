@@ -85,7 +85,7 @@ Partial Public Class ScheduleMgr
         End If
         ' A direction of 1 means forward scheduling and any other value means backward.
         ' Constraints not listed in the chosen branch keep the task's own constraint date.
-        If miScheduleDirection = 1 Then
+        If miScheduleDirection = kFROM_PROJECT_START Then
             '! Forward Scheduling.
             Select Case sConstraint
                 Case "As Soon As Possible"
@@ -182,7 +182,7 @@ Partial Public Class ScheduleMgr
                 sPlanComplete = moDayMgr.FindNextDate(lDuration, CDate(sMaxDate), 1, bWorkAnyDay)
                 sPlanComplete = UtilDateMin(sConstraintDate, sPlanComplete)
             Case "Duration Of Project"
-                If miScheduleDirection = 1 Then
+                If miScheduleDirection = kFROM_PROJECT_START Then
                     sPlanStart = msProjectStartDate
                 Else
                     sPlanComplete = msProjectCompleteDate
@@ -225,7 +225,7 @@ Partial Public Class ScheduleMgr
                 ' Forward mode fills the missing end from the project complete date, or from
                 ' UtilCalcMinMaxProjectDate when that is blank. Backward mode does the same for
                 ' the start.
-                If miScheduleDirection = 1 Then
+                If miScheduleDirection = kFROM_PROJECT_START Then
                     If msProjectCompleteDate.Length = 0 Then
                         sPlanComplete = CStr(UtilCalcMinMaxProjectDate(True))
                     Else
