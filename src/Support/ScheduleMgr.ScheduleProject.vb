@@ -136,7 +136,7 @@ Namespace Support
                     Me.mhTaskProcessedInScheduling.Clear()  'reset the hash table for the next task...otherwise tasks in the later portions of schedule will have carryover from the 
                     'task in the previous table.
 
-                    If oTask.iTaskConstraint <> 0 Then
+                    If oTask.iTaskConstraint <> kDEFAULTCONSTRAINT Then
                         alTasksNeedConstraintsScheduled.Add(oTask)
                     Else
                         SchedulingSetTaskDates(oTask)

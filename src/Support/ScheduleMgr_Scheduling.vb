@@ -291,7 +291,7 @@ Partial Public Class ScheduleMgr
         ' Parent tasks lose their constraint and actual dates, and their constraint date becomes
         ' sMaxDate.
         If oTask.bParent Then
-            oTask.iTaskConstraint = 0
+            oTask.iTaskConstraint = kDEFAULTCONSTRAINT
             oTask.sConstraintDate = sMaxDate
             oTask.sActComplete = ""
             oTask.sActStart = ""
@@ -319,7 +319,7 @@ Partial Public Class ScheduleMgr
         oTask.bScheduled = True
         oTask.iScheduleOrder = miScheduleOrder
         If oTask.bParent Then
-            oTask.iTaskConstraint = 0
+            oTask.iTaskConstraint = kDEFAULTCONSTRAINT
             oTask.sConstraintDate = sMaxDate
             oTask.sActComplete = ""
             oTask.sActStart = ""
