@@ -208,7 +208,6 @@ Partial Public Class Import
 				RaiseEvent MoveLine("Projects", Data.Rows.Count, LineCount)
 				LineCount += 1
         '9/23/15 add Closed switch and status.
-        'Changes to support #1021 and spImportProject in VS16408
         'Add @AccountManagerID and @ClientProjectNumber
         d.RemoveParameters()
         d.AddParameter("@CompanyKey", mlCompanyKey, 0, 0)
