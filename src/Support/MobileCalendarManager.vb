@@ -380,7 +380,7 @@ Public Class MobileCalendarManager
 											' times. Writes must use the DB values.
 											CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("DBEventStart") = dataRow("EventStart")		'So we can write back the correct DB time
 											CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("DBEventEnd") = dataRow("EventEnd")
-											'For relationship integration: Pro-22876
+											'For relationship integration
 											If useOrganizerTimeZoneIndexForAllDay = True And u.OverrideNull(Of Long)(dataRowView("AllDayEvent"), 0) = 1 Then 'translate to organizer timezone
 												CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("EventStart") = toLocalTime(dataRow("EventStart"), eventTimeZoneIndex)
 												CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("EventEnd") = toLocalTime(dataRow("EventEnd"), eventTimeZoneIndex)

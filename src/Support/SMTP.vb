@@ -764,7 +764,7 @@ Namespace Support
                 Dim prefix As String = u.OverrideNull(drPref("SSOURLPrefix"))
                 If prefix.Length > 0 And msNonSSOPrefix.Length > 0 Then
                     If recipient.Length > 0 Then
-                        'workaround to handle duplicate UUs in company dbs see ERE-5886
+                        'workaround to handle duplicate UUs in company dbs
                         'we need to query against the user by email
                         d.RemoveParameters()
                         d.AddParameter("@Email", SqlDbType.VarChar, recipient)
