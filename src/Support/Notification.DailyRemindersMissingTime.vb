@@ -407,7 +407,7 @@ Partial Public Class Notification
         Dim dvResultsOne As DataView
         Dim drvResultsOne As DataRowView
         Dim lCurrentUserKey As Long
-        Dim lCompanyKey_Renamed As Long
+        Dim lRowCompanyKey As Long
 
         ' SMTPServer must be set before this is called. An empty value skips every email.
         If SMTPServer.Length = 0 Then Exit Sub
@@ -434,7 +434,7 @@ Partial Public Class Notification
             If lCurrentUserKey <> u.OverrideNull(drvResults.Item("UserKey"), 0) Then
                 'This is a new user
                 lCurrentUserKey = u.OverrideNull(drvResults.Item("UserKey"), 0)
-                lCompanyKey_Renamed = u.OverrideNull(drvResults.Item("CompanyKey"), 0)
+                lRowCompanyKey = u.OverrideNull(drvResults.Item("CompanyKey"), 0)
                 dvResultsOne.RowFilter = "UserKey=" & lCurrentUserKey
                 sBody = ""
                 For Each drvResultsOne In dvResultsOne
@@ -443,7 +443,7 @@ Partial Public Class Notification
                     Select Case drvResultsOne.Item("NotificationID")
                         Case "NOHOURS"
                             ' A missing Value is passed to NOHOURS as 1.
-                            sBody = NOHOURS(lCurrentUserKey, u.OverrideNull(drvResultsOne.Item("Value"), 1), lCompanyKey_Renamed)
+                            sBody = NOHOURS(lCurrentUserKey, u.OverrideNull(drvResultsOne.Item("Value"), 1), lRowCompanyKey)
                     End Select
                 Next
                 sBodyHeader = ""
@@ -478,7 +478,7 @@ Partial Public Class Notification
         Dim dvResultsOne As DataView
         Dim drvResultsOne As DataRowView
         Dim lCurrentUserKey As Long
-        Dim lCompanyKey_Renamed As Long
+        Dim lRowCompanyKey As Long
 
         ' SMTPServer must be set before this is called. An empty value skips every email.
         If SMTPServer.Length = 0 Then Exit Sub
@@ -510,7 +510,7 @@ Partial Public Class Notification
             If lCurrentUserKey <> u.OverrideNull(drvResults.Item("UserKey"), 0) Then
                 'This is a new user
                 lCurrentUserKey = u.OverrideNull(drvResults.Item("UserKey"), 0)
-                lCompanyKey_Renamed = u.OverrideNull(drvResults.Item("CompanyKey"), 0)
+                lRowCompanyKey = u.OverrideNull(drvResults.Item("CompanyKey"), 0)
                 dvResultsOne.RowFilter = "UserKey=" & lCurrentUserKey
                 sBody = ""
                 For Each drvResultsOne In dvResultsOne
@@ -518,7 +518,7 @@ Partial Public Class Notification
                     ' earlier ones. A missing Value is passed as 1.
                     Select Case drvResultsOne.Item("NotificationID")
                         Case "ODTIME"
-                            sBody = ODTIME(lCompanyKey_Renamed, lCurrentUserKey, u.OverrideNull(drvResultsOne.Item("Value"), 1))
+                            sBody = ODTIME(lRowCompanyKey, lCurrentUserKey, u.OverrideNull(drvResultsOne.Item("Value"), 1))
                     End Select
                 Next
                 sBodyHeader = ""
