@@ -840,13 +840,13 @@ Public Class Calendar
             LogError("Before Report: " & " CalendarKey =" & asoCriteria("CalendarKey"))
 
             ' The duration covers only the server call and is stored in seconds.
-            Dim schuduleReportStartTime As Date = Now
+            Dim scheduleReportStartTime As Date = Now
             Dim asoResult As ASObject = u.callServer(PublicSiteAddress, "Modules.Admin.ReportSchedule", "createScheduledReports", lCreatedBy _
                                    , lCompanyKey, u.OverrideBlank(rowUser("RequestToken")), asoCriteria)
 
             Dim scheduleReportEndTime As Date = Now
 
-            Dim dateEndDuration As TimeSpan = scheduleReportEndTime - schuduleReportStartTime
+            Dim dateEndDuration As TimeSpan = scheduleReportEndTime - scheduleReportStartTime
             Dim reportResults As String = ""
 
             LogError("After Report: " & " results returned")
@@ -943,11 +943,11 @@ Public Class Calendar
 
                         Dim oEmailNoData As EmailV2 = New EmailV2(connectionString, s, TMSettings, lCompanyKey, lCreatedBy)
 
-                        Dim asoReportDatNoData = New ASObject
-                        asoReportDatNoData("hasReportData") = False
-                        asoReportDatNoData("description") = u.OverrideNull(rowReport("Description"))
-                        asoReportDatNoData("fileQS") = ""
-                        asoReportDatNoData("ErrorData") = sMessages
+                        Dim asoReportDataNoData = New ASObject
+                        asoReportDataNoData("hasReportData") = False
+                        asoReportDataNoData("description") = u.OverrideNull(rowReport("Description"))
+                        asoReportDataNoData("fileQS") = ""
+                        asoReportDataNoData("ErrorData") = sMessages
 
 
                         Dim sTo As String = ""
@@ -1018,16 +1018,16 @@ Public Class Calendar
                             .sendIndividual = False
 
                             If sendEmail Then
-                                asoReportDatNoData("HasErrors") = False
+                                asoReportDataNoData("HasErrors") = False
                                 .subject = .localizeSubject("|0|Scheduled Report No Data Found: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
 
                             Else
-                                asoReportDatNoData("HasErrors") = True
+                                asoReportDataNoData("HasErrors") = True
 
                                 .subject = .localizeSubject("|0|Scheduled Report Errors: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
                             End If
 
-                            If .processEmailPage(EmailV2.EmailType.ScheduledReports, newlCalendarReportKey, , , asoReportDatNoData) > 0 Then
+                            If .processEmailPage(EmailV2.EmailType.ScheduledReports, newlCalendarReportKey, , , asoReportDataNoData) > 0 Then
                                 LogError("Sending " & .subject & " " & d.Connection.ConnectionString)
                                 If .sendMail Then
 
