@@ -66,12 +66,12 @@ Public Class GoogleSyncCalDAV
   ''' <summary>
   ''' The loggingLevel default of 1, abbreviated, replaces the field's default of detail.
   ''' </summary>
-  Public Sub New(objSettings As Config, sConn As String, companyKey As Long, webPublicSiteAddress As String, Optional applicationFolderKey As Long = 0, Optional loggingKey As String = "", Optional loggingLevel As Integer = 1, Optional timezoneIndx As Integer = 35)
+  Public Sub New(objSettings As Config, sConn As String, companyKey As Long, webPublicSiteAddress As String, Optional applicationFolderKey As Long = 0, Optional loggingKey As String = "", Optional loggingLevel As Integer = 1, Optional timeZoneIndex As Integer = 35)
     oConfig = objSettings
     d = New DAL(sConn)
     mlCompanyKey = companyKey
 		miLoggingLevel = loggingLevel
-		mlTimeZoneIndex = timezoneIndx
+		mlTimeZoneIndex = timeZoneIndex
 	End Sub
 
 	Public ReadOnly Property cDAV As Caldavs

@@ -101,9 +101,9 @@ Public Class GoogleSyncCalDAV
     End Enum
 
     Public Sub New(ByVal webPublicSiteAddress As String, Optional ByVal applicationFolderKey As Long = 0, Optional ByVal loggingKey As String = "", _
-                   Optional ByVal loggingLevel As Integer = loggingLevel.abbreviated, Optional timezoneIndx As Integer = 35)
+                   Optional ByVal loggingLevel As Integer = loggingLevel.abbreviated, Optional timeZoneIndex As Integer = 35)
         miLoggingLevel = loggingLevel
-        mlTimeZoneIndex = timezoneIndx
+        mlTimeZoneIndex = timeZoneIndex
         d.SetConnection(Common.gsConn)
     End Sub
 

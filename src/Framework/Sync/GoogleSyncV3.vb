@@ -184,13 +184,13 @@ Partial Public Class GoogleSyncV3
     Private certPolicy As New CertAllPolicy
 #End Region
 
-    Public Sub New(webPublicSiteAddress As String, Optional applicationFolderKey As Long = 0, Optional loggingKey As String = "", Optional loggingLevel As Integer = 1, Optional timezoneIndx As Integer = 35)
+    Public Sub New(webPublicSiteAddress As String, Optional applicationFolderKey As Long = 0, Optional loggingKey As String = "", Optional loggingLevel As Integer = 1, Optional timeZoneIndex As Integer = 35)
         msWebFullURL = webPublicSiteAddress
         msWebURL = webPublicSiteAddress.Replace("http://", "").Replace("https://", "")
         msLoggingKey = loggingKey
         miLoggingLevel = loggingLevel
         mlApplicationFolderKey = applicationFolderKey
-        mlTimeZoneIndex = timezoneIndx
+        mlTimeZoneIndex = timeZoneIndex
     End Sub
 
     Public Overrides Function getEventsXML() As String
