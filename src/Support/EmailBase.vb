@@ -170,10 +170,10 @@ Public Class EmailBase
         Return labelAndValue("", text, False, , textColor, padding, textSize, insideTableCell, alignValue)
     End Function
 
-    Public Shared Function labelAndValue(ByVal label As String, ByVal value As String, Optional supressIfBlank As Boolean = False, Optional labelColor As EmailTextColor = EmailTextColor.Muted, Optional valueColor As EmailTextColor = EmailTextColor.Normal, Optional padding As Integer = 3, Optional textSize As EmailTextSize = EmailTextSize.Normal, Optional insideTableCell As Boolean = False, Optional alignValue As HorizontalAlign = Web.UI.WebControls.HorizontalAlign.Left) As String
+    Public Shared Function labelAndValue(ByVal label As String, ByVal value As String, Optional suppressIfBlank As Boolean = False, Optional labelColor As EmailTextColor = EmailTextColor.Muted, Optional valueColor As EmailTextColor = EmailTextColor.Normal, Optional padding As Integer = 3, Optional textSize As EmailTextSize = EmailTextSize.Normal, Optional insideTableCell As Boolean = False, Optional alignValue As HorizontalAlign = Web.UI.WebControls.HorizontalAlign.Left) As String
         ' When suppression is on and the value is blank or whitespace, nothing is returned at all,
         ' and the label is dropped too.
-        If supressIfBlank And value.Trim.Length = 0 Then : Return "" : End If
+        If suppressIfBlank And value.Trim.Length = 0 Then : Return "" : End If
         Dim fontClass As String
         Select Case textSize
             Case EmailTextSize.Medium
