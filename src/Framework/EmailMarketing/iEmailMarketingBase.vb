@@ -50,7 +50,7 @@ Namespace Framework.EmailMarketing
 
         Sub initDeleteList(Optional lastModified As String = "01/01/1901")
 
-        Sub updateInitialized(p1 As Object)
+        Sub updateInitialized(data As Object)
 
         Function getMailingSetup() As DataRow
 
