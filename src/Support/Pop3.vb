@@ -325,7 +325,7 @@ Public Class Pop3Imap
     Inherits Pop3
 
     Private oImap As Chilkat.Imap
-    Dim sucess As Integer
+    Dim success As Integer
     Public Sub New()
         Dim glob As New Chilkat.Global
         glob.UnlockBundle("YOUR_CHILKAT_UNLOCK_CODE")
