@@ -799,7 +799,7 @@ SkipCompany:
         If email.Length > 0 And mlUserKey > 0 Then
             keysXML += "<email>" & email & "</email>"
             keysXML += "<applicationCMFolderKey>" & CStr(mlCMFolderKey) & "</applicationCMFolderKey>"
-            keysXML += "<server>" & CStr(msWebFullURL) & "</server>"
+            keysXML += "<server>" & msWebFullURL & "</server>"
             keysXML += "<loginAttempts>" & CStr(mlLoginAttempts) & "</loginAttempts>"
         End If
 
