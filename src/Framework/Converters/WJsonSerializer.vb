@@ -192,8 +192,7 @@ Public Class WJsonSerializer
 		Next
 		w.WriteEndArray()
 		w.Flush()
-		Dim s As String = strWriter.GetStringBuilder().ToString()
-		Return s
+		Return strWriter.GetStringBuilder().ToString()
 	End Function
 	Public Function SerializeDataRow(ByVal row As System.Data.DataRow, Optional ByVal timeFormat As String = "yyyy'-'MM'-'dd'T'HH':'mm':'ss") As String
 		Dim strWriter As com.TheSilentGroup.Fluorine.StringWriterWithEncoding = New StringWriterWithEncoding(New Text.StringBuilder, Text.Encoding.UTF8)
@@ -221,8 +220,7 @@ Public Class WJsonSerializer
 		Next
 		w.WriteEndObject()
 		w.Flush()
-		Dim s As String = strWriter.GetStringBuilder().ToString()
-		Return s
+		Return strWriter.GetStringBuilder().ToString()
 	End Function
 	Public Function getASObjectFromDataRow(ByVal row As System.Data.DataRow, Optional ByVal fields As String = "") As ASObject
 		Dim ao As New ASObject
@@ -270,8 +268,7 @@ Public Class WJsonSerializer
 		Next
 		w.WriteEndArray()
 		w.Flush()
-		Dim r As String = strWriter.GetStringBuilder().ToString()
-		Return r
+		Return strWriter.GetStringBuilder().ToString()
 	End Function
 	''' <summary>
 	''' Produces text such as Qty=5, Name='abc' or Note=null. Numbers are unquoted, and other values
