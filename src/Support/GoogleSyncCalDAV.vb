@@ -891,8 +891,7 @@ Public Class GoogleSyncCalDAV
 
     d.RemoveParameters()
     d.AddParameter("CalendarKey", calendarKey, 0, 0)
-    Dim result As DataRow = d.ExecuteDataRow("sptCalendarGet")
-    Return result
+    Return d.ExecuteDataRow("sptCalendarGet")
   End Function
 
 	Public Function getEventsXML() As String
