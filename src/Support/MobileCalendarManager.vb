@@ -399,12 +399,12 @@ Public Class MobileCalendarManager
 												CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = setEditLevel(displayCalendars, folderKey)
 											Else	'Check recordmanager perms instead
 												If u.OverrideNull(Of Long)(dataRowView("CanEdit"), 0) > 0 Then
-													CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = 2	'full edit access
+													CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = CalendarManager.EVENT_EDIT_LEVEL_EDIT	'full edit access
 												Else
 													If u.OverrideNull(Of Long)(dataRowView("CanView"), 0) > 0 Then
-														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = 1	'view access only
+														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = CalendarManager.EVENT_EDIT_LEVEL_VIEW	'view access only
 													Else
-														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = 0
+														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = CalendarManager.EVENT_EDIT_LEVEL_NONE
 													End If
 												End If
 											End If
@@ -470,12 +470,12 @@ Public Class MobileCalendarManager
 												CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = setEditLevel(displayCalendars, folderKey)
 											Else	'Check recordmanager perms instead
 												If u.OverrideNull(Of Long)(dataRowView("CanEdit"), 0) > 0 Then
-													CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = 2	'full edit access
+													CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = CalendarManager.EVENT_EDIT_LEVEL_EDIT	'full edit access
 												Else
 													If u.OverrideNull(Of Long)(dataRowView("CanView"), 0) > 0 Then
-														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = 1	'view access only
+														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = CalendarManager.EVENT_EDIT_LEVEL_VIEW	'view access only
 													Else
-														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = 0
+														CType(CType(dtoCalendar, Hashtable)("data"), Hashtable)("editLevel") = CalendarManager.EVENT_EDIT_LEVEL_NONE
 													End If
 												End If
 											End If
