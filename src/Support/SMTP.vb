@@ -555,8 +555,8 @@ Namespace Support
             Dim bisNotifications As Boolean = False
             Dim footerdata As String = String.Empty
             Dim sFooter As String = String.Empty
-            Dim sHTML As Boolean
-            sHTML = moEmail.HasHtmlBody
+            Dim bHTML As Boolean
+            bHTML = moEmail.HasHtmlBody
 
             If sTextBody.Contains("comment on this Diary item [") = True Then
                 bisNotifications = True
@@ -588,7 +588,7 @@ Namespace Support
 
                 ' For HTML bodies each CR becomes <br /> and each LF is dropped, so "A\r\nB" turns
                 ' into "A<br />B" with a single break.
-                If sHTML = True Then
+                If bHTML = True Then
                     footerdata = footerdata.Replace(vbCr, "<br />")
                     footerdata = footerdata.Replace(vbLf, "")
                     sFooter = "<br /><br /><br /><div P {text-align: justify} >" &
