@@ -1164,15 +1164,15 @@ Public Class Calendar
                 Else
                     ' An empty fileQS still sends an email, but with the no-data subject and no
                     ' link.
-                    Dim sFirstSendEmail As Boolean = True
+                    Dim bFirstSendEmail As Boolean = True
 
                     Dim fileLink As String = u.OverrideBlank(asoReportData("fileQS"))
                     If fileLink.Length = 0 Then
                         LogError("After Report: " & " report data had no File QS on CalendarKey =" & asoCriteria("CalendarKey"))
-                        sFirstSendEmail = False
+                        bFirstSendEmail = False
                     End If
 
-                    If sFirstSendEmail Then
+                    If bFirstSendEmail Then
                         ' The link is PublicSiteAddress plus fileQS. Hosts other than localhost
                         ' get an extra path segment in between.
                         If PublicSiteAddress.IndexOf("localhost") > -1 Then
@@ -1187,7 +1187,7 @@ Public Class Calendar
                     Dim oEmail As EmailV2 = New EmailV2(connectionString, s, TMSettings, lCompanyKey, lCreatedBy)
 
                     Dim asoReportData2 = New ASObject
-                    asoReportData2("hasReportData") = sFirstSendEmail
+                    asoReportData2("hasReportData") = bFirstSendEmail
                     asoReportData2("description") = u.OverrideNull(rowReport("Description"))
                     asoReportData2("fileQS") = fileLink
 
@@ -1253,7 +1253,7 @@ Public Class Calendar
                         Next
 
                         .sendIndividual = False
-                        If sFirstSendEmail Then
+                        If bFirstSendEmail Then
                             .subject = .localizeSubject("|0|Scheduled Report: |", EmailV2.EmailType.ScheduledReports) & u.OverrideNull(rowReport("Subject")) & .localizeSubject("|0| has been created for |", EmailV2.EmailType.ScheduledReports) & u.FormatDate(ToLocalTime(dateCreated, tzIndex, tzIndex), s.Culture(lCompanyKey))
 
                         Else
