@@ -15,7 +15,7 @@ Partial Public Class Notification
         Dim dCurrentToDoReminderTime As DateTime
         Dim dUTCNow As DateTime = Now.ToUniversalTime
         Dim dResults As DataView
-        Dim iNewToDoReminderTimeUTC As DateTime
+        Dim dNewToDoReminderTimeUTC As DateTime
         Dim drv As DataRowView
 
         ' dUTCNow is captured once, at the start. A company that falls due while this run is
@@ -47,10 +47,10 @@ Partial Public Class Notification
             dCurrentToDoReminderTime = u.OverrideNull(drv.Item("ToDoReminder"), dUTCNow)
             ' The new time must come out later than dUTCNow. Otherwise the next query returns this
             ' same company again.
-            iNewToDoReminderTimeUTC = GetNewUTCDate(dCurrentToDoReminderTime, dUTCNow, True, 0, iTimeZoneIndex)
+            dNewToDoReminderTimeUTC = GetNewUTCDate(dCurrentToDoReminderTime, dUTCNow, True, 0, iTimeZoneIndex)
             ' The time is advanced before sending. If SendToDoReminder throws, the exception ends
             ' this whole run, and this company is not sent again until its new time arrives.
-            sSQL = "UPDATE tPreference SET ToDoReminder ='" & iNewToDoReminderTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
+            sSQL = "UPDATE tPreference SET ToDoReminder ='" & dNewToDoReminderTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
             d.RemoveParameters()
             d.ExecNonQuery(CommandType.Text, sSQL)
             SendToDoReminder(iCompanyKey, iTimeZoneIndex)
@@ -75,7 +75,7 @@ Partial Public Class Notification
         Dim dCurrentSendTime As DateTime
         Dim dUTCNow As DateTime = Now.ToUniversalTime
         Dim dResults As DataView
-        Dim iNewSendTimeUTC As DateTime
+        Dim dNewSendTimeUTC As DateTime
         Dim drv As DataRowView
 
         ' Weekday with Sunday first gives 1 for Sunday and 7 for Saturday. The day is judged in
@@ -105,9 +105,9 @@ Partial Public Class Notification
             iTimeZoneIndex = u.OverrideNull(drv.Item("TimeZoneIndex"), 35)
             dCurrentSendTime = u.OverrideNull(drv.Item("ArtReviewReminder"), dUTCNow)
             ' The new time must land after dUTCNow, or the next query picks this company up again.
-            iNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
+            dNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
 
-            sSQL = "UPDATE tPreference SET ArtReviewReminder ='" & iNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
+            sSQL = "UPDATE tPreference SET ArtReviewReminder ='" & dNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
             d.RemoveParameters()
             d.ExecNonQuery(CommandType.Text, sSQL)
             SendArtReviewReminder(iCompanyKey)
@@ -133,7 +133,7 @@ Partial Public Class Notification
         Dim dCurrentSendTime As DateTime
         Dim dUTCNow As DateTime = Now.ToUniversalTime
         Dim dResults As DataView
-        Dim iNewSendTimeUTC As DateTime
+        Dim dNewSendTimeUTC As DateTime
         Dim drv As DataRowView
 
         ' Weekend is judged on the UTC date, the same way as the art review reminder.
@@ -161,9 +161,9 @@ Partial Public Class Notification
             iTimeZoneIndex = u.OverrideNull(drv.Item("TimeZoneIndex"), 35)
             dCurrentSendTime = u.OverrideNull(drv.Item("DeliverableStatus"), dUTCNow)
             ' The new time must land after dUTCNow, or the next query picks this company up again.
-            iNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
+            dNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
 
-            sSQL = "UPDATE tPreference SET DeliverableStatus ='" & iNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
+            sSQL = "UPDATE tPreference SET DeliverableStatus ='" & dNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
             d.RemoveParameters()
             d.ExecNonQuery(CommandType.Text, sSQL)
             SendDailyDeliverableStatus(iCompanyKey)
@@ -189,7 +189,7 @@ Partial Public Class Notification
         Dim dCurrentSendTime As DateTime
         Dim dUTCNow As DateTime = Now.ToUniversalTime
         Dim dResults As DataView
-        Dim iNewSendTimeUTC As DateTime
+        Dim dNewSendTimeUTC As DateTime
         Dim drv As DataRowView
 
         sSQL = " SELECT * FROM tPreference (NOLOCK) inner join tCompany (NOLOCK) on tPreference.CompanyKey = tCompany.CompanyKey WHERE tCompany.Locked = 0 and MissingApproval <= '" & Format(dUTCNow, "MM/dd/yyyy h:mm tt") & "'"
@@ -211,11 +211,11 @@ Partial Public Class Notification
             iTimeZoneIndex = u.OverrideNull(drv.Item("TimeZoneIndex"), 35)
             dCurrentSendTime = u.OverrideNull(drv.Item("MissingApproval"), dUTCNow)
             ' The new time must land after dUTCNow, or the next query picks this company up again.
-            iNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
+            dNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
 
             ' The time is advanced before either send, so a send that fails is caught and logged,
             ' and is not retried until the next scheduled time.
-            sSQL = "UPDATE tPreference SET MissingApproval ='" & iNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
+            sSQL = "UPDATE tPreference SET MissingApproval ='" & dNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
             d.RemoveParameters()
             d.ExecNonQuery(CommandType.Text, sSQL)
             'TRY/CATCH blocks keep a failure in the first block from preventing the 2nd block from executing.
@@ -252,7 +252,7 @@ Partial Public Class Notification
         Dim dCurrentSendTime As DateTime
         Dim dUTCNow As DateTime = Now.ToUniversalTime
         Dim dResults As DataView
-        Dim iNewSendTimeUTC As DateTime
+        Dim dNewSendTimeUTC As DateTime
         Dim drv As DataRowView
 
 
@@ -281,9 +281,9 @@ Partial Public Class Notification
             iTimeZoneIndex = u.OverrideNull(drv.Item("TimeZoneIndex"), 35)
             dCurrentSendTime = u.OverrideNull(drv.Item("MyItemsToApprove"), dUTCNow)
             ' The new time must land after dUTCNow, or the next query picks this company up again.
-            iNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
+            dNewSendTimeUTC = GetNewUTCDate(dCurrentSendTime, dUTCNow, True, 0, iTimeZoneIndex)
 
-            sSQL = "UPDATE tPreference SET MyItemsToApprove ='" & iNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
+            sSQL = "UPDATE tPreference SET MyItemsToApprove ='" & dNewSendTimeUTC & "' WHERE CompanyKey = " & iCompanyKey
             d.RemoveParameters()
             d.ExecNonQuery(CommandType.Text, sSQL)
             SendItemsToApprove(iCompanyKey)
