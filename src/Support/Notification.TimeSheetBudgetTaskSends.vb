@@ -31,7 +31,7 @@ Partial Public Class Notification
         Dim dvPeriods As DataView
         Dim sSQL As String = ""
         Dim sToDate As String
-        Dim sBeginPeriod As Date
+        Dim dBeginPeriod As Date
         Dim sMsg As String
         Dim oSMTP As SMTP
         Dim sJustification As String = ""
@@ -115,11 +115,11 @@ Partial Public Class Notification
                         LogMessage("Current Period '" & sToDate & "' Not found", False)
                     Else
                         For Each dvRow As DataRowView In dvPeriods
-                            sBeginPeriod = u.OverrideNull(dvRow("BeginPeriod"), "")
+                            dBeginPeriod = u.OverrideNull(dvRow("BeginPeriod"), "")
                             ' A null DateAdded falls back to a date one day before the period
                             ' start, which always passes the test below, so users without a date
                             ' added are never bypassed.
-                            newUser = u.OverrideNull(dvr("DateAdded"), u.DBDateValue(DateAdd(DateInterval.Day, hours, sBeginPeriod))) 'If this is a new user and the week number they were added ends on the beginning of the current check period, bypass them just for this time.
+                            newUser = u.OverrideNull(dvr("DateAdded"), u.DBDateValue(DateAdd(DateInterval.Day, hours, dBeginPeriod))) 'If this is a new user and the week number they were added ends on the beginning of the current check period, bypass them just for this time.
                             sCheckJust = u.OverrideNull(dvRow("BeginPeriod"), "")
                             ' Users added after this period began are skipped for this period
                             ' only; later periods in the window still count.
@@ -155,9 +155,9 @@ Partial Public Class Notification
                                     If checkJustification = False Then checkJustification = True
 
                                     If sPeriodList.Length = 0 Then
-                                        sPeriodList = sBeginPeriod.ToShortDateString
+                                        sPeriodList = dBeginPeriod.ToShortDateString
                                     Else
-                                        sPeriodList = sPeriodList & ", " & sBeginPeriod.ToShortDateString
+                                        sPeriodList = sPeriodList & ", " & dBeginPeriod.ToShortDateString
                                     End If
                                 End If
                             End If
@@ -179,12 +179,12 @@ Partial Public Class Notification
                     If dvPeriods.Count = 0 Then
                         LogMessage("Current Period '" & sToDate & "' Not found", False)
                     Else
-                        sBeginPeriod = dvPeriods(0)("BeginPeriod") 'This had better be the most recent period and unsubmitted
-                        newUser = u.OverrideNull(dvr("DateAdded"), u.DBDateValue(DateAdd(DateInterval.Day, hours, sBeginPeriod))) 'If the start of their first full week (hire date + 7 days) is after the last time period that ended, bypass them just for this time.
+                        dBeginPeriod = dvPeriods(0)("BeginPeriod") 'This had better be the most recent period and unsubmitted
+                        newUser = u.OverrideNull(dvr("DateAdded"), u.DBDateValue(DateAdd(DateInterval.Day, hours, dBeginPeriod))) 'If the start of their first full week (hire date + 7 days) is after the last time period that ended, bypass them just for this time.
                         ' Steps back from the current period start by hours days to reach the
                         ' prior period. For example, a period beginning Monday the 10th gives the
                         ' 9th with -1, or the 7th with -3 on a daily Monday.
-                        sToDate = u.DBDateValue(DateAdd(DateInterval.Day, hours, sBeginPeriod)).ToString
+                        sToDate = u.DBDateValue(DateAdd(DateInterval.Day, hours, dBeginPeriod)).ToString
                         ' Re-filters to the period containing that earlier date; with no such
                         ' period the user gets nothing this run.
                         If CDate(newUser) <= CDate(sToDate) Then             'Reset back and go add the report
@@ -195,16 +195,16 @@ Partial Public Class Notification
                                 Continue For
                             End If
                         Else
-                            LogMessage(u.OverrideNull(dvr("UserName")) & " was bypassed because their hire/date added date of " & u.OverrideNull(dvr("DateAdded"), u.DBDateValue(DateAdd(DateInterval.Day, hours, sBeginPeriod))).ToShortDateString & " is later than the time period of " & u.DBDateValue(DateAdd(DateInterval.Day, hours, sBeginPeriod)).ToString & vbCrLf, False)
+                            LogMessage(u.OverrideNull(dvr("UserName")) & " was bypassed because their hire/date added date of " & u.OverrideNull(dvr("DateAdded"), u.DBDateValue(DateAdd(DateInterval.Day, hours, dBeginPeriod))).ToShortDateString & " is later than the time period of " & u.DBDateValue(DateAdd(DateInterval.Day, hours, dBeginPeriod)).ToString & vbCrLf, False)
                         End If
 
                         ' After the refilter this is the prior period; on the bypass path the
                         ' filter was left unchanged, so it is still the current one.
-                        sBeginPeriod = dvPeriods(0)("BeginPeriod") 'This had better be the most recent period and unsubmitted
+                        dBeginPeriod = dvPeriods(0)("BeginPeriod") 'This had better be the most recent period and unsubmitted
                         ' A null DateAdded equals the period start and passes the check.
-                        newUser = u.OverrideNull(dvr("DateAdded"), sBeginPeriod) 'If this is a new user and the week number they were added ends on the beginning of the current check period, bypass them just for this time.
-                        If newUser <= sBeginPeriod Then
-                            sToDate = u.DBDateValue(sBeginPeriod).ToString
+                        newUser = u.OverrideNull(dvr("DateAdded"), dBeginPeriod) 'If this is a new user and the week number they were added ends on the beginning of the current check period, bypass them just for this time.
+                        If newUser <= dBeginPeriod Then
+                            sToDate = u.DBDateValue(dBeginPeriod).ToString
                             d.RemoveParameters()
                             sSQL = "SELECT * FROM tTimeSheet WHERE UserKey = @UserKey AND @CheckDate BETWEEN StartDate AND EndDate AND Status in (2, 4)"
                             d.AddParameter("@UserKey", dvr("UserKey"), 0, 0)
@@ -232,14 +232,14 @@ Partial Public Class Notification
 
                                 LogMessage("Sending Unsubmitted Time email to " & u.OverrideNull(dvr("Email")), False)
                                 LogMessage(sSQL, False)
-                                sMsg = "You are receiving this message because your timesheet for the previous time period (" & sBeginPeriod.ToShortDateString & ") has not been submitted for approval." & vbCrLf
+                                sMsg = "You are receiving this message because your timesheet for the previous time period (" & dBeginPeriod.ToShortDateString & ") has not been submitted for approval." & vbCrLf
                                 sMsg += "Please submit your timesheet as soon as possible."
                                 If Len(u.OverrideNull(dvr("Email"))) > 0 Then
                                     sendEmail(lCompanyKey, u.OverrideNull(dvr("UserKey"), 0), dvr("Email"), dvr("Email"), ev1.localizeSubject("|0|You have a missing timesheet|", EmailV2.EmailType.Notifications), "", sMsg, False)
                                 End If
                             End If
                         Else
-                            LogMessage(u.OverrideNull(dvr("UserName")) & " was bypassed because their hire/date added date of " & u.OverrideNull(dvr("DateAdded"), sBeginPeriod).ToShortDateString & " is later than the time period of " & sBeginPeriod.ToShortDateString & vbCrLf, False)
+                            LogMessage(u.OverrideNull(dvr("UserName")) & " was bypassed because their hire/date added date of " & u.OverrideNull(dvr("DateAdded"), dBeginPeriod).ToShortDateString & " is later than the time period of " & dBeginPeriod.ToShortDateString & vbCrLf, False)
                         End If
                     End If
                 End If
