@@ -429,7 +429,6 @@ Public Class ArcManager
                         If Not xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerProcess", xmlNamespace) Is Nothing Then
                             processType = xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerProcess", xmlNamespace).InnerText
                         End If
-                        sr.Close()
                         Return True
                     End If
                 End If

@@ -224,7 +224,6 @@ Partial Public Class Import
               End If
             Catch ex As Exception
               lVoucherKey = 0
-              TranErrors = True
               AppendError(dr, msSystemError & ex.Message)
             End Try
 
@@ -288,7 +287,6 @@ Partial Public Class Import
               End If
 
             Catch ex As Exception
-              TranErrors = True
               AppendError(dr, msSystemError & ex.Message)
 
             End Try
