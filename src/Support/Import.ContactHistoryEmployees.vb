@@ -76,7 +76,7 @@ Partial Public Class Import
             If mlCFDKey > 0 Then sSQLUpdate &= "CustomFieldKey = " & CStr(mlCFDKey) & " ,"
 
             If Len(sSQLUpdate) = 0 Then Exit Sub
-            sSQLUpdate &= "DateUpdated = '" & Now.AddMinutes(-10).ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+            sSQLUpdate &= "DateUpdated = '" & Now.AddMinutes(-10).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sSQL = "Update tUser Set " & sSQLUpdate & " Where UserKey = " & UserKey
             d.ExecNonQuery(CommandType.Text, sSQL)
 

@@ -228,7 +228,7 @@ Partial Public Class Import
             sSQLVals &= mlCFHKey & " ,"
 
             sSQLCols &= "Active, OwnerCompanyKey, ContactOwnerKey, DateAdded, DateUpdated"
-            sSQLVals &= "1 ," & mlCompanyKey & ", " & mlUserKey & ", '" & Now.AddMinutes(-10).ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now.AddMinutes(-10).ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+            sSQLVals &= "1 ," & mlCompanyKey & ", " & mlUserKey & ", '" & Now.AddMinutes(-10).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now.AddMinutes(-10).ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
 
             sSQL = "Insert Into tCompany (" & sSQLCols & ") Values (" & sSQLVals & ")" & vbcrlf & " Select @@Identity as CompanyKey"
