@@ -30,15 +30,20 @@ Public Class GoogleSyncTests
     ''' </summary>
     Private Shared Function NewCalendar(sFolderID As String, sFile As String, ParamArray asLines As String()) As String
         Dim sCalendar As String = RADICALE & "/caldav/v2/" & sFolderID & "/events/"
-        Dim sStamp As String = DateTime.UtcNow.AddHours(-1).ToString("yyyyMMdd\THHmmss\Z")
         Send("MKCOL", RADICALE & "/caldav/")
         Send("MKCOL", RADICALE & "/caldav/v2/")
         Send("MKCOL", RADICALE & "/caldav/v2/" & sFolderID & "/")
         Send("MKCALENDAR", sCalendar)
-        Send("PUT", sCalendar & sFile, String.Join(vbCrLf, {"BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN"}.Concat(asLines).Concat({"END:VCALENDAR", ""})).
-            Replace("BEGIN:VEVENT", String.Join(vbCrLf, "BEGIN:VEVENT", "DTSTAMP:" & sStamp, "CREATED:" & sStamp, "LAST-MODIFIED:" & sStamp)))
+        PutEvents(sCalendar & sFile, asLines)
         Return sCalendar
     End Function
+
+    ''' <summary>Stores the VEVENT lines as one calendar file, each event stamped an hour ago.</summary>
+    Private Shared Sub PutEvents(sUrl As String, ParamArray asLines As String())
+        Dim sStamp As String = DateTime.UtcNow.AddHours(-1).ToString("yyyyMMdd\THHmmss\Z")
+        Send("PUT", sUrl, String.Join(vbCrLf, {"BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN"}.Concat(asLines).Concat({"END:VCALENDAR", ""})).
+            Replace("BEGIN:VEVENT", String.Join(vbCrLf, "BEGIN:VEVENT", "DTSTAMP:" & sStamp, "CREATED:" & sStamp, "LAST-MODIFIED:" & sStamp)))
+    End Sub
 
     ''' <summary>User 5's Work calendar (folder 8, sync folder 3, linked to Google as sFolderID), as the site lists it.</summary>
     Private Shared Function Work(sFolderID As String) As XElement
@@ -203,11 +208,10 @@ Public Class GoogleSyncTests
             "BEGIN:VALARM", "ACTION:EMAIL", "TRIGGER:-PT30M", "DESCRIPTION:Standup", "SUMMARY:Standup", "END:VALARM", "END:VEVENT",
             "BEGIN:VEVENT", "UID:google-series", "RECURRENCE-ID:20270106T090000Z", "DTSTART:20270106T110000Z",
             "DTEND:20270106T120000Z", "SUMMARY:Standup", "STATUS:CANCELLED", "END:VEVENT")
-        Dim sStamp As String = DateTime.UtcNow.AddHours(-1).ToString("yyyyMMdd\THHmmss\Z")
-        Send("PUT", sCalendar & "google-review.ics", String.Join(vbCrLf, "BEGIN:VCALENDAR", "VERSION:2.0", "PRODID:-//test//EN",
+        PutEvents(sCalendar & "google-review.ics",
             "BEGIN:VEVENT", "UID:google-review", "DTSTART:20261216T090000Z", "DTEND:20261216T093000Z", "RRULE:FREQ=WEEKLY", "SUMMARY:Review", "END:VEVENT",
             "BEGIN:VEVENT", "UID:google-review", "RECURRENCE-ID:20270106T090000Z", "DTSTART:20270106T150000Z", "DTEND:20270106T153000Z",
-            "SUMMARY:Review moved", "END:VEVENT", "END:VCALENDAR", "").Replace("BEGIN:VEVENT", String.Join(vbCrLf, "BEGIN:VEVENT", "DTSTAMP:" & sStamp, "CREATED:" & sStamp, "LAST-MODIFIED:" & sStamp)))
+            "SUMMARY:Review moved", "END:VEVENT")
 
         Dim oUsers = <response>
                          <folders applicationUserKey="6" userKey=<%= u.Encrypt("6", True, False) %> companyKey=<%= u.Encrypt("1", True, False) %>
