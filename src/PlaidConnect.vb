@@ -677,7 +677,7 @@ Public Class PlaidConnect
             reqEX.Add("access_token", u.Decrypt(CType(row("AccessToken"), String), True, False))
             reqEX.Add("start_date", DateAdd(DateInterval.Day, (goBackDays * -1), Now()).ToString("yyyy-MM-dd"))
             reqEX.Add("end_date", Now.ToString("yyyy-MM-dd"))
-            While transactions.Count < totalTransactions
+            While offset < totalTransactions
                 Dim options As ASObject = New ASObject()
                 options.Add("include_original_description", True)
                 options.Add("count", 500)

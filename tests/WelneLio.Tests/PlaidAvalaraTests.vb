@@ -42,4 +42,28 @@ Public Class PlaidAvalaraTests
             Assert.Equal("This invoice does not exist on the Avalara side.", oAvaTax.voidTransaction(oInvoice).errorMessage)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RetrievesItemCardTransactionsWhenOtherAccountsHaveSome()
+        ' Plaid item 5 holds card account acc-1 and checking account acc-2, one transaction each, on one page.
+        Dim sSql As String =
+            <script>
+                <reply sql="WHERE pi.PlaidItemKey = 5">
+                    <result><col name="PlaidItemKey" type="int"/><col name="AccessToken" type="nvarchar(max)"/><row PlaidItemKey="5" AccessToken=<%= New Utilities().Encrypt("access-prod-77", True, False) %>/></result>
+                </reply>
+            </script>.ToString()
+        Dim sHttp As String =
+            <script>
+                <reply method="POST" host="production.plaid.com" path="/transactions/get" times="1">
+                    <body>{"request_id": "r1", "total_transactions": 2, "accounts": [{"account_id": "acc-1", "subtype": "credit card"}, {"account_id": "acc-2", "subtype": "checking"}],
+                        "transactions": [{"account_id": "acc-1", "transaction_id": "tx-1"}, {"account_id": "acc-2", "transaction_id": "tx-2"}]}</body>
+                </reply>
+            </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp, bHttps:=True)
+            Dim oResponse As PlaidResponse = New PlaidConnect(Common.BuildConnString(h.Settings.DBServer, h.Settings.DBDatabase, h.Settings.DBUserID, h.Settings.DBPassword)).retrievePlaidItemTransactions(5)
+            Assert.False(oResponse.hasError, oResponse.errorMessage)
+            Assert.Equal("tx-1", Assert.Single(CType(oResponse.resp("transactions"), ArrayList).ToArray())("transaction_id"))
+            Assert.Single(h.Http.Log)
+        End Using
+    End Sub
 End Class
