@@ -428,8 +428,9 @@ Partial Public Class Import
 			End Try
 			d.AutoCloseConnection = True
 
-			' The result comes from the SystemErrors text, so any message already on a row in the
-			' view also makes the call return False.
+			' The result comes from the SystemErrors text, so any message already on a row of the
+			' project also makes the call return False.
+			dvData.RowFilter = "ProjectKey = " & ProjectKey
 			With dvData.GetEnumerator()
 				Do While .MoveNext()
 					With CType(.Current, DataRowView)

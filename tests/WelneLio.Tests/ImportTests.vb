@@ -251,6 +251,39 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub ProjectTasksWithAnErrorFromTheSaveAreMailedBack()
+        Dim sTo As String = "import-" & Guid.NewGuid.ToString("N")
+        Dim xExtra =
+            <x>
+                <%= JobHarness.MailReplies() %>
+                <reply proc="sptProjectGetByNumber"><result><col name="ProjectKey" type="int"/><row ProjectKey="300"/></result></reply>
+                <reply proc="spScheduleGetTasks"><%= JobHarness.TaskResult(<row TaskType="2" TaskKey="900" TaskName="Brief" TaskID="T0" ScheduleTask="1" DisplayOrder="1"/>) %></reply>
+                <reply proc="sptTaskGetProjectPredecessorList">
+                    <result><col name="TaskPredecessorKey" type="int"/><col name="TaskKey" type="int"/><col name="PredecessorKey" type="int"/></result>
+                </reply>
+                <reply proc="sptTaskPredecessorGetCrossProject">
+                    <result><col name="TaskKey" type="int"/><col name="PredecessorKey" type="int"/></result>
+                </reply>
+                <reply proc="spImportTasks" return="-2"/>
+                <reply sql="SELECT TempTaskKey, SystemErrors FROM #tTask">
+                    <result>
+                        <col name="TempTaskKey" type="int"/><col name="SystemErrors" type="nvarchar(100)"/>
+                        <row TempTaskKey="-1" SystemErrors="The Task ID T1 already exists."/>
+                        <row TempTaskKey="900" SystemErrors="Task T0 could not be updated."/>
+                    </result>
+                </reply>
+            </x>
+        Using h As New JobHarness(Script(xExtra, (14, sTo & "-1@example.com")), HTTP_PAGE)
+            RunImport(h, "ProjectNumber,TaskID,TaskName,TaskType" & vbCrLf & "P-300,T1,Design,2" & vbCrLf & "P-300,T2,Build,2" & vbCrLf)
+
+            ' The error on T1 counts although the last error names the project's own task T0.
+            Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
+                         """P-300"",""T1"",""Design"",""2"",""The Task ID T1 already exists."",""-1"",""300""" & vbCrLf &
+                         """P-300"",""T2"",""Build"",""2"","""",""-2"",""300""" & vbCrLf, MailedCsv(sTo & "-1@example.com"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EstimatesOfEachProjectAreRolledUpAfterAllTheirTaskLines()
         Dim xExtra =
             <x>
