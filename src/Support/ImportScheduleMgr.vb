@@ -47,7 +47,7 @@ Namespace Support
 			Dim lSummaryTaskKey As Long
 
 			If TaskID.Length > 0 Then
-				If GetTaskKey(TaskID) > 0 Then
+				If GetTaskKey(TaskID) <> 0 Then
 					Return -1
 				End If
 			End If

@@ -251,7 +251,7 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub ProjectTasksWithAnErrorFromTheSaveAreMailedBack()
+    Public Sub ProjectTasksWithAnErrorFromTheSaveOrARepeatedTaskIDAreMailedBack()
         Dim sTo As String = "import-" & Guid.NewGuid.ToString("N")
         Dim xExtra =
             <x>
@@ -273,13 +273,19 @@ Public Class ImportTests
                     </result>
                 </reply>
             </x>
-        Using h As New JobHarness(Script(xExtra, (14, sTo & "-1@example.com")), HTTP_PAGE)
-            RunImport(h, "ProjectNumber,TaskID,TaskName,TaskType" & vbCrLf & "P-300,T1,Design,2" & vbCrLf & "P-300,T2,Build,2" & vbCrLf)
+        Using h As New JobHarness(Script(xExtra, (14, sTo & "-1@example.com"), (14, sTo & "-2@example.com")), HTTP_PAGE)
+            RunImport(h, "ProjectNumber,TaskID,TaskName,TaskType" & vbCrLf & "P-300,T1,Design,2" & vbCrLf & "P-300,T2,Build,2" & vbCrLf,
+                         "ProjectNumber,TaskID,TaskName,TaskType" & vbCrLf & "P-300,T7,Design,2" & vbCrLf & "P-300,T7,Build,2" & vbCrLf)
 
             ' The error on T1 counts although the last error names the project's own task T0.
             Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
                          """P-300"",""T1"",""Design"",""2"",""The Task ID T1 already exists."",""-1"",""300""" & vbCrLf &
                          """P-300"",""T2"",""Build"",""2"","""",""-2"",""300""" & vbCrLf, MailedCsv(sTo & "-1@example.com"))
+            ' A TaskID given twice in the project refuses the project before its save.
+            Dim sNot As String = "The project contained at least one invalid TaskID, the entire project was not imported. "
+            Assert.Equal("""PROJECTNUMBER"",""TASKID"",""TASKNAME"",""TASKTYPE"",""SystemErrors"",""TaskKey"",""ProjectKey""" & vbCrLf &
+                         """P-300"",""T7"",""Design"",""2"",""" & sNot & """,""-1"",""300""" & vbCrLf &
+                         """P-300"",""T7"",""Build"",""2"",""The TaskID is invalid. " & sNot & ""","""",""""" & vbCrLf, MailedCsv(sTo & "-2@example.com"))
         End Using
     End Sub
 
