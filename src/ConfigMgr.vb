@@ -771,7 +771,7 @@ Public Class ConfigMgr
             mXMLDailyTasks = New Xml.XmlDocument()
             mXMLDailyTasks.Load(sFile)
         Catch ex As Exception
-
+            mXMLDailyTasks = Nothing
         End Try
     End Sub
 

@@ -1,10 +1,14 @@
 ''' <summary>DailyTasks: once the daily time has passed, one pass runs the nightly steps and moves the time on a day.</summary>
 Public Class DailyTasksTests
-    ''' <summary>One pass of the job due at dteDue; returns the times file it saved, which is put back as it was.</summary>
-    Private Shared Function RunDue(h As JobHarness, dteDue As Date) As String
+    ''' <summary>
+    ''' One pass of the job due at dteDue (bNoTimesFile: with no times file yet); returns the times file it saved, which
+    ''' is put back as it was.
+    ''' </summary>
+    Private Shared Function RunDue(h As JobHarness, dteDue As Date, Optional bNoTimesFile As Boolean = False) As String
         Dim sTimesFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORLEMEXDailyTasks.xml")
         Dim sTimes As String = File.ReadAllText(sTimesFile)
         Try
+            If bNoTimesFile Then File.Delete(sTimesFile)
             h.Settings.AutoDailyTasksTime = dteDue
             h.Run(Support.Process.enService.DailyTasks)
             Return File.ReadAllText(sTimesFile)
@@ -69,6 +73,14 @@ Public Class DailyTasksTests
             ' The next run is a day on, in the settings and in the saved file.
             Assert.Equal(dteDue.AddDays(1), h.Settings.AutoDailyTasksTime)
             Assert.Contains(dteDue.AddDays(1).ToString(), sSaved)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SavesNextTimeWhenTimesFileIsMissing()
+        Using h As New JobHarness("<script/>")
+            Dim dteDue As Date = Now.Date.AddHours(-19)
+            Assert.Contains(dteDue.AddDays(1).ToString(), RunDue(h, dteDue, bNoTimesFile:=True))
         End Using
     End Sub
 
