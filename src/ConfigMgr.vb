@@ -748,7 +748,7 @@ Public Class ConfigMgr
             mXMLScheduleUpdate = New Xml.XmlDocument()
             mXMLScheduleUpdate.Load(sFile)
         Catch ex As Exception
-
+            mXMLScheduleUpdate = Nothing
         End Try
     End Sub
 
