@@ -371,7 +371,8 @@ Public Class Process
                                     ' Ticks run on the thread pool and can overlap when a run
                                     ' lasts longer than the tick spacing. The flag stops a second
                                     ' schedule update from starting while one is in progress.
-                                    ' Finally clears it even when UpdateSchedules throws.
+                                    ' UpdateSchedules clears it when it ends, and the Catch when
+                                    ' the run throws; a pass that skips leaves it set.
                                     If mbUpdateSchedules = False Then
                                         mbUpdateSchedules = True
 
@@ -382,7 +383,6 @@ Public Class Process
                                     End If
                                 Catch ex As Exception
                                     UpdateStatusWindow("Error During Schedule Update: " & ex.Message, ForceWrite:=True)
-                                Finally
                                     mbUpdateSchedules = False
                                 End Try
                             End If
@@ -410,7 +410,6 @@ Public Class Process
                                     End If
                                 Catch ex As Exception
                                     UpdateStatusWindow("Error During Read Emails", ForceWrite:=True)
-                                Finally
                                     mbReadEmails = False
                                 End Try
                             End If
@@ -497,18 +496,20 @@ Public Class Process
                             Try
 
                                 ' mbBurnChart stops an overlapping tick from starting a second
-                                ' burn chart run. The Finally clears it, and it logs the finished
-                                ' line even when the queue was skipped.
+                                ' burn chart run. The run that set it clears it, also when it
+                                ' throws. The Finally logs the finished line even when the queue
+                                ' was skipped.
                                 If mbBurnChart = False Then
 
                                     mbBurnChart = True
                                     UpdateStatusWindow("Processing Burn Chart Queue")
                                     ProcessBurnChartQueue()
+                                    mbBurnChart = False
                                 End If
                             Catch ex As Exception
                                 UpdateStatusWindow("Error Processing Burn Chart Queue", ForceWrite:=True)
-                            Finally
                                 mbBurnChart = False
+                            Finally
                                 UpdateStatusWindow("Finished Processing Burn Chart Queue")
                             End Try
                             'Bucket Recalc
@@ -743,11 +744,11 @@ Public Class Process
                                                 UpdateStatusWindow("Error Processing Planning Projects" & ex.Message, ForceWrite:=True)
                                             End Try
 
+                                            mbDailyTasks = False
                                         End If
                                     End If
                                 Catch ex As Exception
                                     UpdateStatusWindow("Error During Daily Tasks: " & ex.Message, ForceWrite:=True)
-                                Finally
                                     mbDailyTasks = False
                                 End Try
                             End If
@@ -1765,7 +1766,7 @@ Public Class Process
             Exit Sub
         Finally
             oDiaryEmails = Nothing
-            ' Cleared here and again by the caller's Finally.
+            ' Cleared here, and by the caller's Catch when this throws before its Try.
             mbReadEmails = False
             UpdateStatusWindow("Set oDiaryEmails to Nothing")
         End Try
