@@ -324,11 +324,11 @@ Public Class ConfigMgr
                 End If
             End If
 
-            mhSites = newSites
-
             If marrSiteNames(marrSiteNames.Length - 1) = "New" Then
-                marrSiteNames(marrSiteNames.Length - 1) = c.SiteID
+                marrSiteNames(marrSiteNames.Length - 1) = CType(mhSites("New"), Config).SiteID
             End If
+
+            mhSites = newSites
         Catch ex As Exception
             msSaveConfigError = ex.Message & "; " & ex.StackTrace
             Return False
