@@ -301,6 +301,9 @@ Public Class ConfigMgr
                         .GoogleEmailOAuthClientID = u.OverrideNull(c.GoogleEmailOAuthClientID)
                         .GoogleEmailOAuthClientSecret = u.OverrideNull(c.GoogleEmailOAuthClientSecret)
 
+                        .GoogleSMTPOAuthClientID = u.OverrideNull(c.GoogleSMTPOAuthClientID)
+                        .GoogleSMTPOAuthClientSecret = u.OverrideNull(c.GoogleSMTPOAuthClientSecret)
+
                         .EndEdit()
                     End With
 
