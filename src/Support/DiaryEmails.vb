@@ -512,8 +512,8 @@ Public Class DiaryEmails
                                     previewEndIndex = sInlineProjectNoteComment.IndexOf("<!--End Email Preview-->")
 
                                     If previewBegIndex >= 0 And previewEndIndex >= 0 Then
-                                        sInlineProjectNoteComment = sInlineProjectNoteComment.Substring(0, previewBegIndex - 1) & _
-                                            sInlineProjectNoteComment.Substring(previewEndIndex + 1)
+                                        sInlineProjectNoteComment = sInlineProjectNoteComment.Substring(0, previewBegIndex) & _
+                                            sInlineProjectNoteComment.Substring(previewEndIndex + "<!--End Email Preview-->".Length)
                                     End If
 
                                     iTextPointer = InStr(iTextPointer, sBody, "[")

@@ -68,15 +68,15 @@ Public Class ReadEmailsTests
 
     ''' <summary>
     ''' One pass of two companies. Company 1 reads over IMAP a reply to To-Do TD-77 with two attachments: the
-    ''' reply goes out with the To-Do's number before its subject, and each attachment is recorded with its size, the
-    ''' first stored on a Mac server (WebDAV Type 3), the second on Box (Type 1). Company 2 reads over IMAP with PopPort
-    ''' 0: the IMAP port 993 is tried (a listener here takes and drops the call), and the failed check is logged with
-    ''' company 2's own count 0, not company 1's.
+    ''' reply is posted without its e-mail preview and goes out with the To-Do's number before its subject, and each
+    ''' attachment is recorded with its size, the first stored on a Mac server (WebDAV Type 3), the second on Box
+    ''' (Type 1). Company 2 reads over IMAP with PopPort 0: the IMAP port 993 is tried (a listener here takes and drops
+    ''' the call), and the failed check is logged with company 2's own count 0, not company 1's.
     ''' </summary>
     <Fact>
     Public Sub ToDoReplyAttachmentSizesAndDefaultImapPort()
         Dim sTo As String = "crew-" & Guid.NewGuid.ToString("N") & "@example.com"
-        PutMail("Railing is fixed." & vbCrLf & "## All text above this line will be posted as a comment on this To-Do [77] ##", "Railing fixed on 3rd floor")
+        PutMail("Railing is fixed.<!--Email Preview-->Railing fixed<!--End Email Preview-->" & vbCrLf & "## All text above this line will be posted as a comment on this To-Do [77] ##", "Railing fixed on 3rd floor")
         Dim oScript = Script(1, 10143, 5)
         oScript.Element("reply").Element("result").Add(<row CompanyKey="2" PopServer="127.0.0.1" PopUserID="mailuser" PopPassword="mailpass" PopPort="0" PopUseSSL="0" EmailProtocol="1"/>)
         ' sptWebDavServerGet: the company's own look-up and the first attachment get the Mac server, the second Box.
@@ -118,6 +118,7 @@ Public Class ReadEmailsTests
                 h.Settings.DiaryEmailsRun = True
                 h.Run(Support.Process.enService.ReadEmails)
 
+                Assert.Equal("Email from: client@example.com(client@example.com)" & vbCrLf & vbCrLf & "Railing is fixed.", h.Calls("sptActivityReply").Single().Param("@Notes"))
                 Assert.Equal("TD-77 -  [P-200-Harbor Annex] Fix the railing", MimeKit.MimeMessage.Load(Assert.Single(JobHarness.MailFiles(sTo))).Subject)
                 Assert.Equal({13, 26}, h.Calls("sptAttachmentInsertWebDav").Select(Function(r) CInt(r.Param("@Size"))))
                 Assert.True(oTried.Wait(5000))
