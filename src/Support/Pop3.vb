@@ -296,8 +296,8 @@ Public Class Pop3Core
         ' Chilkat's ConnectTimeout is in seconds, so the count waits at most 20 seconds for the
         ' connection.
         moMailMan.ConnectTimeout = 20
-        ' If connect or authenticate fails on the OAuth path, the function ends without a Return
-        ' and yields 0.
+        ' If connect or authenticate fails on the OAuth path, -1 is returned, as CheckMail returns
+        ' on failure.
         If mbPopUseOAuth = True Then
             If moMailMan.Pop3Connect Then
                 If moMailMan.Pop3Authenticate Then
@@ -307,6 +307,7 @@ Public Class Pop3Core
         Else
             Return moMailMan.CheckMail
         End If
+        Return -1
     End Function
 
     Public Overrides Sub Dispose()
@@ -423,7 +424,7 @@ Public Class Pop3Imap
                 msgs.Append(messageSet.GetId(iRow))
             Next
         Else
-            mlMessageCount = 0
+            mlMessageCount = -1
         End If
 
         If Not IsNothing(msgs) Then
@@ -558,7 +559,7 @@ Public Class Pop3Imap
         Dim messageSet As Chilkat.MessageSet
         messageSet = oImap.GetAllUids()
         If messageSet Is Nothing Then
-            Return 0
+            Return -1
         End If
         Return messageSet.Count
     End Function
