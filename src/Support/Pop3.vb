@@ -263,6 +263,7 @@ Public Class Pop3Core
             moMailMan.PopPassword = ""
             If moMailMan.Pop3Connect Then
                 If moMailMan.Pop3Authenticate Then
+                    moMailMan.Pop3EndSession()
                     Return True
                 Else
                     Return False
