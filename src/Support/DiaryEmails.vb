@@ -588,7 +588,7 @@ Public Class DiaryEmails
 
                                             SaveAttachments(sPath, companyKey, lInlineProjectNoteCommentNoteKey, objMessage, bUsingWebDav, lWebDavServerKey, bHasLab, EmailFileMode.Attachments)
                                             If bHasLab Then
-                                                If objMessage.GetRelatedContentType(CType(plSaveInfo, Integer)) <> "multipart/alternative" Then
+                                                If objMessage.GetRelatedContentType(0) <> "multipart/alternative" Then
                                                     Try
                                                         SaveAttachments(sPath, companyKey, lInlineProjectNoteCommentNoteKey, objMessage, bUsingWebDav, lWebDavServerKey, bHasLab, EmailFileMode.EML)
                                                     Catch
@@ -783,12 +783,12 @@ Public Class DiaryEmails
                                         Dim bMime As New Chilkat.Mime
                                         Dim success As Boolean = bMime.LoadMimeSb(sbMime)
 
-                                        If objMessage.GetAttachmentContentType(plSaveInfo) <> "multipart/alternative" And bMime.ContentType <> "multipart/related" Then
+                                        If objMessage.GetAttachmentContentType(0) <> "multipart/alternative" And bMime.ContentType <> "multipart/related" Then
                                             SaveAttachments(sPath, companyKey, lActivityKey, objMessage, bUsingWebDav, lWebDavServerKey, bHasLab, EmailFileMode.Attachments)
                                         End If
 
                                         If bHasLab Then
-                                            If objMessage.GetRelatedContentType(CType(plSaveInfo, Integer)) = "multipart/alternative" Or objMessage.GetRelatedContentType(CType(plSaveInfo, Integer)) = "multipart/related" Then
+                                            If objMessage.GetRelatedContentType(0) = "multipart/alternative" Or objMessage.GetRelatedContentType(0) = "multipart/related" Then
                                                 Try
                                                     SaveAttachments(sPath, companyKey, lActivityKey, objMessage, bUsingWebDav, lWebDavServerKey, bHasLab, EmailFileMode.EML)
                                                 Catch
