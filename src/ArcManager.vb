@@ -13,6 +13,10 @@ Public Class ArcManager
     Dim msConn As String
 
     Dim arcManager As String
+    ' The partner's SFTP account and the host key (base64, as in known_hosts) its server must show, from ArcManagerConfig.xml.
+    Dim msSftpUser As String
+    Dim msSftpPassword As String
+    Dim msSftpHostKey As String
     Const COMPANY_KEY As Long = 16534
 
     Const DEFAULT_CHECKMETHODKEY As Long = 217  ' check method wire
@@ -85,10 +89,10 @@ Public Class ArcManager
 
     Private Sub initFTP()
         ftp.RuntimeLicense = "YOUR_RUNTIME_LICENSE"
-        ftp.SSHUser = "sftpuser"
-        ftp.SSHPassword = "YOUR_SFTP_PASSWORD"
+        ftp.SSHUser = msSftpUser
+        ftp.SSHPassword = msSftpPassword
         ftp.SSHHost = "sftp.partner.example"
-        ftp.Config("SSHAcceptAnyServerHostKey=true")
+        ftp.Config("SSHAcceptAnyServerHostKey=false")
         Try
             ftp.SSHLogon("sftp.partner.example", 22)
         Catch ex As Exception
@@ -429,6 +433,9 @@ Public Class ArcManager
                         If Not xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerProcess", xmlNamespace) Is Nothing Then
                             processType = xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerProcess", xmlNamespace).InnerText
                         End If
+                        msSftpUser = xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerSftpUser", xmlNamespace)?.InnerText
+                        msSftpPassword = xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerSftpPassword", xmlNamespace)?.InnerText
+                        msSftpHostKey = xmlAIA.SelectSingleNode("s:Data/s:SiteSetting[s:SiteID='" & obSettings.SiteID & "']/s:ArcManagerSftpHostKey", xmlNamespace)?.InnerText
                         Return True
                     End If
                 End If
@@ -451,7 +458,8 @@ Public Class ArcManager
     End Sub
 
     Private Sub Sftp1_OnSSHServerAuthentication(ByVal sender As Object, ByVal e As nsoftware.IPWorksSSH.SftpSSHServerAuthenticationEventArgs) Handles ftp.OnSSHServerAuthentication
-        e.Accept = True
+        ' Only the server that shows the host key set for the site is trusted.
+        e.Accept = (Convert.ToBase64String(e.HostKeyB) = msSftpHostKey)
     End Sub
 #End Region
 

@@ -53,7 +53,7 @@ running "dovecot -c $W/dovecot.conf" || dovecot -c $W/dovecot.conf
 id sftpuser > /dev/null 2>&1 || useradd -m sftpuser
 mkdir -p /run/sshd
 ssh-keygen -A > /dev/null
-# ArcManager logs on as sftpuser with the password it carries, on port 22 of its partner host (mapped to
+# ArcManager logs on as sftpuser with the password of its ArcManagerConfig.xml, on port 22 of its partner host (mapped to
 # 127.0.0.1 by stubs/setup-hosts.sh), and reads the absolute path /sftpuser/AccountingPostback: sftpuser is kept
 # in /srv/welnelio-sftp (its / there), which holds that folder and its home.
 echo "sftpuser:YOUR_SFTP_PASSWORD" | chpasswd

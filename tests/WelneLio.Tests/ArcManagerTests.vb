@@ -31,15 +31,9 @@ Public Class ArcManagerTests
                               </result>
                           </reply>
                       </script>
-        ' Post-backs are read only between 7:00 and 19:59 local time: the run takes a zone where it is noon now.
-        Dim sTZ As String = Environment.GetEnvironmentVariable("TZ")
-        Dim iOffset As Integer = ((12 - DateTime.UtcNow.Hour + 36) Mod 24) - 12
-        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(iOffset > 0, "-" & iOffset, If(iOffset < 0, "+" & -iOffset, "")))
-        TimeZoneInfo.ClearCachedData()
         Try
             Using h As New JobHarness(oScript.ToString)
-                h.Settings.SiteID = "APP4"
-                h.Run(Support.Process.enService.ArcManager)
+                RunAtNoon(h, "ed25519")
 
                 Assert.False(File.Exists(sRemote))
                 Assert.True(File.Exists(sArchive))
@@ -60,10 +54,45 @@ Public Class ArcManagerTests
                 Assert.Equal(150D, oApply.Param("@Amount"))
             End Using
         Finally
-            Environment.SetEnvironmentVariable("TZ", sTZ)
-            TimeZoneInfo.ClearCachedData()
             File.Delete(sRemote)
             File.Delete(sArchive)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PostBackFileStaysOnAServerThatShowsAnotherHostKey()
+        Dim sRemote As String = Path.Combine(POSTBACK, "postback_" & Guid.NewGuid.ToString("N") & ".txt")
+        File.WriteAllText(sRemote, "header;20261201" & vbCrLf)
+        Try
+            Using h As New JobHarness("<script/>")
+                RunAtNoon(h, "rsa")
+                Assert.True(File.Exists(sRemote))
+            End Using
+        Finally
+            File.Delete(sRemote)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' One pass of the job for site APP4 in a zone where it is noon now (post-backs are read only between 7:00 and 19:59
+    ''' local time), with the loopback server's host key of type sKeyType set as the known one in ArcManagerConfig.xml.
+    ''' </summary>
+    Private Shared Sub RunAtNoon(h As JobHarness, sKeyType As String)
+        Dim sConfig As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ArcManagerConfig.xml")
+        Dim sXml As String = File.ReadAllText(sConfig)
+        Dim sKey As String = File.ReadAllText("/etc/ssh/ssh_host_" & sKeyType & "_key.pub").Split(" "c)(1)
+        Dim sTZ As String = Environment.GetEnvironmentVariable("TZ")
+        Dim iOffset As Integer = ((12 - DateTime.UtcNow.Hour + 36) Mod 24) - 12
+        File.WriteAllText(sConfig, sXml.Replace("<ArcManagerSftpHostKey />", "<ArcManagerSftpHostKey>" & sKey & "</ArcManagerSftpHostKey>"))
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(iOffset > 0, "-" & iOffset, If(iOffset < 0, "+" & -iOffset, "")))
+        TimeZoneInfo.ClearCachedData()
+        Try
+            h.Settings.SiteID = "APP4"
+            h.Run(Support.Process.enService.ArcManager)
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sTZ)
+            TimeZoneInfo.ClearCachedData()
+            File.WriteAllText(sConfig, sXml)
         End Try
     End Sub
 End Class

@@ -14,6 +14,8 @@ Namespace nsoftware.IPWorksSSH
     Public Class SftpSSHServerAuthenticationEventArgs
         Inherits EventArgs
         Public Property Accept As Boolean
+        ''' <summary>The server's host key as SSH sends it.</summary>
+        Public Property HostKeyB As Byte()
     End Class
 
     Public Class Sftp
@@ -56,7 +58,7 @@ Namespace nsoftware.IPWorksSSH
         End Sub
 
         Private Sub HostKeyReceived(sender As Object, e As Common.HostKeyEventArgs)
-            Dim args As New SftpSSHServerAuthenticationEventArgs With {.Accept = mbAcceptAnyHostKey}
+            Dim args As New SftpSSHServerAuthenticationEventArgs With {.Accept = mbAcceptAnyHostKey, .HostKeyB = e.HostKey}
             RaiseEvent OnSSHServerAuthentication(Me, args)
             e.CanTrust = args.Accept
         End Sub
