@@ -251,8 +251,10 @@ Public Class ArcManager
 
             Dim sr As IO.StreamReader = Nothing
             Try
-                ' get invoices from file
+                ' get invoices from file; its checks are posted in one transaction, so a failing line undoes the earlier ones and the
+                ' file, left in the folder, is posted whole next run
                 sr = New IO.StreamReader(sPostbackFiles)
+                d.BeginTransaction()
                 Dim hashHeader As Hashtable = Nothing
                 Dim arInvoice As Hashtable = Nothing
                 Dim newCheckKey As Long = 0
@@ -346,6 +348,7 @@ Public Class ArcManager
                     End Select
                 Loop
                 sr.Close()
+                d.CommitTransaction()
 
                 ' move out of postback folder
                 Dim archive As String = AppDomain.CurrentDomain.SetupInformation.ApplicationBase & "ArcManager\PostBack\archive\"
@@ -366,10 +369,12 @@ Public Class ArcManager
 
             Catch ex As Exception
                 If sr IsNot Nothing Then sr.Close()
+                d.RollbackTransaction()
                 Me.LogMessage("ERROR: " & ex.Message)
             End Try
 
         Next
+        d.CloseConnection()
     End Sub
 
     Private Sub archiveDailyFiles()

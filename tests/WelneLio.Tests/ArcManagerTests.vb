@@ -73,6 +73,41 @@ Public Class ArcManagerTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PostBackFileWithAFailingLineIsKeptAndItsEarlierChecksUndone()
+        Dim sName As String = "postback_" & Guid.NewGuid.ToString("N") & ".txt"
+        Dim sRemote As String = Path.Combine(POSTBACK, sName)
+        Dim sLocal As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ArcManager", "PostBack", sName)
+        File.WriteAllText(sRemote, "01;Lockbox deposit;1010;12012026;150.00;WIRE;USD;REF-77" & vbCrLf &
+                                   "02;ACME-1;x;INV-1001;100.00" & vbCrLf &
+                                   "02;ACME-1;x;INV-1002;50.00" & vbCrLf)
+        ' INV-1002 is not found, so its line fails after the check and INV-1001's application were posted
+        Dim oScript = <script>
+                          <reply sql="SELECT CompanyKey FROM tCompany"><result><col name="CompanyKey" type="int"/><row CompanyKey="900"/></result></reply>
+                          <reply sql="SELECT DefaultClassKey FROM tPreference"><result><col name="DefaultClassKey" type="int"/><row DefaultClassKey="3"/></result></reply>
+                          <reply sql="SELECT GLAccountKey FROM tGLAccount"><result><col name="GLAccountKey" type="int"/><row GLAccountKey="45"/></result></reply>
+                          <reply proc="sptCheckUpdate" return="55"/>
+                          <reply sql="INV-1001">
+                              <result>
+                                  <col name="InvoiceKey" type="int"/><col name="ARAccountKey" type="int"/><col name="OfficeKey" type="int"/><col name="ClassKey" type="int"/>
+                                  <row InvoiceKey="700" ARAccountKey="46" OfficeKey="2" ClassKey="3"/>
+                              </result>
+                          </reply>
+                      </script>
+        Try
+            Using h As New JobHarness(oScript.ToString)
+                RunAtNoon(h, "ed25519")
+
+                Assert.True(File.Exists(sLocal))
+                Assert.Single(h.Calls("sptCheckApplUpdate"))
+                Assert.Equal({"begin", "rollback"}, h.Sql.Log.Where(Function(r) r.Kind = "TRAN").Select(Function(r) r.Text))
+            End Using
+        Finally
+            File.Delete(sRemote)
+            File.Delete(sLocal)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' One pass of the job for site APP4 in a zone where it is noon now (post-backs are read only between 7:00 and 19:59
     ''' local time), with the loopback server's host key of type sKeyType set as the known one in ArcManagerConfig.xml.
