@@ -470,11 +470,11 @@ Partial Public Class Utilities
         End If
         Select Case ValidType
             Case ValidTypes.Email
-                ValidateEMail(CStr(sValue), sErrorText)
+                Return ValidateEMail(CStr(sValue), sErrorText)
             Case ValidTypes.Number
-                ValidateNumber(sValue, sErrorText)
+                Return ValidateNumber(sValue, sErrorText)
             Case ValidTypes.DateValue
-                ValidateDate(sValue, sErrorText)
+                Return ValidateDate(sValue, sErrorText)
         End Select
         Return True
     End Function
