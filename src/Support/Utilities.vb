@@ -1891,19 +1891,19 @@ Partial Public Class Utilities
                 str = str.Replace(ControlChars.NewLine, "<br>")
                 str = str.Replace(ControlChars.Cr, "<br>")
                 str = str.Replace(ControlChars.Lf, "<br>")
-                If System.Text.RegularExpressions.Regex.IsMatch(str, "<\/?p[^>]*>igms") Then
-                    str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?p[^>]*>igms", replParaTagIn(str)) 'match with possible attributes
+                If System.Text.RegularExpressions.Regex.IsMatch(str, "<\/?p[^>]*>", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                    str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?p[^>]*>", Function(m) replParaTagIn(m.Value), System.Text.RegularExpressions.RegexOptions.IgnoreCase) 'match with possible attributes
                 End If
-                If System.Text.RegularExpressions.Regex.IsMatch(str, "<\/?FONT[^>]*>igms") Then
-                    str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?FONT[^>]*>igms", replFontTagIn(str)) 'match with possible attributes
+                If System.Text.RegularExpressions.Regex.IsMatch(str, "<\/?FONT[^>]*>", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                    str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?FONT[^>]*>", Function(m) replFontTagIn(m.Value), System.Text.RegularExpressions.RegexOptions.IgnoreCase) 'match with possible attributes
                 End If
-                If System.Text.RegularExpressions.Regex.IsMatch(str, "<\/?span[^>]*>igms") Then
-                    str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?span[^>]*>igms", replSpan(str)) 'match with possible attributes
+                If System.Text.RegularExpressions.Regex.IsMatch(str, "<\/?span[^>]*>", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                    str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?span[^>]*>", Function(m) replSpan(m.Value), System.Text.RegularExpressions.RegexOptions.IgnoreCase) 'match with possible attributes
                 End If
-                str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?ol[^>]*>igms", "")
-                str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?ul[^>]*>igms", "")
-                str = System.Text.RegularExpressions.Regex.Replace(str, "<(\/)?em[^>]*>igms", "<$1i>")
-                str = System.Text.RegularExpressions.Regex.Replace(str, "<(\/)?strong[^>]*>igms", "<$1b>")
+                str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?ol[^>]*>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                str = System.Text.RegularExpressions.Regex.Replace(str, "<\/?ul[^>]*>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                str = System.Text.RegularExpressions.Regex.Replace(str, "<(\/)?em[^>]*>", "<$1i>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                str = System.Text.RegularExpressions.Regex.Replace(str, "<(\/)?strong[^>]*>", "<$1b>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
                 str = str.Replace("  ", " ")
                 str = str.Replace("&apos;", "'")
@@ -1962,7 +1962,7 @@ Partial Public Class Utilities
             Dim x As Integer = itag.IndexOf(";", indx)
 
             If x = -1 Then
-                x = itag.IndexOf("""", indx)
+                x = itag.IndexOfAny({""""c, "'"c, ">"c}, indx)
 
                 lenStr = x - indx
             Else
