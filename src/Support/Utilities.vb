@@ -816,7 +816,7 @@ Partial Public Class Utilities
                 moDataView.RowFilter = ""
                 lRow = OverrideNull(moDataView.Find(o(sKeyField)), -1)
                 If lRow > -1 Then moDataView(lRow)(sParentRollupFieldName) = DBValue(vChildRtn)
-                If Direction = DateDirection.Newest Then
+                If Direction = DateDirection.Oldest Then
                     If Len(vChildRtn) > 0 Then
                         If Len(vRtn) > 0 Then
                             If CDate(vRtn) > CDate(vChildRtn) Then
@@ -838,7 +838,7 @@ Partial Public Class Utilities
                     End If
                 End If
             Else
-                If Direction = DateDirection.Newest Then
+                If Direction = DateDirection.Oldest Then
                     If Len(OverrideNull(o(sRollupFieldName))) > 0 Then
                         If Len(vRtn) > 0 Then
                             If CDate(vRtn) > CDate(OverrideNull(o(sRollupFieldName))) Then
