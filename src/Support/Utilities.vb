@@ -131,7 +131,7 @@ Partial Public Class Utilities
     End Function
 #Region "Support"
     Public Function BuildLink(ByVal sPageName As String, ByVal sQS As String, Optional ByVal AddCheckDirty As Boolean = False) As String
-        Dim link As String
+        Dim link As String = sPageName
         If Len(sQS) > 0 Then link = sPageName & "?" & EncryptQS(sQS)
         If AddCheckDirty Then Return "javascript:checkDirty('" & link & "');"
         Return link
