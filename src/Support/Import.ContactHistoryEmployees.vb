@@ -444,6 +444,7 @@ Partial Public Class Import
 
         Catch ex As Exception
             LogMessage("InsertUser: " & ex.Message)
+            AppendError(row, msSystemError & ex.Message)
         End Try
 
     End Sub
