@@ -255,6 +255,8 @@ Partial Public Class Import
                 ' The resolved key is written back to the row when the table has the column.
                 If Me.Data.Columns.Contains("CompanyKey") Then row("CompanyKey") = lCompanyKey
 
+                ' A row that resolves no contact gets 0, not the key of the row before.
+                lUserKey = 0
                 If Len(GetField(row, "UserKey")) = 0 Then
                     ' A contact is looked up or created only when the row carries a first or last
                     ' name.

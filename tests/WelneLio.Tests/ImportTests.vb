@@ -132,6 +132,35 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub ContactsGiveARowThatNamesNoContactNoUserKeyOfTheRowBefore()
+        Dim sTo As String = "import-" & Guid.NewGuid.ToString("N") & "@example.com"
+        Dim xExtra =
+            <x>
+                <%= JobHarness.MailReplies() %>
+                <reply sql="Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = 70">
+                    <result>
+                        <col name="DefaultAddressKey" type="int"/><col name="BillingAddressKey" type="int"/>
+                        <row DefaultAddressKey="90"/>
+                    </result>
+                </reply>
+                <reply sql="from tUser (NOLOCK) Where CompanyKey = 70 and FirstName = 'Bob' and LastName = 'Stone'">
+                    <result>
+                        <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
+                        <row UserKey="601"/>
+                    </result>
+                </reply>
+            </x>
+        Using h As New JobHarness(Script(xExtra, (1, sTo)), HTTP_PAGE)
+            RunImport(h, "CompanyKey,CompanyName,UserKey,Contact_FirstName,Contact_LastName,Address1" & vbCrLf &
+                         "70,Acme,,Bob,Stone," & vbCrLf & "99,Nowhere,,,,1 Main St" & vbCrLf)
+
+            Assert.EndsWith("Where UserKey = 601", Assert.Single(h.Calls("Update tUser Set")).Text)
+            ' Company 99 is not found, so its row, which names no contact, comes back; it does not carry Bob's key.
+            Assert.StartsWith("""99"",""Nowhere"",""0"","""","""",""1 Main St"",""UpdateCompany: ", MailedCsv(sTo).Split({vbCrLf}, StringSplitOptions.None)(1))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ProjectsBillingStatusesContactHistoryPaymentsAndContactsSaveWhatTheFileGives()
         Dim xExtra =
             <x>
