@@ -190,30 +190,30 @@ Partial Public Class Import
                     If Len(GetStrippedField(row, "CompanyName")) = 0 Then
                         ' With no company name, "First Last" is used as the company name for
                         ' lookup and messages.
-                        sCompany = GetStrippedField(row, "Contact_FirstName") & " " & GetStrippedField(row, "Contact_LastName")
+                        sCompany = GetField(row, "Contact_FirstName") & " " & GetField(row, "Contact_LastName")
                     Else
-                        sCompany = GetStrippedField(row, "CompanyName")
+                        sCompany = GetField(row, "CompanyName")
                     End If
 
                     ' With both IDs, the lookup tries a match on both first, then VendorID alone,
                     ' then ClientID alone. ClientID is compared with the CustomerID column.
                     If Len(GetField(row, "VendorID")) > 0 And Len(GetField(row, "ClientID")) > 0 Then
                         ' Single quotes are doubled so values can sit inside SQL string literals.
-                        sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and VendorID = '" & Replace(GetStrippedField(row, "VendorID"), "'", "''") & "' and CustomerID = '" & Replace(GetField(row, "ClientID"), "'", "''") & "'"
+                        sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and VendorID = '" & Replace(GetField(row, "VendorID"), "'", "''") & "' and CustomerID = '" & Replace(GetField(row, "ClientID"), "'", "''") & "'"
                         dv = d.ExecuteDataView(CommandType.Text, sSQL)
                         If Not d.Populated Then
-                            sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and VendorID = '" & Replace(GetStrippedField(row, "VendorID"), "'", "''") & "'"
+                            sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and VendorID = '" & Replace(GetField(row, "VendorID"), "'", "''") & "'"
                             dv = d.ExecuteDataView(CommandType.Text, sSQL)
                             If Not d.Populated Then
-                                sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and CustomerID = '" & Replace(GetStrippedField(row, "ClientID"), "'", "''") & "'"
+                                sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and CustomerID = '" & Replace(GetField(row, "ClientID"), "'", "''") & "'"
                                 dv = d.ExecuteDataView(CommandType.Text, sSQL)
                             End If
                         End If
                     ElseIf Len(GetField(row, "VendorID")) > 0 Then
-                        sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and VendorID = '" & Replace(GetStrippedField(row, "VendorID"), "'", "''") & "'"
+                        sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and VendorID = '" & Replace(GetField(row, "VendorID"), "'", "''") & "'"
                         dv = d.ExecuteDataView(CommandType.Text, sSQL)
                     ElseIf Len(GetField(row, "ClientID")) > 0 Then
-                        sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and CustomerID = '" & Replace(GetStrippedField(row, "ClientID"), "'", "''") & "'"
+                        sSQL = "Select c.CompanyKey, ISNULL(a.Address1, '') as Address1, a.PostalCode, c.Phone, c.CustomFieldKey from tCompany c (NOLOCK) Left outer join tAddress a (nolock) on c.DefaultAddressKey = a.AddressKey Where c.OwnerCompanyKey = " & mlCompanyKey & " and CustomerID = '" & Replace(GetField(row, "ClientID"), "'", "''") & "'"
                         dv = d.ExecuteDataView(CommandType.Text, sSQL)
                     Else    'Array key not available, use the company name
                         ' The lookup falls back to an exact company name match within the owner
@@ -226,7 +226,7 @@ Partial Public Class Import
                         ' Several matches are narrowed by Address1. If none of them share the
                         ' address, the filter is cleared and the first match is updated.
                         If dv.Count > 1 Then
-                            dv.RowFilter = "Address1 = '" & Replace(GetStrippedField(row, "Address1"), "'", "''") & "'"
+                            dv.RowFilter = "Address1 = '" & Replace(GetField(row, "Address1"), "'", "''") & "'"
                             If dv.Count > 0 Then
                                 UpdateCompany(dv(0)("CompanyKey"), u.OverrideNull(dv(0)("CustomFieldKey"), 0), row)
                                 lCompanyKey = CType(dv(0)("CompanyKey"), Long)
@@ -265,14 +265,14 @@ Partial Public Class Import
                         ' which causes the rollback below.
                         If u.OverrideBlank(lCompanyKey) > 0 Then
                             sSQL = "Select UserKey, Phone1, CustomFieldKey from tUser (NOLOCK) Where CompanyKey = " & lCompanyKey
-                            sSQL = sSQL & " and FirstName = '" & Replace(GetStrippedField(row, "Contact_FirstName"), "'", "''")
-                            sSQL = sSQL & "' and LastName = '" & Replace(GetStrippedField(row, "Contact_LastName"), "'", "''") & "'"
+                            sSQL = sSQL & " and FirstName = '" & Replace(GetField(row, "Contact_FirstName"), "'", "''")
+                            sSQL = sSQL & "' and LastName = '" & Replace(GetField(row, "Contact_LastName"), "'", "''") & "'"
                             dv = d.ExecuteDataView(CommandType.Text, sSQL)
                             If d.Populated Then
                                 ' Duplicate names within the company are narrowed by Phone1. If
                                 ' none match, the first match is used.
                                 If dv.Count > 1 Then
-                                    dv.RowFilter = "Phone1 = '" & Replace(GetStrippedField(row, "Contact_Phone1"), "'", "''") & "'"
+                                    dv.RowFilter = "Phone1 = '" & Replace(GetField(row, "Contact_Phone1"), "'", "''") & "'"
                                     If dv.Count > 0 Then
                                         UpdateContact(dv(0)("UserKey"), u.OverrideNull(dv(0)("CustomFieldKey"), 0), row)
                                         lUserKey = CType(dv(0)("UserKey"), Long)

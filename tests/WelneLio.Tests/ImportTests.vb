@@ -132,18 +132,25 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub ContactsGiveARowThatNamesNoContactNoUserKeyOfTheRowBefore()
+    Public Sub ContactsFindNamesWithAQuoteAndGiveARowThatNamesNoContactNoUserKeyOfTheRowBefore()
         Dim sTo As String = "import-" & Guid.NewGuid.ToString("N") & "@example.com"
         Dim xExtra =
             <x>
                 <%= JobHarness.MailReplies() %>
+                <reply sql="c.OwnerCompanyKey = 7 and CompanyName = 'Joe''s Diner'">
+                    <result>
+                        <col name="CompanyKey" type="int"/><col name="Address1" type="nvarchar(50)"/><col name="PostalCode" type="nvarchar(50)"/>
+                        <col name="Phone" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
+                        <row CompanyKey="70" Address1=""/>
+                    </result>
+                </reply>
                 <reply sql="Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = 70">
                     <result>
                         <col name="DefaultAddressKey" type="int"/><col name="BillingAddressKey" type="int"/>
                         <row DefaultAddressKey="90"/>
                     </result>
                 </reply>
-                <reply sql="from tUser (NOLOCK) Where CompanyKey = 70 and FirstName = 'Bob' and LastName = 'Stone'">
+                <reply sql="from tUser (NOLOCK) Where CompanyKey = 70 and FirstName = 'Bob' and LastName = 'O''Brien'">
                     <result>
                         <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
                         <row UserKey="601"/>
@@ -152,8 +159,10 @@ Public Class ImportTests
             </x>
         Using h As New JobHarness(Script(xExtra, (1, sTo)), HTTP_PAGE)
             RunImport(h, "CompanyKey,CompanyName,UserKey,Contact_FirstName,Contact_LastName,Address1" & vbCrLf &
-                         "70,Acme,,Bob,Stone," & vbCrLf & "99,Nowhere,,,,1 Main St" & vbCrLf)
+                         ",Joe's Diner,,Bob,O'Brien," & vbCrLf & "99,Nowhere,,,,1 Main St" & vbCrLf)
 
+            ' Joe's Diner and Bob O'Brien are found and updated, not added again.
+            Assert.Empty(h.Calls("Insert Into"))
             Assert.EndsWith("Where UserKey = 601", Assert.Single(h.Calls("Update tUser Set")).Text)
             ' Company 99 is not found, so its row, which names no contact, comes back; it does not carry Bob's key.
             Assert.StartsWith("""99"",""Nowhere"",""0"","""","""",""1 Main St"",""UpdateCompany: ", MailedCsv(sTo).Split({vbCrLf}, StringSplitOptions.None)(1))
