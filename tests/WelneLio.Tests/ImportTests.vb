@@ -137,25 +137,7 @@ Public Class ImportTests
         Dim xExtra =
             <x>
                 <%= JobHarness.MailReplies() %>
-                <reply sql="c.OwnerCompanyKey = 7 and CompanyName = 'Joe''s Diner'">
-                    <result>
-                        <col name="CompanyKey" type="int"/><col name="Address1" type="nvarchar(50)"/><col name="PostalCode" type="nvarchar(50)"/>
-                        <col name="Phone" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
-                        <row CompanyKey="70" Address1=""/>
-                    </result>
-                </reply>
-                <reply sql="Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = 70">
-                    <result>
-                        <col name="DefaultAddressKey" type="int"/><col name="BillingAddressKey" type="int"/>
-                        <row DefaultAddressKey="90"/>
-                    </result>
-                </reply>
-                <reply sql="from tUser (NOLOCK) Where CompanyKey = 70 and FirstName = 'Bob' and LastName = 'O''Brien'">
-                    <result>
-                        <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
-                        <row UserKey="601"/>
-                    </result>
-                </reply>
+                <%= CompanyReplies("Joe''s Diner", "FirstName = 'Bob' and LastName = 'O''Brien'", <row UserKey="601"/>) %>
             </x>
         Using h As New JobHarness(Script(xExtra, (1, sTo)), HTTP_PAGE)
             RunImport(h, "CompanyKey,CompanyName,UserKey,Contact_FirstName,Contact_LastName,Address1" & vbCrLf &
@@ -186,25 +168,7 @@ Public Class ImportTests
                 <reply proc="spCF_tObjectFieldSetInsert"><out name="@oIdentity" value="77"/></reply>
                 <reply proc="spImportPayment" times="1"><out name="@oIdentity" value="81"/></reply>
                 <reply proc="spImportPayment"><out name="@oIdentity" value="82"/></reply>
-                <reply sql="c.OwnerCompanyKey = 7 and CompanyName = 'Acme'">
-                    <result>
-                        <col name="CompanyKey" type="int"/><col name="Address1" type="nvarchar(50)"/><col name="PostalCode" type="nvarchar(50)"/>
-                        <col name="Phone" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
-                        <row CompanyKey="70" Address1=""/>
-                    </result>
-                </reply>
-                <reply sql="Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = 70">
-                    <result>
-                        <col name="DefaultAddressKey" type="int"/><col name="BillingAddressKey" type="int"/>
-                        <row DefaultAddressKey="90"/>
-                    </result>
-                </reply>
-                <reply sql="from tUser (NOLOCK) Where CompanyKey = 70">
-                    <result>
-                        <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
-                        <row UserKey="601" Phone1="555-9999"/><row UserKey="602" Phone1="555-0202"/>
-                    </result>
-                </reply>
+                <%= CompanyReplies("Acme", "", <row UserKey="601" Phone1="555-9999"/>, <row UserKey="602" Phone1="555-0202"/>) %>
             </x>
         Using h As New JobHarness(Script(xExtra, (13, ""), (29, ""), (2, ""), (20, ""), (1, "")))
             RunImport(h, "ProjectNumber,ProjectName,ProjectStatusID,HourlyRate,CF_Region,CF_Budget_Code" & vbCrLf &
@@ -349,6 +313,32 @@ Public Class ImportTests
     End Sub
 
     Private Shared ReadOnly HTTP_PAGE As String = JobHarness.LaunchPage("<html><body>Import</body></html>")
+
+    ''' <summary>
+    ''' Replies that find company 70 (default address 90) of owner 7 by sCompanyName, and as its contacts xUsers for the
+    ''' lookups whose text holds sUserSql.
+    ''' </summary>
+    Private Shared Function CompanyReplies(sCompanyName As String, sUserSql As String, ParamArray xUsers() As XElement) As XElement()
+        Return {<reply sql=<%= "c.OwnerCompanyKey = 7 and CompanyName = '" & sCompanyName & "'" %>>
+                    <result>
+                        <col name="CompanyKey" type="int"/><col name="Address1" type="nvarchar(50)"/><col name="PostalCode" type="nvarchar(50)"/>
+                        <col name="Phone" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
+                        <row CompanyKey="70" Address1=""/>
+                    </result>
+                </reply>,
+                <reply sql="Select DefaultAddressKey, BillingAddressKey from tCompany (nolock) where CompanyKey = 70">
+                    <result>
+                        <col name="DefaultAddressKey" type="int"/><col name="BillingAddressKey" type="int"/>
+                        <row DefaultAddressKey="90"/>
+                    </result>
+                </reply>,
+                <reply sql=<%= "from tUser (NOLOCK) Where CompanyKey = 70" & If(sUserSql.Length > 0, " and " & sUserSql, "") %>>
+                    <result>
+                        <col name="UserKey" type="int"/><col name="Phone1" type="nvarchar(50)"/><col name="CustomFieldKey" type="int"/>
+                        <%= xUsers %>
+                    </result>
+                </reply>}
+    End Function
 
     ''' <summary>The CSV attached to the one mail that arrived for sTo, after checking its subject and name; the mail is removed.</summary>
     Private Shared Function MailedCsv(sTo As String) As String
