@@ -335,12 +335,12 @@ Partial Public Class Import
 							Cmd = Cmd & "0, 0, 0, 0, 0, 0, 0)"
 						End If
 
-						' A failing single INSERT is ignored here; rows are flagged only from the
-						' procedure's return value.
+						' A failing single INSERT flags the task's pasted row, if it has one.
 						Try
 							Str = Str & Cmd & vbNewLine & "GO" & vbNewLine
 							d.ExecNonQuery(CommandType.Text, Cmd)
 						Catch ex As Exception
+							If dvData.Count > 0 Then dvData(0).Row("SystemErrors") &= ex.Message
 						End Try
 					End With
 				Loop
