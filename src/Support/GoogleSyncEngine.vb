@@ -1166,7 +1166,8 @@ SkipCompany:
             mailman.SmtpPassword = msSMTPPassword
             mailman.SmtpAuthMethod = msSMTPAuthMethod
             mailman.SmtpPort = msSMTPPort
-            mailman.SmtpSsl = msSMTPSSL
+            mailman.SmtpSsl = (msSMTPSSL = "1")
+            mailman.StartTLS = (msSMTPSSL = "2")
 
             Dim email As New Chilkat.Email
             email.AddTo(emailToAddress, emailToAddress)

@@ -2183,7 +2183,7 @@ Public Class Process
                         .SmtpPassword = u.OverrideNull(objSettings.SMTPPassword)
                         .SmtpAuthMethod = u.OverrideNull(objSettings.SMTPAuthMethod)
                         .SmtpPort = u.OverrideNull(objSettings.SMTPPort, 25)
-                        .SmtpSsl = If(u.OverrideNull(objSettings.SMTPSSL, 0) = 0, False, True)
+                        .SmtpSsl = If(u.OverrideNull(objSettings.SMTPSSL, 0) = 1, True, False)
                         If u.OverrideNull(objSettings.SMTPSSL, 0) = 1 Then
                             .SmtpSsl = True
                         ElseIf u.OverrideNull(objSettings.SMTPSSL, 0) = 2 Then
