@@ -1018,6 +1018,8 @@ Partial Public Class Utilities
 		If dv Is Nothing Then
             If OptionIfEmpty Then
                 Return "<option value=''></option>"
+            Else
+                Return Nothing
             End If
         End If
 		If Not dv.Table.Columns.Contains(sDisplayText) Then Return "<option value=''>********** Display Field Does Not Exist *******************</option>"
