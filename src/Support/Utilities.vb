@@ -1323,6 +1323,9 @@ Partial Public Class Utilities
                 strTemp = UCase(Left(strTemp, 1)) & Mid(strTemp, 2)
             End If
             If Hyphen Then strTemp = Prefix & " " & strTemp
+            If bIsNegative Then
+                strTemp = "- " & strTemp
+            End If
         End If
 
         Return strTemp
