@@ -562,6 +562,9 @@ Partial Public Class Utilities
                 Else
                     Return CStr(System.Web.HttpContext.Current.Application(sKey))
                 End If
+            Else
+                ' Outside a web request the setting comes from the application's own config file.
+                Return CStr(New AppSettingsReader().GetValue(sKey, GetType(System.String)))
             End If
         Catch ex As Exception
             Return ""
