@@ -375,6 +375,7 @@ Partial Public Class Import
             Return lNewKey
         Catch ex As Exception
             LogMessage("InsertCompany: " & ex.Message)
+            AppendError(row, "InsertCompany: " & ex.Message)
         End Try
     End Function
 

@@ -573,6 +573,7 @@ Partial Public Class Import
 
     Catch ex As Exception
       LogMessage("InsertContact: " & ex.Message)
+      AppendError(row, "InsertContact: " & ex.Message)
     End Try
 
   End Function

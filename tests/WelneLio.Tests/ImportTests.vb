@@ -152,6 +152,30 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub ContactsWhoseNewCompanyOrContactFailsToSaveAreRolledBackAndMailedBack()
+        Dim sTo As String = "import-" & Guid.NewGuid.ToString("N") & "@example.com"
+        ' Neither company is found and each new one gets key 71, but the database gives no key back for an
+        ' address or a contact.
+        Dim xExtra =
+            <x>
+                <%= JobHarness.MailReplies() %>
+                <reply sql="c.OwnerCompanyKey = 7 and CompanyName"><result><col name="CompanyKey" type="int"/></result></reply>
+                <reply sql="Insert Into tCompany">
+                    <result><col name="CompanyKey" type="int"/><row CompanyKey="71"/></result>
+                </reply>
+                <reply sql="from tUser (NOLOCK) Where CompanyKey = 71"><result><col name="UserKey" type="int"/></result></reply>
+            </x>
+        Using h As New JobHarness(Script(xExtra, (1, sTo)), HTTP_PAGE)
+            RunImport(h, "CompanyName,Contact_FirstName,Contact_LastName,Address1" & vbCrLf &
+                         "NewCo,,,2 Oak St" & vbCrLf & "OtherCo,Ann,Lee," & vbCrLf)
+
+            Dim asLines() As String = MailedCsv(sTo).Split({vbCrLf}, StringSplitOptions.None)
+            Assert.StartsWith("""NewCo"","""","""",""2 Oak St"",""InsertCompany: ", asLines(1))
+            Assert.StartsWith("""OtherCo"",""Ann"",""Lee"","""",""InsertContact: ", asLines(2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ProjectsBillingStatusesContactHistoryPaymentsAndContactsSaveWhatTheFileGives()
         Dim xExtra =
             <x>
