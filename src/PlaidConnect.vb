@@ -307,7 +307,8 @@ Public Class PlaidConnect
                         Dim dv As DataView = dt.DefaultView
                         If u.OverrideBlank(transaction("account_owner")).Length > 0 Then
                             ' The owner is trimmed and passed through DBSafe before it is compared
-                            ' or stored, while the mask is taken from the raw owner text.
+                            ' or stored (stored with its quotes no longer doubled), while the mask is
+                            ' taken from the raw owner text.
                             Dim accountOwner = Trim(u.DBSafe(CType(transaction("account_owner"), String)))
                             ' dt is not reloaded after an insert, so later transactions with the
                             ' same owner reach sptPlaidAccountSubAccountUpdate again.
@@ -315,7 +316,7 @@ Public Class PlaidConnect
                                 d.RemoveParameters()
                                 d.AddParameter("@PlaidItemKey", plaidItemKey)
                                 d.AddParameter("@PlaidAccountID", plaidAccountID)
-                                d.AddParameter("@AccountOwner", accountOwner)
+                                d.AddParameter("@AccountOwner", Replace(accountOwner, "''", "'"))
                                 ' For an owner of "NAME 1234" the mask is "1234"; for "NAME" it is
                                 ' "0000".
                                 d.AddParameter("@Mask", accountOwnerMaskedDigits(CType(transaction("account_owner"), String)))
@@ -421,7 +422,7 @@ Public Class PlaidConnect
                             d.RemoveParameters()
                             d.AddParameter("@PlaidItemKey", plaidItemKey)
                             d.AddParameter("@PlaidAccountID", plaidAccountID)
-                            d.AddParameter("@AccountOwner", accountOwner)
+                            d.AddParameter("@AccountOwner", Replace(accountOwner, "''", "'"))
                             d.AddParameter("@Mask", accountOwnerMaskedDigits(CType(transaction("account_owner"), String)))
                             d.ExecNonQuery("sptPlaidAccountSubAccountUpdate")
                             Continue For
@@ -577,7 +578,7 @@ Public Class PlaidConnect
                                 d.RemoveParameters()
                                 d.AddParameter("@PlaidItemKey", plaidItemKey)
                                 d.AddParameter("@PlaidAccountID", plaidAccountID)
-                                d.AddParameter("@AccountOwner", accountOwner)
+                                d.AddParameter("@AccountOwner", Replace(accountOwner, "''", "'"))
                                 d.AddParameter("@Mask", accountOwnerMaskedDigits(CType(transaction("account_owner"), String)))
                                 d.ExecNonQuery("sptPlaidAccountSubAccountUpdate")
                                 Continue For

@@ -66,4 +66,31 @@ Public Class PlaidAvalaraTests
             Assert.Single(h.Http.Log)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SavesANewCardSubAccountOwnerWithAQuoteAsPlaidGivesIt()
+        ' Plaid item 5 holds card account acc-1, whose one transaction names an owner not yet saved.
+        Dim sSql As String =
+            <script>
+                <reply sql="ParentAccount">
+                    <result><col name="AccountOwner" type="nvarchar(100)"/><col name="PlaidAccountID" type="nvarchar(50)"/><row AccountOwner="" PlaidAccountID="acc-1"/></result>
+                </reply>
+                <reply sql="WHERE PlaidItemKey = 5">
+                    <result><col name="AccessToken" type="nvarchar(max)"/><row AccessToken=<%= New Utilities().Encrypt("access-prod-77", True, False) %>/></result>
+                </reply>
+            </script>.ToString()
+        Dim sHttp As String =
+            <script>
+                <reply method="POST" host="production.plaid.com" path="/accounts/get"><body>{"request_id": "r1", "accounts": []}</body></reply>
+                <reply method="POST" host="production.plaid.com" path="/transactions/get">
+                    <body>{"request_id": "r2", "transactions": [{"account_id": "acc-1", "account_owner": "O'BRIEN 1234", "transaction_id": "tx-1"}]}</body>
+                </reply>
+            </script>.ToString()
+        Using h As New JobHarness(sSql, sHttp, bHttps:=True)
+            Dim oResponse As PlaidResponse = New PlaidConnect(Common.BuildConnString(h.Settings.DBServer, h.Settings.DBDatabase, h.Settings.DBUserID, h.Settings.DBPassword)).updatePlaidItemAccounts(5)
+            Assert.False(oResponse.hasError, oResponse.errorMessage)
+            ' The owner is saved with one quote, so the next run finds it and does not add it again.
+            Assert.Equal("O'BRIEN 1234", Assert.Single(h.Calls("sptPlaidAccountSubAccountUpdate")).Param("@AccountOwner"))
+        End Using
+    End Sub
 End Class
