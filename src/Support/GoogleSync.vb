@@ -974,7 +974,7 @@ Partial Public Class GoogleSync
             Else
                 returnValue &= generateChildNode("lastModified", gEvent.Updated.ToUniversalTime, True)
             End If
-            returnValue &= generateChildNode("location", gEvent.Locations(0).ValueString, True)
+            returnValue &= generateChildNode("location", If(gEvent.Locations.Count > 0, gEvent.Locations(0).ValueString, ""), True)
             returnValue &= generateChildNode("subject", gEvent.Title.Text, True)
             returnValue &= generateChildNode("uid", gEvent.Uid.Value, True)
 
@@ -2025,7 +2025,7 @@ Partial Public Class GoogleSync
             details.endDate = ""
         End If
         details.createdDate = ev.Published.ToString
-        details.location = ev.Locations(0).ValueString
+        details.location = If(ev.Locations.Count > 0, ev.Locations(0).ValueString, "")
         details.subject = ev.Title.Text
         details.updatedDate = ev.Updated.ToUniversalTime.ToString
         details.uid = ev.Uid.Value.ToString
