@@ -1180,13 +1180,15 @@ Public Class DiaryEmails
         ElseIf mode = EmailFileMode.Embedded Then
             Return email.SetRelatedFilename(CInt(idx), name)
         End If
-        Return ""
+        Return True
     End Function
     Private Function SaveEmailImageData(email As Chilkat.Email, mode As EmailFileMode, idx As Long, path As String) As Boolean
         If mode = EmailFileMode.Attachments Then
             Return email.SaveAttachedFile(CInt(idx), path)
         ElseIf mode = EmailFileMode.Embedded Then
             Return email.SaveRelatedItem(CInt(idx), path)
+        ElseIf mode = EmailFileMode.EML Then
+            Return email.SaveEml(path)
         End If
     End Function
     ' add any embedded files
@@ -1704,7 +1706,7 @@ Public Class DiaryEmails
 
                         lAttachKey = d.GetParameterValue("@oIdentity")
                         SetEmailImageName(Email, mode, lPtr, lAttachKey & "." & safeFileName(sFileExt))
-                        SaveEmailImageData(Email, mode, lPtr, sPath)
+                        SaveEmailImageData(Email, mode, lPtr, sPath & IIf(mode = EmailFileMode.EML, lAttachKey & "." & safeFileName(sFileExt), ""))
                         LogMessage("     Attachment Added", bForceWrite)
                         d.CommitTransaction()
 

@@ -23,6 +23,31 @@ Public Class ReadEmailsTests
     End Sub
 
     ''' <summary>
+    ''' With the richTextEditor lab on, a mail whose first related item is multipart/alternative is saved whole, without
+    ''' WebDAV, under FilePath as (attachment key).eml.
+    ''' </summary>
+    <Fact>
+    Public Sub MailIsSavedAsEmlUnderFilePathWithTheRichTextEditorLab()
+        Dim sSubject As String = "Site visit " & Guid.NewGuid.ToString("N")
+        File.WriteAllText(Path.Combine(MAILDIR, "new", Now.Ticks & ".reademailstest"), String.Join(vbCrLf, {
+            "From: Client One <client@example.com>", "To: team@example.com", "Subject: " & sSubject,
+            "MIME-Version: 1.0", "Content-Type: multipart/related; boundary=""b1""", "",
+            "--b1", "Content-Type: text/plain", "", "The crew arrives at nine.",
+            "--b1", "Content-Type: multipart/alternative; boundary=""b2""", "", "--b2", "Content-Type: text/plain", "", "Floor plan v2", "--b2--", "--b1--", ""}))
+        Dim oScript = Script(0, 10110, 0)
+        oScript.Elements("reply").Single(Function(x) x.@proc = "sptLabGetCompanyList").Element("result").Add(<row LabID="richTextEditor" HasLab="1"/>)
+        Try
+            Using h As New JobHarness(oScript.ToString)
+                h.Settings.DiaryEmailsRun = True
+                h.Run(Support.Process.enService.ReadEmails)
+                Assert.Equal(sSubject, MimeKit.MimeMessage.Load(Path.Combine(h.Folder, "1", "Attachments", "7.eml")).Subject)
+            End Using
+        Finally
+            RemoveMail()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' EmailProtocol 1 reads the mailbox over IMAP; UsingWebDav with a server of Type 0 PUTs the attachment to
     ''' URL/attachments/(upload folder)/(name) and records it through sptAttachmentInsertWebDav, not under FilePath.
     ''' </summary>
