@@ -1342,6 +1342,7 @@ Public Class DiaryEmails
 
                                     Dim stream As IO.Stream = resource.GetWriteStream(fileSize)
                                     stream.Write(attData, 0, fileSize)
+                                    stream.Close()
 
 
                                     sAttachmentPath = u.EndsWith(webDavServerURL, "/") & u.EndsWith(ATTACHMENT_FOLDER, "/") & u.EndsWith(uploadFolder, "/") & System.Web.HttpUtility.UrlEncode(sFileName) & "?a=" & u.Encrypt("0|" & lCompanyKey, True, False)
